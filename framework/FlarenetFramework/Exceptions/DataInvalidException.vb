@@ -1,0 +1,18 @@
+Namespace FlarenetFramework.Exceptions
+
+    ''' <summary>
+    ''' Raised when a value given to a model object is not valid for it.
+    ''' </summary>
+    Public Class DataInvalidException
+        Inherits System.Exception
+
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Sub New(ByVal message As String, ByVal inner As System.Exception)
+            MyBase.New(message, inner)
+        End Sub
+    End Class
+
+End Namespace

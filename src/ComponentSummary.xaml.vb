@@ -58,7 +58,7 @@ Partial Public Class SourceSummary
     Private Sub GenerateGridColumns()
         Dim research As New FlarenetFramework.RetrieveData
         Dim table As DataTable
-        table = research.GetFormatedResultDataTable()
+        table = research.GetSourceSummaryTable()
         For Each col As System.Data.DataColumn In table.Columns
             Dim strTemp As String
             strTemp = FnetResources.ResourceHelper.GetString("Column_" + col.ColumnName)

@@ -224,11 +224,12 @@ Partial Public Class DataLoggerChild
             ' Text that is not a number or is 0 leaves temp_size at 0. The logger size is then
             ' left unchanged, and the flag is still cleared below.
             If temp_size <> 0 Then
+                Dim old_size As Integer = Data.LoggerSize
                 Data.LoggerSize = temp_size
                 ' count becomes the index of the last stored sample. For example, 10 stored
                 ' times give 9.
                 Data.count = Data.TimeArray.Count() - 1
-                If temp_size < Data.LoggerSize AndAlso Data.TimeArray.Count() > temp_size Then
+                If temp_size < old_size AndAlso Data.TimeArray.Count() > temp_size Then
                     For i As Integer = temp_size To Data.TimeArray.Count() - 1
                         Data.TimeArray.RemoveAt(0)
                         'For Each There Have to delete the first value

@@ -249,7 +249,7 @@ Partial Public Class ComponentDataBaseEditor
 
     ''' <summary>
     ''' Combo cells are blocked when Changable = 0. Other cells can be edited only on components
-    ''' with Changable = -1 or their properties, and never in the "property name" field.
+    ''' with Changable = -1 or their properties, and never in a property's name field.
     ''' </summary>
     Private Sub xamDataGrid1_EditModeStarting(sender As Object, e As EditModeStartingEventArgs)
 
@@ -264,7 +264,7 @@ Partial Public Class ComponentDataBaseEditor
             If (((e.Cell.Record.FieldLayout.Key = 0 AndAlso e.Cell.Record.Cells("Changable").Value = -1)) Or _
         (e.Cell.Record.FieldLayout.Key = 1 AndAlso e.Cell.Record.ParentDataRecord.Cells("Changable").Value = -1)) Then
 
-                If (CType(e.Cell.Field, FieldItem)).Name = "property name" Then
+                If e.Cell.Record.FieldLayout.Key = 1 AndAlso (CType(e.Cell.Field, FieldItem)).Name = "name" Then
                     e.Cancel = True
                 End If
             Else
@@ -294,11 +294,11 @@ Partial Public Class ComponentDataBaseEditor
                 ' check to see if the name is being set to the name of another
                 ' existing component.
                 Dim rowCount As Integer = rows.Count - 1
-                ' Skips the row at the record's index so that the name is not compared with
-                ' itself. This relies on grid order matching table row order. The comparison is
-                ' case-sensitive.
+                ' Skips deleted rows and the edited record's own row, so the name is not
+                ' compared with itself. The comparison is case-sensitive.
+                Dim ownRow As DataRow = DirectCast(e.Cell.Record.DataItem, DataRowView).Row
                 For i As Integer = 0 To rowCount
-                    If i <> e.Cell.Record.Index Then
+                    If rows(i).RowState <> DataRowState.Deleted AndAlso rows(i) IsNot ownRow Then
                         If rows(i).Item(1).ToString().Equals(e.Editor.Text) Then
                             e.AcceptChanges = False
                             Exit Sub

@@ -59,10 +59,10 @@ Public Class PipeScheduleDatabaseEditor
         ' Column names carry the caption plus the unit, for example "(mm)". Later code reaches
         ' these two columns by index 3 and 4 rather than by name.
         Dim UnitsCap As String = "(" & RetrieveCurrentSmallLengthUnit() & ")"
-        set1.Tables(0).Columns("Internal_Diameter").ColumnName = Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
-        set1.Tables(0).Columns("Wall_Thickness").ColumnName = Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
-        set1.Tables(1).Columns("Internal_Diameter").ColumnName = Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
-        set1.Tables(1).Columns("Wall_Thickness").ColumnName = Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
+        set1.Tables(0).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
+        set1.Tables(0).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
+        set1.Tables(1).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
+        set1.Tables(1).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
 
         ' On first load, selecting index 0 binds carbon steel through SelectionChanged.
         ' Otherwise the grid is rebound to whichever material is currently chosen.
@@ -71,7 +71,7 @@ Public Class PipeScheduleDatabaseEditor
             UC.MaterialComboBox.Visibility = Visibility.Visible
 
             'Set default datasource to Carbon Steel table
-            Dim SteelMaterials As String() = New String() {Resources.Material_Carbon_Steel, Resources.Material_Stainless_Steel}
+            Dim SteelMaterials As String() = New String() {FnetResources.Resources.Material_Carbon_Steel, FnetResources.Resources.Material_Stainless_Steel}
             UC.MaterialComboBox.ItemsSource = SteelMaterials
             UC.MaterialComboBox.SelectedIndex = 0 'setting this property will automatically trigger SelectionChangeEvent
 
@@ -239,13 +239,14 @@ Public Class PipeScheduleDatabaseEditor
 
         ' The order matters: convert to millimetres, save, then convert back. Skipping the
         ' first step would store inch values, and skipping the last would leave the grid
-        ' showing millimetres under an inch caption.
+        ' showing millimetres under an inch caption, so it runs even when the save fails.
         Try
             ConvertToDatabaseUnit()
-
-            PipeDataService.UpdateSchedule(set1)
-
-            ConvertToDisplayUnit()
+            Try
+                PipeDataService.UpdateSchedule(set1)
+            Finally
+                ConvertToDisplayUnit()
+            End Try
 
             ' Reloads the open case's pipe sizes so it uses the table that was just saved.
             If FlarenetApplication.Instance.IsCaseExists = True Then
@@ -324,6 +325,7 @@ Public Class PipeScheduleDatabaseEditor
         For i = 0 To 1
             Dim RData As DataTable = set1.Tables(i)
             For Each Row As DataRow In RData.Rows
+                If Row.RowState = DataRowState.Deleted Then Continue For
                 For index As Integer = 3 To 4
                     dTemp = Row(index) * mm2inch()
                     Row(index) = dTemp
@@ -341,6 +343,7 @@ Public Class PipeScheduleDatabaseEditor
         For i = 0 To 1
             Dim RData As DataTable = set1.Tables(i)
             For Each Row As DataRow In RData.Rows
+                If Row.RowState = DataRowState.Deleted Then Continue For
                 For index As Integer = 3 To 4
                     dTemp = Row(index) * inch2mm()
                     Row(index) = dTemp

@@ -185,7 +185,8 @@ Partial Public Class FlowMapViewModel
 
             ' The image starts at row 12. The height keeps the element's aspect ratio, e.g. a
             ' 600x400 map at 750 wide prints 500 tall. The stream must stay open until the page is
-            ' drawn.
+            ' drawn, and is read from its start, also when the page is drawn again.
+            _ImageStream.Position = 0
             g.DrawImage(System.Drawing.Image.FromStream(_ImageStream),
                         CSng(LeftMargin), CSng(TopMargin + DefaultRowHeight * 12),
                         CSng(PageContentWidth), CSng(_Height * PageContentWidth / _Width))

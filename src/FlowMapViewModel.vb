@@ -231,6 +231,12 @@ Public Class FlowMapViewModel
     ''' </summary>
     ''' <param name="currentPipe"></param>
     Private Sub SetNodesPosition(currentPipe As Pipe)
+        ' No pipe gives (0, 0) at both ends, which clears the canvas.
+        If currentPipe Is Nothing Then
+            UpstreamCoordinate = New Point(0, 0)
+            DownstreamCoordinate = New Point(0, 0)
+            Return
+        End If
         Dim result = currentPipe.ResObj
         Dim oldUnit = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit()
         ' Velocities are read in SI (m/s) and then converted to ft/s. The case's previous unit set

@@ -300,8 +300,8 @@ Partial Public Class Historical
 
                 Else 'delete first row, add new row, while keeping size of logger
                     time_index = GetTimeIndex()
-                    table1.Rows.RemoveAt(0)
                     If time_index <> -1 Then
+                        table1.Rows.RemoveAt(0)
                         row(0) = Data.TimeArray(time_index) 'add time
                         For Each varHistory As VariableHistory In Data.VariableHistoryList
                             For Each column As DataColumn In table1.Columns

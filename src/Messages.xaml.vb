@@ -122,22 +122,21 @@ Partial Public Class Messages
     ''' <remarks></remarks>
     Private Sub CustomizeGrid(xamDataGrid As XamDataGrid, fieldLayout As FieldLayout)
 
-        Me.xamDataGrid1.AutoFit = True
+        xamDataGrid.AutoFit = True
 
-        xamDataGrid1.FieldSettings.LabelTextAlignment = TextAlignment.Center
-        xamDataGrid1.FieldSettings.DataValueChangedNotificationsActive = True
+        xamDataGrid.FieldSettings.LabelTextAlignment = TextAlignment.Center
+        xamDataGrid.FieldSettings.DataValueChangedNotificationsActive = True
 
-        Me.xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
-        Me.xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
+        xamDataGrid.FieldLayoutSettings.HighlightAlternateRecords = True
+        xamDataGrid.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
 
-        Me.xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-        Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
-        Me.xamDataGrid1.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
+        xamDataGrid.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
+        xamDataGrid.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+        xamDataGrid.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         Input.InputLanguageManager.Current.CurrentInputLanguage = Globalization.CultureInfo.GetCultureInfo("en-US")
         fieldLayout.FieldSettings.LabelHeight = 60
 
-        ' These settings apply to whichever grid raised the event: the last field fills the
-        ' remaining width and cells are read-only.
+        ' The last field fills the remaining width and cells are read-only.
         xamDataGrid.FieldLayoutSettings.AutoFitMode = AutoFitMode.ExtendLastField
         xamDataGrid.FieldSettings.AllowEdit = False
         ' The first field stays pinned to the left edge while scrolling, and the pinning UI is

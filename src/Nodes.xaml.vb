@@ -485,10 +485,10 @@ Public Class Nodes
     ''' </summary>
     Private Sub GrayoutIgnoredSources()
         For Each Rec As DataRecord In XamDataGrid1.Records
-            ' Record index doubles as dictionary key, so indexes outside 0..Count-1 are
+            ' The data item index is the dictionary key, so indexes outside 0..Count-1 are
             ' skipped.
-            If Rec.Index >= 0 And Rec.Index < m_DictionaryUOs.Count Then
-                Dim uo = m_DictionaryUOs(Rec.Index)
+            If Rec.DataItemIndex >= 0 And Rec.DataItemIndex < m_DictionaryUOs.Count Then
+                Dim uo = m_DictionaryUOs(Rec.DataItemIndex)
                 ' Only ignored sources are greyed here; other rows keep their current style.
                 If TypeOf uo Is SourceBase AndAlso uo.Ignore Then
                     GrayoutRecord(Rec)

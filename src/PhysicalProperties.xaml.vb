@@ -65,7 +65,7 @@ Public Class PhysicalProperties
 
         For Each row In table1.Rows
             ' Only rows with a value in the first column are copied to the filled-rows view.
-            If Not row(0) Is DBNull.Value AndAlso row(0) IsNot String.Empty Then
+            If Not row(0) Is DBNull.Value AndAlso CStr(row(0)) <> "" Then
                 table2.ImportRow(row)
             End If
 

@@ -110,7 +110,7 @@ Partial Public Class PipeDetailResult
             m_tableExpanded = retriever.GetDetailedResultTable(m_pipe)
         End If
 
-        For Each column As Data.DataColumn In m_tableExpanded.Columns
+        For Each column As DataColumn In m_tableExpanded.Columns
             ' If the resource lookup returns the key itself, ignoring case, no title is
             ' defined and the raw column name is kept.
             Dim colName As String = ResourceHelper.GetString("Column_" & column.ColumnName)
@@ -143,7 +143,7 @@ Partial Public Class PipeDetailResult
         m_tableCollapsed = m_tableExpanded.Clone()
         Dim rows As DataRowCollection = m_tableExpanded.Rows
         For Each row As DataRow In rows
-            If row(0) IsNot DBNull.Value AndAlso row(0) IsNot String.Empty Then
+            If row(0) IsNot DBNull.Value AndAlso CStr(row(0)) <> "" Then
                 m_tableCollapsed.ImportRow(row)
             End If
         Next
@@ -164,7 +164,7 @@ Partial Public Class PipeDetailResult
             m_tableExpanded = retriever.GetDetailedCompositions(True, m_pipe)
         End If
 
-        For Each column As Data.DataColumn In m_tableExpanded.Columns
+        For Each column As DataColumn In m_tableExpanded.Columns
             Dim colName As String = ResourceHelper.GetString("Column_" & column.ColumnName)
             If String.Compare("Column_" & column.ColumnName, colName, True) = 0 Then
                 colName = column.ColumnName
@@ -175,7 +175,7 @@ Partial Public Class PipeDetailResult
         m_tableCollapsed = m_tableExpanded.Clone()
         Dim rows As DataRowCollection = m_tableExpanded.Rows
         For Each row As DataRow In rows
-            If row(0) IsNot DBNull.Value AndAlso row(0) IsNot String.Empty Then
+            If row(0) IsNot DBNull.Value AndAlso CStr(row(0)) <> "" Then
                 m_tableCollapsed.ImportRow(row)
             End If
         Next
@@ -210,7 +210,7 @@ Partial Public Class PipeDetailResult
             End If
         End If
 
-        For Each column As Data.DataColumn In resultTable.Columns
+        For Each column As DataColumn In resultTable.Columns
             Dim colName As String = ResourceHelper.GetString("Column_" & column.ColumnName)
             If String.Compare("Column_" & column.ColumnName, colName, True) = 0 Then
                 colName = column.ColumnName

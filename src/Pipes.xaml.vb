@@ -864,11 +864,7 @@ Public Class Pipes
                 ElseIf column = 11 Then
                     Dim scheduleToChange As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
                     If scheduleToChange IsNot Nothing Then
-                        ' Only the trimmed text "Carbon Steel" counts as carbon steel. Every other
-                        ' value is passed as stainless steel.
-                        Dim matl As Integer = IIf(e.Cell.Record.Cells(8).Value.ToString.Trim.Equals("Carbon Steel"),
-                                                  en_Material.CarbonSteel,
-                                                  en_Material.StainlessSteel)
+                        Dim matl As Integer = CInt(GetMaterial(e.Cell.Record.Cells(8).Value))
                         ' Dependent cells update only for a combination the size list accepts. The
                         ' edited value itself is still stored below.
                         If scheduleToChange.IsValidSize(result, matl, e.Cell.Record.Cells(12).Value) Then
@@ -882,9 +878,7 @@ Public Class Pipes
                 ElseIf column = 12 Then
                     Dim scheduleToChange As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
                     If scheduleToChange IsNot Nothing Then
-                        Dim matl As Integer = IIf(e.Cell.Record.Cells(8).Value.ToString.Trim.Equals("Carbon Steel"),
-                                                  en_Material.CarbonSteel,
-                                                  en_Material.StainlessSteel)
+                        Dim matl As Integer = CInt(GetMaterial(e.Cell.Record.Cells(8).Value))
                         If scheduleToChange.IsValidSize(e.Cell.Record.Cells(11).Value, matl, result) Then
                             'When user changes the schedule, then the above two fields need to update
                             OnScheduleSelectionChanged(e.Cell.Record)

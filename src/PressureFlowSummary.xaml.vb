@@ -169,9 +169,9 @@ Public Class PressureFlowSummary
     End Sub
     Private Sub HightLightedViolation()
         For Each record As Record In xamDataGrid1.Records
-            ' Each grid record's Index must be a key in the UO dictionary; a missing key throws
-            ' and stops highlighting for the remaining rows.
-            Dim pipe As Pipe = DirectCast(m_DictionaryUOs(record.Index), Pipe)
+            ' Each record's data item index must be a key in the UO dictionary; a missing key
+            ' throws and stops highlighting for the remaining rows.
+            Dim pipe As Pipe = DirectCast(m_DictionaryUOs(CType(record, DataRecord).DataItemIndex), Pipe)
             For Each cell As Cell In CType(record, DataRecord).Cells
                 ' Field index is used as column ordinal, so grid fields must stay in table column
                 ' order.

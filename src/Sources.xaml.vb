@@ -175,8 +175,8 @@ Public Class Sources
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub DataGridRecord_Initialization(ByVal sender As Object, ByVal e As Events.InitializeRecordEventArgs) Handles xamDataGrid1.InitializeRecord
-        Dim dtIndex As Integer = e.Record.Index
-        ' The record index is used directly as the key of m_DictionaryUOs.
+        Dim dtIndex As Integer = CType(e.Record, DataRecord).DataItemIndex
+        ' The record's data item index is the key of m_DictionaryUOs.
         Dim uo As FlarenetFramework.UnitOperationBase = Me.m_DictionaryUOs.Item(dtIndex)
 
         Dim rec As DataRecord = CType(e.Record, DataRecord)
@@ -320,6 +320,8 @@ Public Class Sources
             ' None stops users from unpinning it.
             fieldLayout.Fields(0).FixedLocation = FixedFieldLocation.FixedToNearEdge
             Me.xamDataGrid1.FieldLayoutSettings.FixedFieldUIType = FixedFieldUIType.None
+            BindComboBoxToColumns(fieldLayout)
+            FormatCell(fieldLayout)
 
             ' Columns 2, 3, 29 and 31 to 37, plus every column from 38 to the end, are read-only
             ' and grayed. Enumerable.Range needs a non-negative count, so the table must have at
@@ -331,9 +333,6 @@ Public Class Sources
                                         fieldLayout.Fields(columnIndex).Settings.EditorStyle = GrayoutStyle(fieldLayout.Fields(columnIndex).Settings.EditorStyle)
                                     End Sub
             )
-
-            BindComboBoxToColumns(fieldLayout)
-            FormatCell(fieldLayout)
         End If
     End Sub
 
@@ -1129,7 +1128,7 @@ Public Class Sources
 
                 If dataKey = "Ignore" Then
                     Dim rec As DataRecord = e.Cell.Record
-                    If e.Cell.Value Is "True" Then
+                    If CStr(e.Cell.Value) = "True" Then
                         GrayoutRecord(rec)
                     Else
                         RestoreBlackRecord(rec)

@@ -162,8 +162,7 @@ Partial Public Class StripChart
             iCountOfData = Data.TimeArray.Count
 
             For Each varInfo As VariableHistory In Data.VariableHistoryList
-                ' Only checked variables are plotted at startup. UpdateStripChart plots every
-                ' variable.
+                ' Only checked variables are plotted, here and in UpdateStripChart.
                 If varInfo.VariableReference.IsChecked = True Then
 
                     Dim iFirstIndex As Integer = 0
@@ -366,8 +365,7 @@ Partial Public Class StripChart
             count = Data.TimeArray.Count
 
             For Each varInfo As VariableHistory In Data.VariableHistoryList
-                '    IS NOT GOING TO CHECK IF Val is checked because is included as a variable from 
-                '    the Analysis option in the Data logger.
+                If Not varInfo.VariableReference.IsChecked Then Continue For
 
                 Dim iFirstIndex As Integer = 0
                 If count > Data.LoggerSize Then

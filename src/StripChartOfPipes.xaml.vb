@@ -5,7 +5,7 @@ Imports AspenTech.Visualisation.Controls.Plot
 Imports AspenTech.Visualisation.Controls.Support
 Imports FnetResources
 Imports FnetUtilities
-Imports ViewProfileViewModel
+Imports WpfDialogs.ViewProfileViewModel
 Imports System.IO
 Imports System.Windows
 Imports System.Windows.Input
@@ -277,7 +277,7 @@ Partial Public Class StripChartOfPipes
         For Each dr In rowCollection
             ' Rows whose first column is DBNull are left out of the collapsed table; the collapsed
             ' loops plot one point per remaining row.
-            If dr.Item(0) IsNot Convert.DBNull AndAlso dr.Item(0) IsNot String.Empty Then
+            If dr.Item(0) IsNot Convert.DBNull AndAlso CStr(dr.Item(0)) <> "" Then
                 m_tableCollapsedBB.ImportRow(dr)
             End If
         Next
@@ -310,7 +310,7 @@ Partial Public Class StripChartOfPipes
         Dim rowCollection As System.Data.DataRowCollection = m_tableExpandedBB.Rows
         Dim dr As DataRow
         For Each dr In rowCollection
-            If dr.Item(0) IsNot Convert.DBNull AndAlso dr.Item(0) IsNot String.Empty Then
+            If dr.Item(0) IsNot Convert.DBNull AndAlso CStr(dr.Item(0)) <> "" Then
                 m_tableCollapsedBB.ImportRow(dr)
             End If
         Next
@@ -692,7 +692,7 @@ Partial Public Class StripChartOfPipes
     Private Sub Print(ByVal element As FrameworkElement)
         Dim stream As MemoryStream = GetImageStream(element)
         Try
-            _Printer.Print("Helloooo", stream, element.ActualWidth, element.ActualHeight)
+            _Printer.Print(m_ChartHeader, stream, element.ActualWidth, element.ActualHeight)
         Catch ex As Exception
         Finally
             If stream IsNot Nothing Then

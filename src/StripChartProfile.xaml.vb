@@ -27,6 +27,7 @@ Partial Public Class StripChartProfile
     Public _FlowPathDict As IDictionary(Of SourceBase, IList(Of Pipe))
     Dim _TipDict As IDictionary(Of SourceBase, FlareTip)
     Private _ProfilePolt As FrameworkElement
+    Private _ListStack As New List(Of SeriesItemObject)()
 
     Public Sub New(ByVal theViewModel As ViewProfileViewModel)
 
@@ -163,6 +164,7 @@ Partial Public Class StripChartProfile
         ' negative index leaves the chart empty.
         myPlot.Series.Clear()
         Dim listStack = New List(Of SeriesItemObject)()
+        _ListStack = listStack
         If index >= 0 Then
 
 
@@ -398,9 +400,9 @@ Partial Public Class StripChartProfile
             ' 3, minus 1, so row 2.
             Dim x As Integer = CInt(Math.Ceiling(ScatterLineXAxis.GetUnscaledValue(point0.X, params0)) - 1)
 
-            ' x is used as a row index into SourceTable, so any value outside 0..Rows.Count-1
-            ' closes off the handler before the lookup.
-            If x < 0 Or x > SourceTable.Rows.Count - 1 Then
+            ' x indexes the plotted points, so any value outside 0..Count-1 closes off the
+            ' handler before the lookup.
+            If x < 0 Or x > _ListStack.Count - 1 Then
                 Exit Sub
             End If
             ' The scaler is rebuilt because the Y axis has its own inversion flag.
@@ -408,7 +410,7 @@ Partial Public Class StripChartProfile
             params0 = New ScalerParams(_WindowRect0, screenRect0, inversed)
             Dim y As String = CStr(ScatterLineYAxis.GetUnscaledValue(point0.Y, params0))
 
-            TootiptextBoxX.Text = ScatterLineXAxis.Title + " =" + SourceTable.Rows(x).Item(0)
+            TootiptextBoxX.Text = ScatterLineXAxis.Title + " =" + _ListStack(x).NoteName
             ' "#.000" always shows three decimals: 12.3456 gives "12.346", and 0.5 gives ".500".
             TootiptextBoxY.Text = ScatterLineYAxis.Title + "=" + Format(CommonExtension.ToDouble(y), "#.000")
             Tooltip.IsOpen = True

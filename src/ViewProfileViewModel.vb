@@ -126,7 +126,8 @@ Public Class ViewProfileViewModel
         Set(value As SourceBase)
 
             _SelectedSource = value
-            Dim currentScenario = FlarenetApplication.Instance.CurrentCase.CurrentScenario
+            Dim currentScenario As Scenario = Nothing
+            If FlarenetApplication.Instance.CurrentCase IsNot Nothing Then currentScenario = FlarenetApplication.Instance.CurrentCase.CurrentScenario
             If currentScenario Is Nothing OrElse currentScenario.Dirty Then
                 IsShowProfile = False
                 DisplayText = FnetResources.ResourcesXaml.Label_CalIncomplete
@@ -391,9 +392,9 @@ Public Class ViewProfileViewModel
     Private Function GetFlowPath(source As SourceBase) As IList(Of Pipe)
         Dim collection As Dictionary(Of Guid, UnitOperationBase).ValueCollection = source.SrcData.FlowPath.Values
         _TipDict(source) = Nothing
-        ' The last value of the path is treated as its end. The type match is exact, so a type
-        ' derived from FlareTip is not kept.
-        If collection.LastOrDefault.[GetType]().Equals(GetType(FlareTip)) Then
+        ' The last value of the path, if any, is treated as its end. The type match is exact, so
+        ' a type derived from FlareTip is not kept.
+        If collection.LastOrDefault() IsNot Nothing AndAlso collection.LastOrDefault.[GetType]().Equals(GetType(FlareTip)) Then
             _TipDict(source) = DirectCast(collection.LastOrDefault, FlareTip)
         End If
         ' Only Pipe instances are returned. The tip and any other unit operations on the path add
@@ -1007,7 +1008,9 @@ Public Class ViewProfileViewModel
             Dim font2 = New Drawing.Font(DefaultPrintingFont, Drawing.FontStyle.Bold)
 
             ' The chart starts 12 rows down and is scaled to the content width with its aspect
-            ' ratio kept. An element 600 by 400 printed 750 wide becomes 500 high.
+            ' ratio kept. An element 600 by 400 printed 750 wide becomes 500 high. The stream is
+            ' read from its start, also when the page is drawn again.
+            _ImageStream.Position = 0
             g.DrawImage(Drawing.Image.FromStream(_ImageStream), LeftMargin, TopMargin + DefaultRowHeight * 12, PageContentWidth, CSng(_Height * PageContentWidth / _Width))
 
             OnePagePrintFinished(g)

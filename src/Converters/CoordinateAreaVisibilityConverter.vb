@@ -35,7 +35,7 @@ Public Class CoordinateAreaVisibilityConverter
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Return New NotSupportedException()
+        Throw New NotSupportedException()
     End Function
 End Class
 End Namespace

@@ -371,7 +371,7 @@ Namespace Infragistics.Controls.Charts
             m_Panel.Children.Clear()
             For Each s In series.OfType(Of LineSeries)()
                 Dim row As New StackPanel() With {.Orientation = Orientation.Horizontal, .Margin = New Thickness(2)}
-                row.Children.Add(New LegendMark(s))
+                row.Children.Add(New Shapes.Line() With {.X2 = 20, .Y1 = 7, .Y2 = 7, .Stroke = s.Brush, .StrokeThickness = 2})
                 row.Children.Add(New TextBlock() With {.Text = Convert.ToString(s.Title), .Margin = New Thickness(4, 0, 0, 0)})
                 m_Panel.Children.Add(row)
             Next
@@ -386,23 +386,6 @@ Namespace Infragistics.Controls.Charts
         Protected Overrides Function GetVisualChild(ByVal index As Integer) As Visual
             Return m_Panel
         End Function
-
-        ''' <summary>A short line with the series' marker.</summary>
-        Private Class LegendMark
-            Inherits FrameworkElement
-            Private ReadOnly m_Series As LineSeries
-
-            Public Sub New(ByVal s As LineSeries)
-                m_Series = s
-                Me.Width = 24
-                Me.Height = 12
-            End Sub
-
-            Protected Overrides Sub OnRender(ByVal dc As DrawingContext)
-                dc.DrawLine(New Pen(m_Series.Brush, 2), New Point(0, 6), New Point(24, 6))
-                LineSeries.DrawMarker(dc, m_Series.MarkerType, If(m_Series.MarkerBrush, m_Series.Brush), New Point(12, 6))
-            End Sub
-        End Class
     End Class
 
 End Namespace

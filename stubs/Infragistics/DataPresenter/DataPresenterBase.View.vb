@@ -20,9 +20,11 @@ Namespace Infragistics.Windows.DataPresenter
         Private ReadOnly m_Lift As New TranslateTransform()
         Private m_Presenters As New Dictionary(Of Cell, CellValuePresenter)
         Private m_Selectors As New Dictionary(Of DataRecord, TextBlock)
+        Private m_Columns As New Dictionary(Of Field, List(Of ColumnDefinition))
         Private m_Dirty As Boolean
         Private m_Pending As Boolean
         Private m_Ending As Boolean
+        Private m_Rebuilding As Boolean
         Private Shared ReadOnly SelectedBrush As Brush = New SolidColorBrush(Color.FromRgb(&HCC, &HE8, &HFF))
         Private Shared ReadOnly AlternateBrush As Brush = New SolidColorBrush(Color.FromRgb(&HF2, &HF5, &HFA))
         Private Shared ReadOnly LineBrush As Brush = New SolidColorBrush(Color.FromRgb(&HD0, &HD0, &HD0))
@@ -65,23 +67,27 @@ Namespace Infragistics.Windows.DataPresenter
             If Not m_Dirty OrElse m_Body Is Nothing Then Return
             m_Dirty = False
             Dim keep As CellValuePresenter = Nothing
-            If m_EditCell IsNot Nothing AndAlso m_Presenters.TryGetValue(m_EditCell, keep) Then
-                Dim holder = TryCast(keep.Parent, Border)
-                If holder IsNot Nothing Then holder.Child = Nothing
-            End If
-            m_Presenters = New Dictionary(Of Cell, CellValuePresenter)
-            If keep IsNot Nothing Then m_Presenters(m_EditCell) = keep
-            m_Selectors = New Dictionary(Of DataRecord, TextBlock)
-            m_Body.Children.Clear()
-            BindingOperations.ClearBinding(m_Body, MinWidthProperty)
-            If m_AutoFit Then m_Body.SetBinding(MinWidthProperty, New Binding("ViewportWidth") With {.Source = m_Scroll})
-            If m_Root Is Nothing Then Return
-            Dim header = Me.BuildHeader(m_Root)
-            header.RenderTransform = m_Lift
-            Panel.SetZIndex(header, 2)
-            m_Body.Children.Add(header)
-            Me.AddRows(m_Body, m_Records)
-            Me.UpdateStates()
+            m_Rebuilding = True
+            Try
+                If m_EditCell IsNot Nothing AndAlso m_Presenters.TryGetValue(m_EditCell, keep) AndAlso TypeOf keep.Parent Is Border Then CType(keep.Parent, Border).Child = Nothing
+                m_Presenters = New Dictionary(Of Cell, CellValuePresenter)
+                If keep IsNot Nothing Then m_Presenters(m_EditCell) = keep
+                m_Selectors = New Dictionary(Of DataRecord, TextBlock)
+                m_Columns = New Dictionary(Of Field, List(Of ColumnDefinition))
+                m_Body.Children.Clear()
+                BindingOperations.ClearBinding(m_Body, MinWidthProperty)
+                If m_AutoFit Then m_Body.SetBinding(MinWidthProperty, New Binding("ViewportWidth") With {.Source = m_Scroll})
+                If m_Root Is Nothing Then Return
+                Dim header = Me.BuildHeader(m_Root)
+                header.RenderTransform = m_Lift
+                Panel.SetZIndex(header, 2)
+                m_Body.Children.Add(header)
+                Me.AddRows(m_Body, m_Records)
+                Me.UpdateStates()
+            Finally
+                m_Rebuilding = False
+            End Try
+            If keep IsNot Nothing Then keep.Editor.FocusEdit()
         End Sub
 
         Private Sub AddRows(ByVal panel As Panel, ByVal records As IEnumerable(Of DataRecord))
@@ -116,6 +122,8 @@ Namespace Infragistics.Windows.DataPresenter
                 Else
                     cd.SharedSizeGroup = "L" & layout.Number & "F" & f.Index
                     cd.Width = If(f.Width.HasValue, New GridLength(f.Width.Value.Value), GridLength.Auto)
+                    If Not m_Columns.ContainsKey(f) Then m_Columns(f) = New List(Of ColumnDefinition)
+                    m_Columns(f).Add(cd)
                 End If
                 g.ColumnDefinitions.Add(cd)
             Next
@@ -148,8 +156,27 @@ Namespace Infragistics.Windows.DataPresenter
                 If h > 0 Then cellBorder.Height = h
                 Dim field = f
                 AddHandler cellBorder.MouseLeftButtonUp, Sub() Me.SortBy(field)
+                If Me.Resolve(f, Function(s) s.AllowResize).GetValueOrDefault(True) Then tb.Margin = New Thickness(3, 1, 6, 1) : cellBorder.Child = Me.WithSizer(tb, field, cellBorder)
                 Me.Place(g, cellBorder, i + 1, f)
             Next
+            Return g
+        End Function
+
+        ''' <summary>Puts a drag handle at the right edge of a label; dragging sets the field's width.</summary>
+        Private Function WithSizer(ByVal label As UIElement, ByVal f As Field, ByVal cellBorder As Border) As Grid
+            Dim look As New FrameworkElementFactory(GetType(Border))
+            look.SetValue(Border.BackgroundProperty, Brushes.Transparent)
+            Dim sizer As New Primitives.Thumb() With {.Width = 5, .HorizontalAlignment = HorizontalAlignment.Right, .Cursor = Cursors.SizeWE, .Template = New ControlTemplate(GetType(Primitives.Thumb)) With {.VisualTree = look}}
+            AddHandler sizer.DragDelta, Sub(s, e)
+                                            Dim w = Math.Max(12, If(f.Width.HasValue, f.Width.Value.Value, cellBorder.ActualWidth) + e.HorizontalChange)
+                                            f.SetWidth(w)
+                                            For Each cd In If(m_Columns.ContainsKey(f), m_Columns(f), New List(Of ColumnDefinition))
+                                                cd.Width = New GridLength(w)
+                                            Next
+                                        End Sub
+            Dim g As New Grid()
+            g.Children.Add(label)
+            g.Children.Add(sizer)
             Return g
         End Function
 
@@ -356,6 +383,28 @@ Namespace Infragistics.Windows.DataPresenter
 #End Region
 
 #Region "keyboard and clipboard"
+        ''' <summary>While a cell edits: Enter, Tab, Esc and Up/Down end the edit and move (the editor would keep them).</summary>
+        Protected Overrides Sub OnPreviewKeyDown(ByVal e As KeyEventArgs)
+            MyBase.OnPreviewKeyDown(e)
+            If m_EditCell Is Nothing OrElse e.Handled Then Return
+            Dim combo = TryCast(Me.PresenterOf(m_EditCell).Editor, XamComboEditor)
+            If combo IsNot Nothing AndAlso (combo.IsDropDownOpen OrElse e.Key = Key.Up OrElse e.Key = Key.Down) Then Return
+            Select Case e.Key
+                Case Key.Escape
+                    Me.EndEdit(False, True)
+                Case Key.Enter, Key.Down
+                    Me.MoveActive(0, 1)
+                Case Key.Up
+                    Me.MoveActive(0, -1)
+                Case Key.Tab
+                    Me.MoveActive(If((Keyboard.Modifiers And ModifierKeys.Shift) <> 0, -1, 1), 0)
+                Case Else
+                    Return
+            End Select
+            If m_EditCell Is Nothing Then Me.Focus()
+            e.Handled = True
+        End Sub
+
         Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
             MyBase.OnKeyDown(e)
             If e.Handled OrElse m_ActiveCell Is Nothing Then Return
@@ -404,7 +453,7 @@ Namespace Infragistics.Windows.DataPresenter
 
         Protected Overrides Sub OnIsKeyboardFocusWithinChanged(ByVal e As DependencyPropertyChangedEventArgs)
             MyBase.OnIsKeyboardFocusWithinChanged(e)
-            If Not CBool(e.NewValue) AndAlso m_EditCell IsNot Nothing AndAlso Not m_Ending Then Me.EndEdit(True, False)
+            If Not CBool(e.NewValue) AndAlso m_EditCell IsNot Nothing AndAlso Not m_Ending AndAlso Not m_Rebuilding Then Me.EndEdit(True, False)
         End Sub
 
         ''' <summary>Ctrl+C/X/V per AllowClipboardOperations: tab-separated text of the selection.</summary>

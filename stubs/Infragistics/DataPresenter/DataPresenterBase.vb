@@ -205,6 +205,7 @@ Namespace Infragistics.Windows.DataPresenter
                     If rec IsNot Nothing Then Me.RefreshRecord(rec)
                 Case ListChangedType.PropertyDescriptorAdded, ListChangedType.PropertyDescriptorDeleted, ListChangedType.PropertyDescriptorChanged
                     Dim src = m_Source
+                    Me.Detach()
                     m_Source = Nothing
                     Me.DataSource = src
                 Case Else
@@ -549,15 +550,14 @@ Namespace Infragistics.Windows.DataPresenter
         ''' <summary>Leaves edit mode without events or writing.</summary>
         Private Sub DiscardEdit()
             Dim cell = m_EditCell
-            If cell Is Nothing Then Return
+            Dim cvp As CellValuePresenter = Nothing
             m_EditCell = Nothing
-            Dim cvp = Me.PresenterOf(cell)
-            cvp.Editor.SetEditing(False)
+            If cell IsNot Nothing AndAlso m_Presenters.TryGetValue(cell, cvp) Then cvp.Editor.SetEditing(False)
         End Sub
 
         ''' <summary>Cell.Value was set: an active cell not editing reports it as ValueChanged of its editor.</summary>
         Friend Sub OnCellValueSet(ByVal cell As Cell, ByVal oldValue As Object)
-            If cell Is m_ActiveCell AndAlso m_EditCell IsNot cell Then Me.PresenterOf(cell).Editor.RaiseValueChanged(oldValue, cell.Value)
+            If cell Is m_ActiveCell AndAlso m_EditCell IsNot cell AndAlso Not Object.Equals(oldValue, cell.Value) Then Me.PresenterOf(cell).Editor.RaiseValueChanged(oldValue, cell.Value)
         End Sub
 #End Region
 

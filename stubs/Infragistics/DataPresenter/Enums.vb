@@ -6,7 +6,6 @@ Namespace Infragistics.Windows.DataPresenter
         Scrollable = 0
         FixedToNearEdge = 1
         FixedToNearSide = 1
-        FixedToFarEdge = 2
     End Enum
 
     ''' <summary>UI shown for the fixed-field area.</summary>
@@ -29,7 +28,6 @@ Namespace Infragistics.Windows.DataPresenter
     ''' <summary>Record selector column; None and Never both hide it.</summary>
     Public Enum RecordSelectorLocation
         [Default]
-        LeftOfCellArea
         None
         Never
     End Enum
@@ -41,7 +39,6 @@ Namespace Infragistics.Windows.DataPresenter
         Copy = 1
         Cut = 2
         Paste = 4
-        All = 7
     End Enum
 
     ''' <summary>How fields fill the grid's width when AutoFit is on.</summary>
@@ -69,15 +66,12 @@ Namespace Infragistics.Windows.DataPresenter
     ''' <summary>Accepted; every record is loaded at once here.</summary>
     Public Enum RecordLoadMode
         [Default]
-        PreloadRecords
         LoadOnDemand
     End Enum
 
     ''' <summary>When a grid writes edits (accepted; edits are written at the end of edit mode).</summary>
     Public Enum UpdateMode
         [Default]
-        OnCellChange
-        OnRecordChange
         OnLostFocus
     End Enum
 

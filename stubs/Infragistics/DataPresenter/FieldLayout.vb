@@ -90,7 +90,15 @@ Namespace Infragistics.Windows.DataPresenter
 
     ''' <summary>The fields of a layout, by position or by name.</summary>
     Public Class FieldCollection
-        Inherits System.Collections.ObjectModel.Collection(Of Field)
+        Inherits System.Collections.ObjectModel.ReadOnlyCollection(Of Field)
+
+        Friend Sub New()
+            MyBase.New(New List(Of Field))
+        End Sub
+
+        Friend Sub Add(ByVal f As Field)
+            Me.Items.Add(f)
+        End Sub
 
         ''' <summary>The field with that name, or Nothing.</summary>
         Default Public Overloads ReadOnly Property Item(ByVal name As String) As Field
@@ -150,6 +158,11 @@ Namespace Infragistics.Windows.DataPresenter
                 m_Width = value : Changed()
             End Set
         End Property
+
+        ''' <summary>Sets the width without redrawing (the grid resizes the columns itself).</summary>
+        Friend Sub SetWidth(ByVal pixels As Double)
+            m_Width = New FieldLength(pixels)
+        End Sub
 
         Public ReadOnly Property Name As String
             Get

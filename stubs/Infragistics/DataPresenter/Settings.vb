@@ -11,15 +11,12 @@ Namespace Infragistics.Windows.DataPresenter
     Public Class FieldSettings
         Friend Owner As DataPresenterBase
         Private m_LabelTextAlignment As TextAlignment?
-        Private m_CellClickAction As CellClickAction
-        Private m_InvalidValueBehavior As InvalidValueBehavior
         Private m_LabelHeight As Double = Double.NaN
         Private m_AllowEdit As Boolean?
         Private m_AllowResize As Boolean?
         Private m_EditorStyle As Style
         Private m_EditAsType As Type
         Private m_EditorType As Type
-        Private m_SortComparer As System.Collections.IComparer
 
         Private Sub Changed()
             If Me.Owner IsNot Nothing Then Me.Owner.InvalidateView()
@@ -41,22 +38,8 @@ Namespace Infragistics.Windows.DataPresenter
         Public Property ProportionalWidthMinWidth As Double = Double.NaN
 
         Public Property CellClickAction As CellClickAction
-            Get
-                Return m_CellClickAction
-            End Get
-            Set(value As CellClickAction)
-                m_CellClickAction = value : Changed()
-            End Set
-        End Property
 
         Public Property InvalidValueBehavior As InvalidValueBehavior
-            Get
-                Return m_InvalidValueBehavior
-            End Get
-            Set(value As InvalidValueBehavior)
-                m_InvalidValueBehavior = value : Changed()
-            End Set
-        End Property
 
         Public Property LabelHeight As Double
             Get
@@ -113,13 +96,6 @@ Namespace Infragistics.Windows.DataPresenter
         End Property
 
         Public Property SortComparer As System.Collections.IComparer
-            Get
-                Return m_SortComparer
-            End Get
-            Set(value As System.Collections.IComparer)
-                m_SortComparer = value : Changed()
-            End Set
-        End Property
     End Class
 
     ''' <summary>Settings of the record area of a grid.</summary>
@@ -127,10 +103,7 @@ Namespace Infragistics.Windows.DataPresenter
         Friend Owner As DataPresenterBase
         Private m_HighlightAlternateRecords As Boolean?
         Private m_RecordSelectorLocation As RecordSelectorLocation
-        Private m_AllowClipboardOperations As AllowClipboardOperations
-        Private m_FixedFieldUIType As FixedFieldUIType
         Private m_AutoFitMode As AutoFitMode
-        Private m_AutoGenerateFields As Boolean = True
         Private m_CellValuePresenterStyle As Style
         Private m_DataRecordPresenterStyle As Style
 
@@ -157,22 +130,8 @@ Namespace Infragistics.Windows.DataPresenter
         End Property
 
         Public Property AllowClipboardOperations As AllowClipboardOperations
-            Get
-                Return m_AllowClipboardOperations
-            End Get
-            Set(value As AllowClipboardOperations)
-                m_AllowClipboardOperations = value : Changed()
-            End Set
-        End Property
 
         Public Property FixedFieldUIType As FixedFieldUIType
-            Get
-                Return m_FixedFieldUIType
-            End Get
-            Set(value As FixedFieldUIType)
-                m_FixedFieldUIType = value : Changed()
-            End Set
-        End Property
 
         Public Property AutoFitMode As AutoFitMode
             Get
@@ -184,14 +143,7 @@ Namespace Infragistics.Windows.DataPresenter
         End Property
 
         ''' <summary>Whether binding creates one field per item property.</summary>
-        Public Property AutoGenerateFields As Boolean
-            Get
-                Return m_AutoGenerateFields
-            End Get
-            Set(value As Boolean)
-                m_AutoGenerateFields = value : Changed()
-            End Set
-        End Property
+        Public Property AutoGenerateFields As Boolean = True
 
         Public Property CellValuePresenterStyle As Style
             Get

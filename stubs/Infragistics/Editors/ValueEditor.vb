@@ -55,7 +55,7 @@ Namespace Infragistics.Windows.Editors
         Private m_Sync As Boolean
         Private m_UserInput As Boolean
         ''' <summary>Set by the grid for an editor inside a cell.</summary>
-        Friend Cell As Object
+        Friend Cell As Infragistics.Windows.DataPresenter.Cell
         Friend ValueType As Type = GetType(Object)
         Friend IsEditing As Boolean
 
@@ -79,18 +79,12 @@ Namespace Infragistics.Windows.Editors
 
         ''' <summary>Starts editing this editor's grid cell.</summary>
         Public Sub StartEditMode()
-            If Me.Cell IsNot Nothing Then
-                Dim c = CType(Me.Cell, Infragistics.Windows.DataPresenter.Cell)
-                c.Field.Layout.DataPresenter.StartEdit(c)
-            End If
+            If Me.Cell IsNot Nothing Then Me.Cell.Field.Layout.DataPresenter.StartEdit(Me.Cell)
         End Sub
 
         ''' <summary>Ends editing this editor's grid cell (acceptChanges False restores the value).</summary>
         Public Sub EndEditMode(ByVal acceptChanges As Boolean, ByVal force As Boolean)
-            If Me.Cell IsNot Nothing Then
-                Dim c = CType(Me.Cell, Infragistics.Windows.DataPresenter.Cell)
-                If c.IsInEditMode Then c.Field.Layout.DataPresenter.EndEdit(acceptChanges, force)
-            End If
+            If Me.Cell IsNot Nothing AndAlso Me.Cell.IsInEditMode Then Me.Cell.Field.Layout.DataPresenter.EndEdit(acceptChanges, force)
         End Sub
 
 #Region "value and text"
@@ -207,11 +201,17 @@ Namespace Infragistics.Windows.Editors
         Friend Sub SetEditing(ByVal editing As Boolean)
             Me.IsEditing = editing
             Me.Refresh()
-            If editing AndAlso m_Child IsNot Nothing Then
-                m_Child.Focus()
+            If editing Then
+                Me.FocusEdit()
                 Dim tb = TryCast(m_Child, TextBox)
                 If tb IsNot Nothing Then tb.SelectAll()
             End If
+        End Sub
+
+        ''' <summary>Gives the edit element keyboard focus (later, if it cannot take it yet).</summary>
+        Friend Sub FocusEdit()
+            Dim el = m_Child
+            If el IsNot Nothing AndAlso Not el.Focus() Then Me.Dispatcher.BeginInvoke(Threading.DispatcherPriority.Input, New Action(Sub() el.Focus()))
         End Sub
 
         ''' <summary>Rebuilds the shown element for the current mode.</summary>
@@ -230,7 +230,6 @@ Namespace Infragistics.Windows.Editors
 
         Friend Overridable Function CreateDisplayElement() As FrameworkElement
             Dim tb As New TextBlock() With {.Text = Me.DisplayText(Me.Value), .VerticalAlignment = VerticalAlignment.Center, .Padding = New Thickness(2, 0, 2, 0)}
-            tb.HorizontalAlignment = Me.HorizontalContentAlignment
             tb.TextAlignment = Me.ContentTextAlignment()
             Return tb
         End Function

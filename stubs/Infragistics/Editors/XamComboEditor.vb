@@ -39,6 +39,12 @@ Namespace Infragistics.Windows.Editors
             End Set
         End Property
 
+        Friend ReadOnly Property IsDropDownOpen As Boolean
+            Get
+                Return m_Box IsNot Nothing AndAlso m_Box.IsDropDownOpen
+            End Get
+        End Property
+
         Private Function Items() As IList
             Return If(Me.ItemsProvider Is Nothing, New ArrayList(), Me.ItemsProvider.Items)
         End Function

@@ -1,4 +1,4 @@
-' Stands in for the graph model of the AspenTech plot control (AspenTech.Visualisation.Controls.Plot):
+' Stands in for the graph model of the plot control (AspenTech.Visualisation.Controls.Plot):
 ' graphs with their layout, axes, data series and scooters, the frame and plot interfaces, and the
 ' enums the screens name (with both spellings where they use two).
 
@@ -91,8 +91,7 @@ Namespace AspenTech.Visualisation.Controls.Plot
     End Class
 
     ''' <summary>
-    ''' How a frame places its graph's legend and title. A frame always fits its data, so
-    ''' ScrollBarVisibility is kept but there is nothing to scroll.
+    ''' How a frame places its graph's legend and title.
     ''' </summary>
     Public Class GraphLayout
         Friend Sub New(ByVal graph As Graph)

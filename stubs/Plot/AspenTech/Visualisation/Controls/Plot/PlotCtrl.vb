@@ -1,5 +1,5 @@
-' Stands in for the AspenTech WPF plot control (AspenTech.Visualisation.Controls.Plot.PlotCtrl, which is
-' also its IPlot). A plain control: Refresh() redraws every frame - title, legend, axes scaled to the
+' Stands in for the WPF plot control (AspenTech.Visualisation.Controls.Plot.PlotCtrl, which is also
+' its IPlot). A plain control: Refresh() redraws every frame - title, legend, axes scaled to the
 ' data, grid lines, each series as a line with its symbols, and the scooters - and may be called
 ' from any thread. A right-click raises GetContextActions with a fresh default menu, then shows it.
 ' Default menu (the callers fix positions 0, 6 and 8; the rest is this stand-in's choice):
@@ -7,7 +7,9 @@
 ' saved by 3), 3 New presets, 4 Grid lines, 5 Copy data (tab-separated points), 6 Scooters >
 ' (Add scooter, Legend placement > Left / Bottom), 7 Symbols, 8 Delete all scooters.
 ' A scooter is dragged with the left button when moveable; its right-click menu offers Colour
-' (when formattable) and Delete (when deletable).
+' (when formattable) and Delete (when deletable). PlotClickEventArgs carries the click in data units;
+' DoActionEventArgs carries the PlotClickEventArgs of its menu. A frame always fits its data, so
+' GraphLayout.ScrollBarVisibility has nothing to scroll and draws no bar.
 
 Imports System.Text
 Imports System.Windows

@@ -1,4 +1,4 @@
-' Stands in for the point stores and item collections of the AspenTech plot control
+' Stands in for the point stores and item collections of the plot control
 ' (AspenTech.Visualisation.Controls.Plot). WPF-free; every member is thread-safe, and
 ' enumeration walks a copy, so a series can be drawn while another thread adds to it.
 

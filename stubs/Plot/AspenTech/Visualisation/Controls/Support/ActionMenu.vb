@@ -1,4 +1,4 @@
-' Stands in for the context-menu support types of the AspenTech plot control
+' Stands in for the context-menu support types of the plot control
 ' (AspenTech.Visualisation.Controls.Support): GetActionsEventArgs, ActionMenu and DoActionEventArgs.
 
 Namespace AspenTech.Visualisation.Controls.Support

@@ -1,7 +1,7 @@
-' Stands in for the BelneLia plot control types (BelneLia.Visualisation.Controls.Plot). Only code that
-' never runs names them, so they keep what is set on them but draw no graph. PlotCtrl raises
-' GetContextActions on a right-click with the same menu positions as the AspenTech control; the
-' entries that need a drawn graph (1-5, 7 and Legend placement) are shown disabled.
+' Stands in for the second plot control's types (BelneLia.Visualisation.Controls.Plot). Only code
+' that never runs names them, so they keep what is set on them but draw no graph. PlotCtrl raises
+' GetContextActions on a right-click with the menu positions of AspenTech.Visualisation.Controls.Plot
+' .PlotCtrl; the entries that need a drawn graph (1-5, 7 and Legend placement) are shown disabled.
 
 Imports System.Windows
 Imports System.Windows.Controls

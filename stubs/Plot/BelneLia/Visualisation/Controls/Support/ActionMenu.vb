@@ -1,5 +1,5 @@
-' Stands in for the context-menu support types of the BelneLia plot control
-' (BelneLia.Visualisation.Controls.Support); they share the behaviour of the AspenTech ones.
+' Stands in for the context-menu support types of the second plot control
+' (BelneLia.Visualisation.Controls.Support); they share the behaviour of AspenTech.Visualisation.Controls.Support.
 
 Imports Base = AspenTech.Visualisation.Controls.Support
 

@@ -120,6 +120,21 @@ Public Class DataServicesTests
     End Sub
 
     <Fact>
+    Public Sub PipeSizes_IsValidSizeFollowsTheSavedSchedules()
+        Dim sizes As New FlarenetFramework.PipeSizeList()
+        Assert.True(sizes.IsValidSize("12 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
+        Assert.False(sizes.IsValidSize("3 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
+        Dim ds As DataSet = PipeDataService.GetScheduleDataset()
+        ds.Tables(1).Rows.Add(Nothing, "3 inch", "40S", 77.92, 5.49, -1, "British")
+        PipeDataService.UpdateSchedule(ds)
+
+        sizes.UpdatePipeSizes()
+
+        Assert.True(sizes.IsValidSize("3 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
+        Assert.Equal(0.00549, sizes.AllPipeSizes.Last().Thickness.InternalValue, 8)
+    End Sub
+
+    <Fact>
     Public Sub NominalDataset_ListsEachSizeOncePerMaterialAsText()
         Dim ds As DataSet = PipeDataService.GetNominalInfoFromNominalDataset()
         Dim carbon As List(Of String) = ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0)).Cast(Of String).ToList()

@@ -1,0 +1,58 @@
+Imports System.Collections.ObjectModel
+
+Namespace FlarenetFramework
+
+    ''' <summary>
+    ''' A data logger: the variables it records, the sample times (simulation seconds) and one
+    ''' history per variable parallel to them. The dynamic calculation fills the samples.
+    ''' </summary>
+    Public Class DataLoggerObject
+
+        Private ReadOnly m_VariablesList As New ObservableCollection(Of Variable)
+        Private ReadOnly m_VariableHistoryList As New ObservableCollection(Of VariableHistory)
+        Private ReadOnly m_TimeArray As New List(Of Double)
+
+        ''' <summary>
+        ''' Logger name, unique among the case's loggers.
+        ''' </summary>
+        Public Property Name As String = String.Empty
+
+        Public ReadOnly Property VariablesList As ObservableCollection(Of Variable)
+            Get
+                Return Me.m_VariablesList
+            End Get
+        End Property
+
+        Public ReadOnly Property VariableHistoryList As ObservableCollection(Of VariableHistory)
+            Get
+                Return Me.m_VariableHistoryList
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Sample times in simulation seconds.
+        ''' </summary>
+        Public ReadOnly Property TimeArray As List(Of Double)
+            Get
+                Return Me.m_TimeArray
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Number of newest samples kept and shown.
+        ''' </summary>
+        Public Property LoggerSize As Integer = 100
+
+        ''' <summary>
+        ''' Time between samples, "hh:mm:ss".
+        ''' </summary>
+        Public Property SampleInterval As String = "00:00:01"
+
+        ''' <summary>
+        ''' Index of the last stored sample.
+        ''' </summary>
+        Public Property Count As Integer = -1
+
+    End Class
+
+End Namespace

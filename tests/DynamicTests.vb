@@ -1,0 +1,26 @@
+Imports FlarenetFramework
+Imports Xunit
+
+Public Class DynamicTests
+
+    <Fact>
+    Public Sub Logger_RemovesVariableAndHistoryThroughCopies()
+        ' DynamicVariables gives each logger a copy of the picked variable with a history of it.
+        Dim original As New Variable("P-101", "Pipe", "PresCalc", "Hi")
+        Dim kept As New Variable("P-101", "Pipe", "TempCalc", "Hi")
+        Dim logger As New DataLoggerObject()
+        For Each v As Variable In {original, kept}
+            Dim copy As New Variable(v.ObjectName, v.ObjectType, v.ObjectProperty, "Hi")
+            logger.VariablesList.Add(copy)
+            logger.VariableHistoryList.Add(New VariableHistory With {.VariableReference = copy})
+        Next
+
+        ' DynamicVariables removes the original; DataLoggerChild removes a new history wrapper.
+        logger.VariablesList.Remove(original)
+        logger.VariableHistoryList.Remove(New VariableHistory With {.VariableReference = original})
+
+        Assert.Equal({kept}, logger.VariablesList)
+        Assert.Equal(kept, logger.VariableHistoryList.Single().VariableReference)
+    End Sub
+
+End Class

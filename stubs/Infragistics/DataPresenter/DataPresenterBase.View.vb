@@ -229,7 +229,6 @@ Namespace Infragistics.Windows.DataPresenter
             ed.DataContext = cell.Record
             If f.HorizontalContentAlignment <> HorizontalAlignment.Stretch Then ed.HorizontalContentAlignment = f.HorizontalContentAlignment
             ed.Value = Me.Typed(cell.Value, vt)
-            ed.Refresh()
             Return ed
         End Function
 

@@ -113,7 +113,7 @@ Namespace Infragistics.Windows.Editors
         End Sub
 
         Private Shared Sub OnLookChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-            CType(d, ValueEditor).Refresh()
+            CType(d, ValueEditor).Redraw()
         End Sub
 
         ''' <summary>Raises ValueChanged with this editor as source.</summary>
@@ -134,7 +134,7 @@ Namespace Infragistics.Windows.Editors
         End Sub
 
         Friend Overridable Sub OnValueSet(ByVal value As Object)
-            If Not Me.IsEditing AndAlso Me.Cell IsNot Nothing Then Me.Refresh()
+            If Not Me.IsEditing AndAlso Me.Cell IsNot Nothing Then Me.Redraw()
         End Sub
 
         Friend Overridable Sub OnTextSet(ByVal oldText As String, ByVal newText As String)
@@ -214,6 +214,11 @@ Namespace Infragistics.Windows.Editors
             If el IsNot Nothing AndAlso Not el.Focus() Then Me.Dispatcher.BeginInvoke(Threading.DispatcherPriority.Input, New Action(Sub() el.Focus()))
         End Sub
 
+        ''' <summary>Rebuilds the shown element if one is shown already (else measuring builds it).</summary>
+        Friend Sub Redraw()
+            If m_Child IsNot Nothing Then Me.Refresh()
+        End Sub
+
         ''' <summary>Rebuilds the shown element for the current mode.</summary>
         Friend Sub Refresh()
             Dim el As FrameworkElement
@@ -282,7 +287,7 @@ Namespace Infragistics.Windows.Editors
     Public Class XamTextEditor
         Inherits ValueEditor
 
-        Public Shared ReadOnly TextAlignmentProperty As DependencyProperty = DependencyProperty.Register("TextAlignment", GetType(TextAlignment), GetType(XamTextEditor), New FrameworkPropertyMetadata(TextAlignment.Left, Sub(d, e) CType(d, XamTextEditor).Refresh()))
+        Public Shared ReadOnly TextAlignmentProperty As DependencyProperty = DependencyProperty.Register("TextAlignment", GetType(TextAlignment), GetType(XamTextEditor), New FrameworkPropertyMetadata(TextAlignment.Left, Sub(d, e) CType(d, XamTextEditor).Redraw()))
 
         Friend Overrides Function ContentTextAlignment() As TextAlignment
             If ReadLocalValue(TextAlignmentProperty) Is DependencyProperty.UnsetValue AndAlso GetValue(TextAlignmentProperty).Equals(TextAlignment.Left) Then Return MyBase.ContentTextAlignment()
@@ -388,7 +393,7 @@ Namespace Infragistics.Windows.Editors
         End Function
 
         Friend Overrides Sub OnValueSet(ByVal value As Object)
-            Me.Refresh()
+            Me.Redraw()
         End Sub
     End Class
 

@@ -78,8 +78,7 @@ Namespace Infragistics.Windows.Editors
         End Sub
 
         Friend Overrides Sub OnValueSet(ByVal value As Object)
-            Dim found = Me.FindItem(value)
-            If found IsNot Nothing OrElse value Is Nothing OrElse IsDBNull(value) Then m_SelectedItem = found
+            m_SelectedItem = Me.FindItem(value)
             MyBase.OnValueSet(value)
         End Sub
 

@@ -32,7 +32,7 @@ Namespace FlarenetFramework
         ''' </summary>
         Public Function GetDetailedPropertiesDataTable(ByVal pipe As Pipe) As DataTable
             Dim table As DataTable = NewSegmentTable("DetailedProperties")
-            AddPropertyColumns(table)
+            AddPropertyColumns(table, PropertyPrefix)
             For Each row As Object() In SegmentRows(pipe)
                 Dim phase As PhaseState = CType(row(3), PhaseState)
                 table.Rows.Add(Concat(row, PropertyValues(phase)))
@@ -134,7 +134,7 @@ Namespace FlarenetFramework
             AddColumn(table, "Name", GetType(String))
             AddColumn(table, "Location", GetType(String))
             AddColumn(table, "Phase", GetType(String))
-            AddPropertyColumns(table)
+            AddPropertyColumns(table, String.Empty)
             For Each pipe As Pipe In Me.UnitOps(Of Pipe)()
                 Dim result As PipeDetailedResult = TryCast(pipe.DetailedResObj, PipeDetailedResult)
                 If result Is Nothing OrElse result.Segments.Count = 0 Then Continue For
@@ -179,9 +179,9 @@ Namespace FlarenetFramework
 
 #Region "Column and value helpers"
 
-        Private Shared Sub AddPropertyColumns(ByVal table As DataTable)
+        Private Shared Sub AddPropertyColumns(ByVal table As DataTable, ByVal prefix As String)
             For i As Integer = 0 To PropertyColumns.GetLength(0) - 1
-                AddColumn(table, PropertyPrefix & PropertyColumns(i, 0), GetType(Double), PropertyColumns(i, 1), PropertyColumns(i, 0), 2)
+                AddColumn(table, prefix & PropertyColumns(i, 0), GetType(Double), PropertyColumns(i, 1), PropertyColumns(i, 0), 2)
             Next
         End Sub
 

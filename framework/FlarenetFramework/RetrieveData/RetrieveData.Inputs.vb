@@ -96,7 +96,7 @@ Namespace FlarenetFramework
             values(2) = source.GetType().Name
             values(3) = Me.ConnectedPipeNames(source, ConnectionPosition.From)
             values(6) = InletTempText(data)
-            values(21) = EnumToString(data.Material)
+            values(21) = MaterialText(data.Material)
             If FlarenetApplication.Instance.GetPreferences().ShowTotalPressure = en_PresDropType.STATIC_PRES_DROP Then
                 values(29) = Number(Difference(result.PresStatic(0), result.PresStatic(1)))
             Else
@@ -171,10 +171,24 @@ Namespace FlarenetFramework
                 Dim values() As Object = KeyedValues(pipe, PipeColumns)
                 values(2) = NodeName(pipe, ConnectionPosition.From)
                 values(3) = NodeName(pipe, ConnectionPosition.To)
-                values(8) = EnumToString(pipe.Material)
+                values(8) = MaterialText(pipe.Material)
                 AddUnitOpRow(table, pipe, values)
             Next
             Return table
+        End Function
+
+        ''' <summary>
+        ''' Text of the material cell: the resource text of the steel ("Carbon Steel" is what the pipe grid
+        ''' compares with when it checks a size), which the grids' GetMaterial also accepts.
+        ''' </summary>
+        Private Shared Function MaterialText(ByVal material As en_Material) As String
+            Select Case material
+                Case en_Material.CarbonSteel
+                    Return FnetResources.Resources.Material_Carbon_Steel
+                Case en_Material.StainlessSteel
+                    Return FnetResources.Resources.Material_Stainless_Steel
+            End Select
+            Return EnumToString(material)
         End Function
 
         Private Shared Function NodeName(ByVal pipe As Pipe, ByVal position As ConnectionPosition) As Object

@@ -129,9 +129,9 @@ Namespace FlarenetFramework
         ''' when there is no value (the formatted result grids sort these texts with CDbl).
         ''' </summary>
         Private Shared Function NumberText(ByVal value As Object, ByVal objectType As String, ByVal key As String) As String
-            Dim number As Object = If(TypeOf value Is DoubleSimVar OrElse value Is Nothing, Number(CType(value, DoubleSimVar)), Number(CDbl(value)))
-            If number Is DBNull.Value Then Return ""
-            Return CDbl(number).ToString(XmlUtility.GetFormat(objectType, key), CultureInfo.CurrentCulture)
+            Dim cell As Object = If(TypeOf value Is DoubleSimVar OrElse value Is Nothing, Number(CType(value, DoubleSimVar)), Number(CDbl(value)))
+            If cell Is DBNull.Value Then Return ""
+            Return CDbl(cell).ToString(XmlUtility.GetFormat(objectType, key), CultureInfo.CurrentCulture)
         End Function
 
         ''' <summary>

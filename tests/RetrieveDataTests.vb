@@ -3,11 +3,12 @@ Imports FlarenetFramework
 Imports FlarenetFramework.Common
 Imports Xunit
 
+' Test classes open their cases on the one application object, so they must not run in parallel.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
-''' The grid tables of RetrieveData, by family. The tests open a small case on the application
-''' singleton, so they share the "OpenCase" collection (never run in parallel with each other).
+''' The grid tables of RetrieveData, by family, on a small case opened on the application object.
 ''' </summary>
-<Collection("OpenCase")>
 Public Class RetrieveDataTests
     Implements IDisposable
 

@@ -93,6 +93,9 @@ Public Class RetrieveDataTests
         Assert.Equal(10 / 20 * 23.645 * 3600, CDbl(table.Rows(0)(4)), 6)
         Assert.Equal(True, table.Rows(0)("CV1"))
         Assert.Equal("Source", table.Columns("PSV1").ExtendedProperties("DataKey"))
+        Dim summary As DataTable = New RetrieveData().GetScenarioSummaryTable("CV1")
+        Assert.Equal("Yes", summary.Rows(4)("Base"))
+        Assert.Equal("No", New RetrieveData().GetScenarioSummaryTable("PSV1").Rows(4)(1))
     End Sub
 
     <Fact>

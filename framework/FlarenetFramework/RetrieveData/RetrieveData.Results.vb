@@ -130,21 +130,25 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>
-        ''' Data of one source across the scenarios: column 0 the detail names, then one column per scenario;
-        ''' row 4 is "Yes" where the source is off. "" gives the columns only; Nothing when there is no
-        ''' scenario to make a column of.
+        ''' Data of one source across the scenarios: column 0 the detail names, then one column per scenario
+        ''' (a case without scenarios has one column, "Current", of the source's own data); row 4 is "Yes"
+        ''' where the source is off. "" gives the columns only; Nothing with no case.
         ''' </summary>
         Public Function GetScenarioSummaryTable(ByVal sourceName As String) As DataTable
-            If Me.OpenCase Is Nothing OrElse Me.OpenCase.ScenManager.Scenarios.Count = 0 Then Return Nothing
+            If Me.OpenCase Is Nothing Then Return Nothing
             Dim table As New DataTable("ScenarioSummary")
             table.Columns.Add("Detail", GetType(String))
             Dim scenarios As IList(Of Scenario) = Me.OpenCase.ScenManager.Scenarios
-            For Each scen As Scenario In scenarios
-                table.Columns.Add(scen.Name, GetType(String))
+            For Each name As String In If(scenarios.Count > 0, scenarios.Select(Function(s) s.Name), {"Current"})
+                table.Columns.Add(name, GetType(String))
             Next
             If String.IsNullOrEmpty(sourceName) Then Return table
 
-            Dim source As UnitOperationBase = Me.OpenCase.FindUnitOperation(sourceName)
+            Dim source As SourceBase = TryCast(Me.OpenCase.FindUnitOperation(sourceName), SourceBase)
+            Dim entries As New List(Of SourceData)
+            For i As Integer = 1 To table.Columns.Count - 1
+                entries.Add(If(source Is Nothing, Nothing, If(scenarios.Count > 0, scenarios(i - 1).GetSourceData(source.UID), source.SrcData)))
+            Next
             Dim details(,) As String = {{"Mass Flow", "MassFlow", "MassFlow"}, {"Mol Wt", "MolWt", ""},
                                         {"Relieving Temperature", "TempCalc", "Temperature"}, {"Allowable Back Pressure", "PresAllow", "Pressure"},
                                         {"Ignored", "", ""}, {"Calculated Back Pressure", "PresCalc", "Pressure"},
@@ -152,8 +156,7 @@ Namespace FlarenetFramework
             For d As Integer = 0 To details.GetLength(0) - 1
                 Dim unit As String = XmlUtility.GetUnitString(details(d, 2))
                 Dim values As New List(Of Object) From {details(d, 0) & If(String.IsNullOrEmpty(unit), "", " (" & unit & ")")}
-                For Each scen As Scenario In scenarios
-                    Dim data As SourceData = If(source Is Nothing, Nothing, scen.GetSourceData(source.UID))
+                For Each data As SourceData In entries
                     If data Is Nothing Then
                         values.Add(String.Empty)
                     ElseIf d = 4 Then

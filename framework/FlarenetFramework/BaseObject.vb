@@ -114,7 +114,7 @@ Namespace FlarenetFramework
             If text IsNot Nothing Then text = text.Trim()
 
             If type Is GetType(DoubleSimVar) OrElse type Is GetType(Double) Then
-                If value Is Nothing OrElse text = String.Empty Then Return SimVarBase(Of Double).UnsetValue
+                If value Is Nothing OrElse (text IsNot Nothing AndAlso text.Length = 0) Then Return SimVarBase(Of Double).UnsetValue
                 If text Is Nothing Then Return Convert.ToDouble(value, CultureInfo.CurrentCulture)
                 Dim number As Double
                 If Double.TryParse(text, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.CurrentCulture, number) Then Return number

@@ -69,7 +69,7 @@ Namespace FlarenetFramework
         ''' <summary>
         ''' A copy holding the same kind and value.
         ''' </summary>
-        Public Function Clone() As DoubleSimVar
+        Friend Function Clone() As DoubleSimVar
             Return New DoubleSimVar(Me.m_UnitKind, Me.m_InternalValue)
         End Function
 

@@ -72,7 +72,7 @@ Namespace FlarenetFramework
         ''' <summary>
         ''' A copy with its own quantities and an empty flow path.
         ''' </summary>
-        Public Function Clone() As SourceData
+        Friend Function Clone() As SourceData
             Dim copy As SourceData = DirectCast(Me.MemberwiseClone(), SourceData)
             For Each field As FieldInfo In GetType(SourceData).GetFields(BindingFlags.Instance Or BindingFlags.NonPublic)
                 If field.FieldType Is GetType(DoubleSimVar) Then field.SetValue(copy, DirectCast(field.GetValue(Me), DoubleSimVar).Clone())

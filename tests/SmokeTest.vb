@@ -1,8 +1,0 @@
-Imports Xunit
-
-Public Class SmokeTest
-    <Fact>
-    Public Sub Builds()
-        Assert.True(True)
-    End Sub
-End Class

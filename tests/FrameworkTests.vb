@@ -3,9 +3,6 @@ Imports FlarenetFramework.Common
 Imports FlarenetFramework.NetworkSolver
 Imports Xunit
 
-' Tests share FlarenetApplication.Instance (the open case and its unit set).
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class FrameworkTests
 
     Private ReadOnly m_Case As New NetworkCase

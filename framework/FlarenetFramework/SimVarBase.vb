@@ -15,6 +15,15 @@ Namespace FlarenetFramework
         ''' </summary>
         Public MustOverride Property Value As T
 
+        ''' <summary>
+        ''' True when the variable holds a value.
+        ''' </summary>
+        Public Overridable ReadOnly Property IsSet As Boolean
+            Get
+                Return Not Object.Equals(Me.Value, UnsetValue)
+            End Get
+        End Property
+
     End Class
 
 End Namespace

@@ -22,6 +22,7 @@ Public Module SampleCase
         c.Documentation.UserName = Environment.UserName
         c.Documentation.Project = "Example"
         c.Documentation.Description = "A small flare network built in code."
+        c.Components.AddRange({New CaseComponent("Methane", 16.04), New CaseComponent("Ethane", 30.07), New CaseComponent("Water", 18.02)})
         c.AddScenario("Fire")
 
         Dim rv1 As SourceBase = AddSource(c, New ReliefValve("RV-1"), 5, 350, 300000)
@@ -47,7 +48,11 @@ Public Module SampleCase
             .TempCalc.InternalValue = temperature
             .OutletTemperature.InternalValue = temperature
             .PresAllow.InternalValue = allowable
+            .MolWt.InternalValue = MolWt
             .InternalDiameter.InternalValue = 0.1
+            For Each pair In m_Fractions
+                .MoleFractions(pair.Key) = pair.Value
+            Next
         End With
         Return source
     End Function
@@ -89,6 +94,7 @@ Public Module SampleCase
             Dim r As Result = p.ResObj
             r.MassFlow.InternalValue = m
             r.MolarFlow.InternalValue = m / MolWt
+            Dim detail As New PipeDetailedResult()
             For i As Integer = 0 To 1
                 Dim pEnd As Double = If(i = 0, pIn, pOut), tEnd As Double = t - 2 * i
                 Dim density As Double = pEnd * MolWt / (GasConstant * tEnd), v As Double = m / density / area
@@ -103,6 +109,11 @@ Public Module SampleCase
                 r.ProbMachNo(i) = r.MachNo(i).InternalValue > 0.5
             Next
             r.Noise.InternalValue = 60 + 10 * Math.Log10(m * r.VelVap(1).InternalValue ^ 2)
+            For k As Integer = 0 To 4
+                detail.Segments.Add(Segment(p.Length.InternalValue * k / 4, pIn + (pOut - pIn) * k / 4, t - 0.5 * k, m, area))
+            Next
+            p.DetailedResObj = detail
+            If r.ProbMachNo(1) Then c.Messages.Add(New CalculationMessage(en_MessageKind.LimitViolation, 1, "Mach number above 0.5 at the outlet.", p.Name))
         Next
 
         For Each source As SourceBase In c.GetUnitOps().OfType(Of SourceBase)()
@@ -118,9 +129,37 @@ Public Module SampleCase
         drum.ResObj.MolarFlow.InternalValue = outlet.MolarFlow.InternalValue
         drum.ResObj.VelVap(0).InternalValue = inlet.VelVap(1).InternalValue
         drum.ResObj.VelLiq(0).InternalValue = inlet.VelLiq(1).InternalValue
+        c.Messages.Add(New CalculationMessage(en_MessageKind.Information, 2, "Scenario Fire calculated."))
         c.ScenManager.SetDirtyStatus(False)
     End Sub
 
+    ''' <summary>
+    ''' State at a distance along a pipe: the whole fluid (F), its vapour (V, 98 mol %) and liquid (L).
+    ''' </summary>
+    Private Function Segment(ByVal distance As Double, ByVal pres As Double, ByVal temp As Double, ByVal massFlow As Double, ByVal area As Double) As PipeSegmentResult
+        Dim s As New PipeSegmentResult()
+        s.Distance.InternalValue = distance
+        s.Pressure.InternalValue = pres
+        s.Temperature.InternalValue = temp
+        s.HoldUp.InternalValue = 0.002
+        s.WallTemperature.InternalValue = temp - 1
+        Dim gas As Double = pres * MolWt / (GasConstant * temp)
+        Dim phases = {({1.0, gas, massFlow}), ({0.98, gas, 0.97 * massFlow}), ({0.02, 800.0, 0.03 * massFlow})}
+        For i As Integer = 0 To 2
+            Dim ph As PhaseState = s.Phases(i)
+            ph.Fraction.InternalValue = phases(i)(0)
+            ph.Density.InternalValue = phases(i)(1)
+            ph.MassFlow.InternalValue = phases(i)(2)
+            ph.Velocity.InternalValue = phases(i)(2) / phases(i)(1) / area
+            ph.MolWt.InternalValue = If(i = 2, 18.02, MolWt)
+            ph.ZFactor.InternalValue = If(i = 2, 0.01, 0.98)
+            ph.Viscosity.InternalValue = If(i = 2, 0.0003, 0.000011)
+            For Each pair In m_Fractions
+                ph.MoleFractions(pair.Key) = If(i = 2, If(pair.Key = "Water", 1.0, 0.0), pair.Value)
+            Next
+        Next
+        Return s
+    End Function
 #End Region
 
 #Region "Dynamic run"

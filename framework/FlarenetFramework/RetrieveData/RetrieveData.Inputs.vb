@@ -209,7 +209,7 @@ Namespace FlarenetFramework
 
         ''' <summary>
         ''' Every unit operation other than a pipe: Name, Type, Ignore, Inlets (pipes ending at the node),
-        ''' Outlets (pipes starting at it), Pressure (static pressure at the node); schema only with no case.
+        ''' Outlets (pipes starting at it), Pressure; schema only with no case.
         ''' </summary>
         Public Function GetNullableNodeDataTable() As DataTable
             Dim table As DataTable = NewUnitOpTable("Nodes")
@@ -222,9 +222,18 @@ Namespace FlarenetFramework
             For Each node As UnitOperationBase In Me.UnitOps(Of UnitOperationBase)().Where(Function(u) Not TypeOf u Is Pipe)
                 AddUnitOpRow(table, node, {node.Name, node.GetType().Name, CellValue(node.Ignore),
                                            Me.ConnectedPipeNames(node, ConnectionPosition.To), Me.ConnectedPipeNames(node, ConnectionPosition.From),
-                                           Number(node.ResObj.PresStatic(0))})
+                                           Number(NodePressure(node))})
             Next
             Return table
+        End Function
+
+        ''' <summary>
+        ''' Pressure at a node: a source's calculated back pressure, else the static pressure at the node's
+        ''' inlet, or at its outlet when only that is known (e.g. a flare tip's exit).
+        ''' </summary>
+        Private Shared Function NodePressure(ByVal node As UnitOperationBase) As DoubleSimVar
+            If TypeOf node Is SourceBase Then Return CType(node, SourceBase).SrcData.PresCalc
+            Return If(node.ResObj.PresStatic(0).IsSet, node.ResObj.PresStatic(0), node.ResObj.PresStatic(1))
         End Function
 
 #End Region

@@ -49,7 +49,7 @@ Namespace FlarenetFramework
                 Dim values(ResultColumns.GetLength(0) - 1) As Object
                 values(0) = pipe.Name
                 For i As Integer = 1 To quantities.Length - 1
-                    values(i) = NumberText(quantities(i), "Pipe", ResultColumns(i, 0))
+                    values(i) = NumberText(quantities(i), "Pipe", FormatKey(ResultColumns(i, 1), ResultColumns(i, 2)))
                 Next
                 values(27) = If(r.FlowRegime, String.Empty)
                 AddUnitOpRow(table, pipe, values)
@@ -66,6 +66,23 @@ Namespace FlarenetFramework
                                                       Where Not s.Ignore AndAlso s.SrcData.FlowPath.ContainsKey(pipe.UID) AndAlso s.SrcData.PresCalc.IsSet
                                                       Select s.SrcData.PresCalc.Value
             Return If(pressures.Any(), pressures.Max(), NoValue)
+        End Function
+
+        ''' <summary>
+        ''' Property key whose number format suits a quantity of the given unit type (or limit key).
+        ''' </summary>
+        Private Shared Function FormatKey(ByVal unitType As String, ByVal dataKey As String) As String
+            Select Case unitType
+                Case "PressureDrop"
+                    Return "StaticPresDrop"
+                Case "SmallLength"
+                    Return "InternalDiameter"
+                Case "Energy"
+                    Return "Duty"
+                Case ""
+                    Return dataKey
+            End Select
+            Return unitType
         End Function
 
         Private Shared Function NullIfEmpty(ByVal text As String) As String

@@ -75,6 +75,13 @@ Public Class FrameworkTests
         Me.m_Scen.SetPropertyValue("Name", "Power failure")
         Assert.Equal("Power failure", Me.m_Case.ScenManager.CurrentScenario.Name)
     End Sub
+
+    <Fact>
+    Public Sub EnumToString_GivesTheLocalizedText()
+        Assert.Equal(FnetResources.Resources.Material_Carbon_Steel, EnumToString(en_Material.CARBON_STEEL))
+        Assert.Equal(FnetResources.Resources.Enum_Tank, EnumToString(en_BoundaryType.Tank))
+        Assert.Equal("NOZZLE_UP", EnumToString(en_TemperatureSpec.NOZZLE_UP))
+    End Sub
 #End Region
 
 #Region "Unit sets"

@@ -6,10 +6,24 @@ Namespace FlarenetFramework.Common
     Public Module CommonFunctions
 
         ''' <summary>
-        ''' Display text of an enum value.
+        ''' Localized display text of an enum value: the Material_* text for a steel, else the
+        ''' resource "Enum_<type without en_>_<member>" or "Enum_<member>", else the member name.
         ''' </summary>
         Public Function EnumToString(ByVal value As Object) As String
-            Return value.ToString()
+            If TypeOf value Is en_Material Then
+                Select Case CType(value, en_Material)
+                    Case en_Material.CarbonSteel
+                        Return FnetResources.Resources.Material_Carbon_Steel
+                    Case en_Material.StainlessSteel
+                        Return FnetResources.Resources.Material_Stainless_Steel
+                End Select
+            End If
+            Dim name As String = value.ToString()
+            For Each key As String In {"Enum_" & value.GetType().Name.Replace("en_", "") & "_" & name, "Enum_" & name}
+                Dim text As String = FnetResources.ResourceHelper.GetString(key)
+                If Not String.Equals(text, key, StringComparison.OrdinalIgnoreCase) Then Return text
+            Next
+            Return name
         End Function
 
         ''' <summary>

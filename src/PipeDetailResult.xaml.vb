@@ -66,8 +66,11 @@ Partial Public Class PipeDetailResult
         ' CustomizeGrid and the first RefreshData.
         AddHandler xamDataGrid1.FieldLayoutInitialized, AddressOf InitializeGrid
         GenerateGridColumns()
+    End Sub
+
+    Private Sub UserControl_Loaded(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         ' This is paired with the Unsubscribe in UserControl_Unloaded, which uses the same
-        ' handler.
+        ' handler, so the control listens again each time it is shown.
         MainWindow.EventAggregator.GetEvent(Of SwitchPhasesClicked).Subscribe(AddressOf SwitchPhases)
     End Sub
 

@@ -49,7 +49,7 @@ Namespace FlarenetFramework
                 Dim values(ResultColumns.GetLength(0) - 1) As Object
                 values(0) = pipe.Name
                 For i As Integer = 1 To quantities.Length - 1
-                    values(i) = NumberText(quantities(i), "Pipe", FormatKey(ResultColumns(i, 1), ResultColumns(i, 2)))
+                    values(i) = NumberText(quantities(i), "Pipe", FormatKey(ResultColumns(i, 0), ResultColumns(i, 1), ResultColumns(i, 2)))
                 Next
                 values(27) = If(r.FlowRegime, String.Empty)
                 AddUnitOpRow(table, pipe, values)
@@ -69,9 +69,11 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>
-        ''' Property key whose number format suits a quantity of the given unit type (or limit key).
+        ''' The column's own property key when it has a number format, else a key whose format suits a
+        ''' quantity of the column's unit type (or limit key).
         ''' </summary>
-        Private Shared Function FormatKey(ByVal unitType As String, ByVal dataKey As String) As String
+        Private Shared Function FormatKey(ByVal name As String, ByVal unitType As String, ByVal dataKey As String) As String
+            If XmlUtility.GetFormat("Pipe", name).Length > 0 Then Return name
             Select Case unitType
                 Case "PressureDrop"
                     Return "StaticPresDrop"

@@ -64,10 +64,23 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>
-        ''' Rules on a converted value; "" when it is allowed. Quantities that can only be
-        ''' positive (absolute pressure and temperature, flows, sizes …) refuse negative values.
+        ''' True when another object of the same kind in the case has this name.
+        ''' </summary>
+        Protected Overridable Function IsNameTaken(ByVal name As String) As Boolean
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' Rules on a converted value; "" when it is allowed. A name must be given and free.
+        ''' Quantities that can only be positive (absolute pressure and temperature, flows,
+        ''' sizes …) refuse negative values.
         ''' </summary>
         Protected Overridable Function CheckValue(ByVal prop As PropertyInfo, ByVal target As Object, ByVal value As Object) As String
+            If target Is Me AndAlso prop.Name = "Name" Then
+                Dim name As String = CStr(value).Trim()
+                If name.Length = 0 Then Return "A name is required."
+                If Me.IsNameTaken(name) Then Return String.Format("The name {0} is already used.", name)
+            End If
             If prop.PropertyType IsNot GetType(DoubleSimVar) OrElse CDbl(value) = SimVarBase(Of Double).UnsetValue Then Return String.Empty
             Dim var As DoubleSimVar = DirectCast(prop.GetValue(target, Nothing), DoubleSimVar)
             Select Case var.UnitKind

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports FlarenetFramework.Exceptions
 
 Namespace FlarenetFramework
@@ -81,17 +80,10 @@ Namespace FlarenetFramework
         End Sub
 
         ''' <summary>
-        ''' A scenario name must not be empty nor used by another scenario of the case.
+        ''' True when another scenario of the case has this name (any case).
         ''' </summary>
-        Protected Overrides Function CheckValue(ByVal prop As PropertyInfo, ByVal target As Object, ByVal value As Object) As String
-            If target Is Me AndAlso prop.Name = "Name" Then
-                Dim name As String = CStr(value).Trim()
-                If name.Length = 0 Then Return "A scenario name is required."
-                If Me.m_Owner.ScenManager.Scenarios.Any(Function(s) s IsNot Me AndAlso String.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)) Then
-                    Return String.Format("The scenario name {0} is already used.", name)
-                End If
-            End If
-            Return MyBase.CheckValue(prop, target, value)
+        Protected Overrides Function IsNameTaken(ByVal name As String) As Boolean
+            Return Me.m_Owner.ScenManager.Scenarios.Any(Function(s) s IsNot Me AndAlso String.Equals(s.Name.Trim(), name, StringComparison.OrdinalIgnoreCase))
         End Function
 
     End Class

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 Namespace FlarenetFramework
 
     ''' <summary>
@@ -60,17 +58,11 @@ Namespace FlarenetFramework
         End Property
 
         ''' <summary>
-        ''' A name must not be empty nor taken by another unit operation of the case.
+        ''' True when another unit operation of the case has this name (trimmed, any case).
         ''' </summary>
-        Protected Overrides Function CheckValue(ByVal prop As PropertyInfo, ByVal target As Object, ByVal value As Object) As String
-            If target Is Me AndAlso prop.Name = "Name" Then
-                Dim name As String = CStr(value).Trim()
-                If name.Length = 0 Then Return "A name is required."
-                If Me.Owner IsNot Nothing AndAlso Me.Owner.FindUnitOperation(name) IsNot Nothing AndAlso Me.Owner.FindUnitOperation(name) IsNot Me Then
-                    Return String.Format("The name {0} is already used.", name)
-                End If
-            End If
-            Return MyBase.CheckValue(prop, target, value)
+        Protected Overrides Function IsNameTaken(ByVal name As String) As Boolean
+            Dim other As UnitOperationBase = If(Me.Owner Is Nothing, Nothing, Me.Owner.FindUnitOperation(name))
+            Return other IsNot Nothing AndAlso other IsNot Me
         End Function
 
     End Class

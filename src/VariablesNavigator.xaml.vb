@@ -85,11 +85,9 @@ Public Class VariablesNavigator
                 MessageBox.Show(legend & " is already logged.", Me.Title)
                 Return
             End If
-            ' The history gets a missing sample for each time already logged, so it stays
-            ' parallel to the logger's TimeArray.
+            ' The logger gives the history a missing sample for each time already logged.
             Dim history As New VariableHistory()
             history.VariableReference = variable
-            history.Histrory.AddRange(Enumerable.Repeat(-32767.0, m_Logger.TimeArray.Count))
             m_Logger.VariablesList.Add(variable)
             m_Logger.VariableHistoryList.Add(history)
             selectedVariable = variable

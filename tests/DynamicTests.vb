@@ -23,4 +23,15 @@ Public Class DynamicTests
         Assert.Equal(kept, logger.VariableHistoryList.Single().VariableReference)
     End Sub
 
+    <Fact>
+    Public Sub Logger_GivesAHistoryAddedAfterSamplesAMissingValuePerLoggedTime()
+        ' DynamicVariables adds an empty history to loggers that already hold samples.
+        Dim logger As New DataLoggerObject()
+        logger.TimeArray.AddRange({0.0, 1.0, 2.0})
+        Dim history As New VariableHistory With {.VariableReference = New Variable("P-101", "Pipe", "PresCalc", "Hi")}
+        logger.VariableHistoryList.Add(history)
+
+        Assert.Equal({-32767.0, -32767.0, -32767.0}, history.Histrory)
+    End Sub
+
 End Class

@@ -1,4 +1,5 @@
 Imports System.Collections.ObjectModel
+Imports System.Collections.Specialized
 
 Namespace FlarenetFramework
 
@@ -11,6 +12,21 @@ Namespace FlarenetFramework
         Private ReadOnly m_VariablesList As New ObservableCollection(Of Variable)
         Private ReadOnly m_VariableHistoryList As New ObservableCollection(Of VariableHistory)
         Private ReadOnly m_TimeArray As New List(Of Double)
+
+        Public Sub New()
+            AddHandler Me.m_VariableHistoryList.CollectionChanged, AddressOf Me.OnVariableHistoryListChanged
+        End Sub
+
+        ''' <summary>
+        ''' A history added after samples were logged gets a missing sample (-32767) for each time
+        ''' it lacks, so it stays parallel to TimeArray.
+        ''' </summary>
+        Private Sub OnVariableHistoryListChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
+            If e.NewItems Is Nothing Then Return
+            For Each history As VariableHistory In e.NewItems
+                history.Histrory.AddRange(Enumerable.Repeat(-32767.0, Math.Max(0, Me.m_TimeArray.Count - history.Histrory.Count)))
+            Next
+        End Sub
 
         ''' <summary>
         ''' Logger name, unique among the case's loggers.

@@ -118,7 +118,10 @@ Public Module SampleCase
 
         For Each source As SourceBase In c.GetUnitOps().OfType(Of SourceBase)()
             source.SrcData.PresCalc.InternalValue = pressure(source)
-            source.ResObj.ProbSourcePres = pressure(source) > source.SrcData.PresAllow.InternalValue
+            ' A source above its allowable back pressure flags every pipe on its path (the overview reads pipes).
+            For Each p As Pipe In pipes.Where(Function(x) source.SrcData.FlowPath.ContainsKey(x.UID))
+                p.ResObj.ProbSourcePres = p.ResObj.ProbSourcePres OrElse pressure(source) > source.SrcData.PresAllow.InternalValue
+            Next
         Next
         Dim inlet As Result = pipes(2).ResObj, outlet As Result = pipes(4).ResObj
         drum.ResObj.PresStatic(0).InternalValue = inlet.PresStatic(1).InternalValue

@@ -72,6 +72,7 @@ Public Class VariablesNavigator
             selectedVariable.ObjectName = obj.Name
             selectedVariable.ObjectType = obj.GetType().Name
             selectedVariable.ObjectProperty = quantity
+            selectedVariable.PropertyFriendlyName = Nothing
             selectedVariable.TagForPlotLegend = legend
             ' Samples logged for the former quantity no longer apply to the variable.
             For Each history As VariableHistory In m_Logger.VariableHistoryList.Where(Function(h) h.VariableReference Is selectedVariable)

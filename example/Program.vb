@@ -110,7 +110,8 @@ Public Module Program
     End Sub
 
     ''' <summary>
-    ''' A quantity along a pipe: the host picks the quantity and publishes ChangeTheSeriesOfPlot.
+    ''' A quantity along a pipe: the host picks the quantity and publishes ChangeTheSeriesOfPlot, and
+    ''' prints the chart.
     ''' </summary>
     Private Sub AddPipeChartTab(ByVal pipeName As String)
         Dim quantities As New ComboBox With {.ItemsSource = {"Pressure", "Temperature", "Velocity", "Mass Flow", "Hold Up", "Heat Transfer"}, .SelectedIndex = 0}
@@ -121,7 +122,9 @@ Public Module Program
                 args.SelectedProperty = CStr(quantities.SelectedItem)
                 m_Window.EventAggregator.GetEvent(Of ChangeTheSeriesOfPlot)().Publish(args)
             End Sub
-        AddTab("Pipe chart - " & pipeName, WithToolbar(chart, quantities))
+        Dim print As New Button With {.Content = "Print"}
+        AddHandler print.Click, Sub() chart.PrintCommand.Execute(chart.UIPolt)
+        AddTab("Pipe chart - " & pipeName, WithToolbar(chart, quantities, print))
     End Sub
 
     ''' <summary>

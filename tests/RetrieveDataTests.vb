@@ -65,6 +65,15 @@ Public Class RetrieveDataTests
     End Sub
 
     <Fact>
+    Public Sub DynamicSourceTable_ClearedCellsShowBlank()
+        m_Source.SetPropertyValue("SrcData.ValveCount", -32767)
+        m_Source.SetPropertyValue("DynamicBoundary.MassFlowRate", -32767)
+        Dim row As DataRow = New RetrieveData().GetNullableDynamicSourceDataTable().Rows(0)
+        Assert.Equal(DBNull.Value, row(1))
+        Assert.Equal(DBNull.Value, row(3))
+    End Sub
+
+    <Fact>
     Public Sub ResultTable_ShowsCalculatedValuesAsText()
         m_Pipe.ResObj.PresStatic(0).InternalValue = 200000
         m_Pipe.ResObj.PresStatic(1).InternalValue = 150000

@@ -78,6 +78,8 @@ Public Class RetrieveDataTests
         m_Pipe.ResObj.PresStatic(0).InternalValue = 200000
         m_Pipe.ResObj.PresStatic(1).InternalValue = 150000
         m_Pipe.ResObj.FlowRegime = "Slug"
+        m_Source.SrcData.PresCalc.InternalValue = 300000
+        Call New NetworkSolver.TopologyAnalysis().AnalyzeNetworkForSingleScenario(m_Case.CurrentScenario)
         Dim table As DataTable = New RetrieveData().GetFormatedResultDataTable()
 
         Assert.Same(m_Pipe, CType(table.ExtendedProperties("UOs"), Dictionary(Of Integer, UnitOperationBase))(0))
@@ -85,6 +87,7 @@ Public Class RetrieveDataTests
         Assert.Equal(0.5, CDbl(table.Rows(0)("PressureDrop")), 6)
         Assert.Equal("", table.Rows(0)("MassFlow"))
         Assert.Equal("Slug", table.Rows(0)(27))
+        Assert.Equal(3.0, CDbl(table.Rows(0)("SourcePres")), 6)
         Assert.Equal("Property1", table.Columns("UpstreamMachNo").ExtendedProperties("DataType"))
     End Sub
 

@@ -40,6 +40,7 @@ Public Class FrameworkTests
         rv.SetPropertyValue("SrcData.TempCalc", 350.0)
         Assert.Equal(12.5, p.Length.InternalValue)
         Assert.Equal(en_Material.STAINLESS_STEEL, p.Material)
+        Assert.Equal(FlarenetApplication.Instance.GetPreferences().DefaultSsRoughness.InternalValue, p.Roughness.InternalValue)
         Assert.Equal(en_YesNo.Yes, p.UsePipeClass)
         Assert.True(p.Ignore)
         Assert.Equal(350.0, Me.m_Scen.GetSourceData(rv.UID).TempCalc.InternalValue)

@@ -44,7 +44,23 @@ Namespace FlarenetFramework
         Public Property DetailedResObj As Object
 
 #Region "Data"
-        Public Property Material As en_Material = en_Material.CarbonSteel
+        Private m_Material As en_Material = en_Material.CarbonSteel
+
+        ''' <summary>
+        ''' Material of the pipe; setting it resets roughness and wall conductivity to the preferences' values for it.
+        ''' </summary>
+        Public Property Material As en_Material
+            Get
+                Return Me.m_Material
+            End Get
+            Set(ByVal value As en_Material)
+                Me.m_Material = value
+                Dim prefs As Preferences = FlarenetApplication.Instance.GetPreferences()
+                Dim carbon As Boolean = value = en_Material.CarbonSteel
+                Me.Roughness.InternalValue = If(carbon, prefs.DefaultCsRoughness, prefs.DefaultSsRoughness).InternalValue
+                Me.ThermalConductivity.InternalValue = If(carbon, prefs.DefaultCsThermalConductivity, prefs.DefaultSsThermalConductivity).InternalValue
+            End Set
+        End Property
 
         Public ReadOnly Property Length As New DoubleSimVar(en_UnitEnum.LENGTH)
         ''' <summary>Rise of the To end above the From end.</summary>

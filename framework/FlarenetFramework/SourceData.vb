@@ -61,7 +61,21 @@ Namespace FlarenetFramework
 #End Region
 
 #Region "Tail pipe"
-        Public Property Material As en_Material = en_Material.CarbonSteel
+        Private m_Material As en_Material = en_Material.CarbonSteel
+
+        ''' <summary>
+        ''' Material of the tail pipe; setting it resets the roughness to the preferences' value for it.
+        ''' </summary>
+        Public Property Material As en_Material
+            Get
+                Return Me.m_Material
+            End Get
+            Set(ByVal value As en_Material)
+                Me.m_Material = value
+                Dim prefs As Preferences = FlarenetApplication.Instance.GetPreferences()
+                Me.Roughness.InternalValue = If(value = en_Material.CarbonSteel, prefs.DefaultCsRoughness, prefs.DefaultSsRoughness).InternalValue
+            End Set
+        End Property
         Public ReadOnly Property Roughness As New DoubleSimVar(en_UnitEnum.SMALL_LENGTH, FlarenetApplication.Instance.GetPreferences().DefaultCsRoughness.InternalValue)
         Public Property NominalDiameter As String = "-"
         Public Property Schedule As String = String.Empty

@@ -591,10 +591,10 @@ Public Class Sources
         _NominalDiameterDict.Add(1, NominalDiameterList)
 
         ' add Carbon Steel pipeclass list
-        _NominalDiameterDict.Add(2, (From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.CARBON_STEEL Select p.Nominal))
+        _NominalDiameterDict.Add(2, (From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.CarbonSteel Select p.Nominal))
 
         ' add Stainless Steel pipeclass list
-        _NominalDiameterDict.Add(3, (From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.STAINLESS_STEEL Select p.Nominal))
+        _NominalDiameterDict.Add(3, (From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.StainlessSteel Select p.Nominal))
     End Sub
 
     ''' <summary>
@@ -659,7 +659,7 @@ Public Class Sources
     ''' <remarks></remarks>
     Private Sub SetRoughness(ByVal material As FlarenetFramework.Common.en_Material, ByVal record As DataRecord)
         Dim rougheCell As Cell = record.Cells(22)
-        If material = FlarenetFramework.Common.en_Material.CARBON_STEEL Then
+        If material = FlarenetFramework.Common.en_Material.CarbonSteel Then
             rougheCell.Value = FlarenetFramework.FlarenetApplication.Instance.GetPreferences.DefaultCsRoughness.ToString()
         Else
             rougheCell.Value = FlarenetFramework.FlarenetApplication.Instance.GetPreferences.DefaultSsRoughness.ToString()
@@ -967,15 +967,15 @@ Public Class Sources
         ' Any material other than the two steels leaves the ID at 0, the carbon steel table list.
         Dim diameterSourcesID As Integer
         If usePipeClass Then
-            If material = FlarenetFramework.Common.en_Material.CARBON_STEEL Then
+            If material = FlarenetFramework.Common.en_Material.CarbonSteel Then
                 diameterSourcesID = 2
-            ElseIf material = FlarenetFramework.Common.en_Material.STAINLESS_STEEL Then
+            ElseIf material = FlarenetFramework.Common.en_Material.StainlessSteel Then
                 diameterSourcesID = 3
             End If
         Else
-            If material = FlarenetFramework.Common.en_Material.CARBON_STEEL Then
+            If material = FlarenetFramework.Common.en_Material.CarbonSteel Then
                 diameterSourcesID = 0
-            ElseIf material = FlarenetFramework.Common.en_Material.STAINLESS_STEEL Then
+            ElseIf material = FlarenetFramework.Common.en_Material.StainlessSteel Then
                 diameterSourcesID = 1
             End If
         End If
@@ -1004,10 +1004,10 @@ Public Class Sources
         Select Case materialString
             ' Accepts the resource text, the enum name and the EnumToString text, since a cell may
             ' hold any of them. Anything else throws.
-            Case FnetResources.Resources.Material_Carbon_Steel, FlarenetFramework.Common.en_Material.CARBON_STEEL.ToString(), FlarenetFramework.Common.EnumToString(FlarenetFramework.Common.en_Material.CARBON_STEEL)
-                Return FlarenetFramework.Common.en_Material.CARBON_STEEL
-            Case FnetResources.Resources.Material_Stainless_Steel, FlarenetFramework.Common.en_Material.STAINLESS_STEEL.ToString(), FlarenetFramework.Common.EnumToString(FlarenetFramework.Common.en_Material.STAINLESS_STEEL)
-                Return FlarenetFramework.Common.en_Material.STAINLESS_STEEL
+            Case FnetResources.Resources.Material_Carbon_Steel, FlarenetFramework.Common.en_Material.CarbonSteel.ToString(), FlarenetFramework.Common.EnumToString(FlarenetFramework.Common.en_Material.CarbonSteel)
+                Return FlarenetFramework.Common.en_Material.CarbonSteel
+            Case FnetResources.Resources.Material_Stainless_Steel, FlarenetFramework.Common.en_Material.StainlessSteel.ToString(), FlarenetFramework.Common.EnumToString(FlarenetFramework.Common.en_Material.StainlessSteel)
+                Return FlarenetFramework.Common.en_Material.StainlessSteel
             Case Else
                 Throw New Exception("Unknown Material!")
         End Select

@@ -39,7 +39,7 @@ Public Class FrameworkTests
         p.SetPropertyValue("Ignore", "True")
         rv.SetPropertyValue("SrcData.TempCalc", 350.0)
         Assert.Equal(12.5, p.Length.InternalValue)
-        Assert.Equal(en_Material.STAINLESS_STEEL, p.Material)
+        Assert.Equal(en_Material.StainlessSteel, p.Material)
         Assert.Equal(FlarenetApplication.Instance.GetPreferences().DefaultSsRoughness.InternalValue, p.Roughness.InternalValue)
         Assert.Equal(en_YesNo.Yes, p.UsePipeClass)
         Assert.True(p.Ignore)
@@ -79,7 +79,7 @@ Public Class FrameworkTests
 
     <Fact>
     Public Sub EnumToString_GivesTheLocalizedText()
-        Assert.Equal(FnetResources.Resources.Material_Carbon_Steel, EnumToString(en_Material.CARBON_STEEL))
+        Assert.Equal(FnetResources.Resources.Material_Carbon_Steel, EnumToString(en_Material.CarbonSteel))
         Assert.Equal(FnetResources.Resources.Enum_Tank, EnumToString(en_BoundaryType.Tank))
         Assert.Equal("NOZZLE_UP", EnumToString(en_TemperatureSpec.NOZZLE_UP))
     End Sub

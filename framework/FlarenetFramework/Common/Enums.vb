@@ -1,13 +1,11 @@
 Namespace FlarenetFramework.Common
 
     ''' <summary>
-    ''' Pipe material. The upper-case names are aliases of the mixed-case ones.
+    ''' Pipe material.
     ''' </summary>
     Public Enum en_Material
         CarbonSteel = 0
         StainlessSteel = 1
-        CARBON_STEEL = CarbonSteel
-        STAINLESS_STEEL = StainlessSteel
         GAS_MATERIAL = 2
     End Enum
 

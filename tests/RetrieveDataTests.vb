@@ -126,6 +126,7 @@ Public Class RetrieveDataTests
         Assert.Empty(retriever.GetAllSourceNames())
         Assert.Null(retriever.GetScenarioSummaryTable(String.Empty))
         Assert.Equal(5, retriever.GetMessageDataSet().Tables.Count)
+        Assert.Equal("bar", XmlUtility.GetUnitString("Pressure"))
     End Sub
 
     <Fact>

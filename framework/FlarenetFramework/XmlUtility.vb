@@ -38,14 +38,16 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>
-        ''' Unit label of a unit-type key in the open case's unit set; "" for a key without a unit.
+        ''' Unit label of a unit-type key in the open case's unit set (with no case, the preferences'
+        ''' unit set); "" for a key without a unit.
         ''' Keys are en_UnitEnum names (any case, underscores optional, e.g. "MassFlow") or aliases
         ''' such as "RVS".
         ''' </summary>
         Public Shared Function GetUnitString(ByVal unitType As String) As String
             Dim kind As en_UnitEnum
             If Not TryGetUnitKind(unitType, kind) Then Return String.Empty
-            Return UnitConversion.GetUnitLabel(kind, FlarenetApplication.Instance.CurrentCase.GetCurrentUnit())
+            Dim app As FlarenetApplication = FlarenetApplication.Instance
+            Return UnitConversion.GetUnitLabel(kind, If(app.IsCaseExists, app.CurrentCase.GetCurrentUnit(), app.GetPreferences().Units))
         End Function
 
         Friend Shared Function TryGetUnitKind(ByVal unitType As String, ByRef kind As en_UnitEnum) As Boolean

@@ -68,8 +68,10 @@ Public Class RetrieveDataTests
     Public Sub DynamicSourceTable_ClearedCellsShowBlank()
         m_Source.SetPropertyValue("SrcData.ValveCount", -32767)
         m_Source.SetPropertyValue("DynamicBoundary.MassFlowRate", -32767)
+        m_Source.SetPropertyValue("DynamicBoundary.BoundaryType", -32767)
         Dim row As DataRow = New RetrieveData().GetNullableDynamicSourceDataTable().Rows(0)
         Assert.Equal(DBNull.Value, row(1))
+        Assert.Equal(DBNull.Value, row(2))
         Assert.Equal(DBNull.Value, row(3))
     End Sub
 

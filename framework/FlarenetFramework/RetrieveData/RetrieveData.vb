@@ -95,13 +95,14 @@ Namespace FlarenetFramework
 
         ''' <summary>
         ''' Cell value of a model value: a DoubleSimVar gives its value in the current unit set (DBNull
-        ''' when unset), an enum its member name, a Boolean "True"/"False", Nothing or an Integer -32767 DBNull.
+        ''' when unset), an enum its member name, a Boolean "True"/"False"; Nothing and an Integer or
+        ''' enum -32767 (a cleared cell) give DBNull.
         ''' </summary>
         Private Shared Function CellValue(ByVal value As Object) As Object
             If value Is Nothing Then Return DBNull.Value
             If TypeOf value Is DoubleSimVar Then Return Number(CType(value, DoubleSimVar).Value)
             If TypeOf value Is Double Then Return Number(CDbl(value))
-            If TypeOf value Is Integer AndAlso CInt(value) = NoValue Then Return DBNull.Value
+            If (TypeOf value Is Integer OrElse TypeOf value Is [Enum]) AndAlso Convert.ToInt32(value) = NoValue Then Return DBNull.Value
             If TypeOf value Is Boolean Then Return If(CBool(value), "True", "False")
             If TypeOf value Is [Enum] Then Return value.ToString()
             Return value

@@ -124,6 +124,8 @@ Public Class DataServicesTests
         Dim sizes As New FlarenetFramework.PipeSizeList()
         Assert.True(sizes.IsValidSize("12 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
         Assert.False(sizes.IsValidSize("3 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
+        Assert.True(sizes.IsValidSize("-", FlarenetFramework.Common.en_Material.StainlessSteel, "40S"))
+        Assert.True(sizes.IsValidSize("12 inch", FlarenetFramework.Common.en_Material.StainlessSteel, "-"))
         Dim ds As DataSet = PipeDataService.GetScheduleDataset()
         ds.Tables(1).Rows.Add(Nothing, "3 inch", "40S", 77.92, 5.49, -1, "British")
         PipeDataService.UpdateSchedule(ds)

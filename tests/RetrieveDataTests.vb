@@ -70,6 +70,7 @@ Public Class RetrieveDataTests
         m_Source.SetPropertyValue("DynamicBoundary.MassFlowRate", -32767)
         m_Source.SetPropertyValue("DynamicBoundary.BoundaryType", -32767)
         Dim row As DataRow = New RetrieveData().GetNullableDynamicSourceDataTable().Rows(0)
+        Assert.Equal({GetType(Integer), GetType(Double)}, {row.Table.Columns(1).DataType, row.Table.Columns(3).DataType})
         Assert.Equal(DBNull.Value, row(1))
         Assert.Equal(DBNull.Value, row(2))
         Assert.Equal(DBNull.Value, row(3))
@@ -91,6 +92,17 @@ Public Class RetrieveDataTests
         Assert.Equal("Slug", table.Rows(0)(27))
         Assert.Equal(3.0, CDbl(table.Rows(0)("SourcePres")), 6)
         Assert.Equal("Property1", table.Columns("UpstreamMachNo").ExtendedProperties("DataType"))
+    End Sub
+
+    <Fact>
+    Public Sub SourceSummary_ShowsTheSourceResultsReadOnly()
+        m_Source.SrcData.PresAllow.InternalValue = 400000
+        m_Source.SrcData.PresCalc.InternalValue = 300000
+        Dim table As DataTable = New RetrieveData().GetSourceSummaryTable()
+
+        Assert.Equal("PSV1", table.Rows(0)("Name"))
+        Assert.Equal(1.0, CDbl(table.Rows(0)("BackPressureMargin")), 6)
+        Assert.All(table.Columns.Cast(Of DataColumn), Sub(c) Assert.True(c.ReadOnly))
     End Sub
 
     <Fact>
@@ -141,6 +153,7 @@ Public Class RetrieveDataTests
             segment.Distance.InternalValue = 50 * (i + 1)
             segment.Pressure.InternalValue = 200000 - 10000 * i
             segment.HoldUp.InternalValue = 0.1
+            segment.Phases(0).Viscosity.InternalValue = 0.001
             segment.Phases(2).MoleFractions("Methane") = 0.5
             segment.Phases(2).MoleFractions("Water") = 0.5
             result.Segments.Add(segment)
@@ -159,6 +172,8 @@ Public Class RetrieveDataTests
         Dim properties As DataTable = retriever.GetDetailedPropertiesDataTable(m_Pipe)
         Assert.Equal(13, properties.Columns.Count)
         Assert.All(properties.Columns.Cast(Of DataColumn).Skip(3), Sub(c) Assert.StartsWith("Property_", c.ColumnName))
+        Assert.Equal("cP", XmlUtility.GetUnitString(CStr(properties.Columns("Property_Viscosity").ExtendedProperties("UnitType"))))
+        Assert.Equal(1.0, CDbl(properties.Rows(0)("Property_Viscosity")), 6)
 
         Dim mass As DataTable = retriever.GetDetailedCompositions(True, m_Pipe)
         Assert.Equal(18 / 34, CDbl(mass.Rows(2)("Water")), 6)

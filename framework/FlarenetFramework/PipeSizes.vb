@@ -63,10 +63,13 @@ Namespace FlarenetFramework
         End Property
 
         ''' <summary>
-        ''' True when the database holds this nominal size and schedule for the material.
+        ''' True for the nominal "-" (no size) and for a nominal size that the database holds for the
+        ''' material, whatever the schedule: a new nominal resets the row's schedule to one of its own,
+        ''' and a schedule is picked from that nominal's list.
         ''' </summary>
         Public Function IsValidSize(ByVal nominal As Object, ByVal material As en_Material, ByVal schedule As Object) As Boolean
-            Return Me.Find(Convert.ToString(nominal), material, Convert.ToString(schedule)) IsNot Nothing
+            Dim size As String = Convert.ToString(nominal)
+            Return size = "-" OrElse Me.m_AllPipeSizes.Any(Function(p) p.Material = material AndAlso p.Nominal = size)
         End Function
 
         ''' <summary>

@@ -20,7 +20,7 @@ Namespace FlarenetFramework
         Private Shared ReadOnly m_Formats As Dictionary(Of String, String) = BuildFormats(
             "f2=*.Pressure,*.PresCalc,*.PresAllow,*.TempCalc,*.OutletTemperature,*.InletTemp,*.Temperature,*.MassFlow," &
             "*.MolarFlow,*.VolumeFlow,*.Length,*.Elevation,*.Duty,*.OutletTemperatureSpecification,*.ThermalConductivity," &
-            "*.InternalDiameter,*.WallThickness,*.Velocity,*.MassFlowRate,*.CurrentPressure,*.CurrentTemperature,Phase.MolWt",
+            "*.InternalDiameter,*.WallThickness,*.Velocity,*.MassFlowRate,*.CurrentPressure,*.CurrentTemperature,Phase.MolWt,*.OutletPressure,*.BackPressureMargin",
             "f3=*.StaticPresDrop,*.TotalPresDrop,*.MachNo,*.FL,*.U,*.C1,*.FF,*.FP,*.PO,Phase.Density,Phase.Entropy,Phase.HeatCapacity",
             "f4=*.OrificeArea,Phase.Fraction,Phase.ThermCond,Phase.ZFactor",
             "f1=*.Noise", "f0=*.RhoV2", "e3=*.Roughness,Phase.SurfaceTension,Phase.Viscosity", "e4=Phase.Enthalpy",

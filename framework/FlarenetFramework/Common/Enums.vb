@@ -64,6 +64,11 @@ Namespace FlarenetFramework.Common
         DENSITY
         MOLECULAR_WEIGHT
         TIME
+        ENTHALPY
+        ENTROPY
+        HEAT_CAPACITY
+        SURFACE_TENSION
+        VISCOSITY
     End Enum
 
     ''' <summary>

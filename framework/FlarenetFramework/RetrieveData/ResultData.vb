@@ -60,15 +60,15 @@ Namespace FlarenetFramework
         Public ReadOnly Property Velocity As New DoubleSimVar(en_UnitEnum.VELOCITY)
         Public ReadOnly Property MassFlow As New DoubleSimVar(en_UnitEnum.MASS_FLOW)
         Public ReadOnly Property Density As New DoubleSimVar(en_UnitEnum.DENSITY)
-        Public ReadOnly Property Enthalpy As New DoubleSimVar(en_UnitEnum.NONE)
-        Public ReadOnly Property Entropy As New DoubleSimVar(en_UnitEnum.NONE)
+        Public ReadOnly Property Enthalpy As New DoubleSimVar(en_UnitEnum.ENTHALPY)
+        Public ReadOnly Property Entropy As New DoubleSimVar(en_UnitEnum.ENTROPY)
         ''' <summary>Molar fraction of the phase in the fluid (1 for the whole fluid).</summary>
         Public ReadOnly Property Fraction As New DoubleSimVar(en_UnitEnum.NONE)
-        Public ReadOnly Property HeatCapacity As New DoubleSimVar(en_UnitEnum.NONE)
+        Public ReadOnly Property HeatCapacity As New DoubleSimVar(en_UnitEnum.HEAT_CAPACITY)
         Public ReadOnly Property MolWt As New DoubleSimVar(en_UnitEnum.MOLECULAR_WEIGHT)
-        Public ReadOnly Property SurfaceTension As New DoubleSimVar(en_UnitEnum.NONE)
+        Public ReadOnly Property SurfaceTension As New DoubleSimVar(en_UnitEnum.SURFACE_TENSION)
         Public ReadOnly Property ThermCond As New DoubleSimVar(en_UnitEnum.THERMAL_CONDUCTIVITY)
-        Public ReadOnly Property Viscosity As New DoubleSimVar(en_UnitEnum.NONE)
+        Public ReadOnly Property Viscosity As New DoubleSimVar(en_UnitEnum.VISCOSITY)
         Public ReadOnly Property ZFactor As New DoubleSimVar(en_UnitEnum.NONE)
 
         ''' <summary>

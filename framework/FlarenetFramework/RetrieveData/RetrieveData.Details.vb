@@ -20,10 +20,10 @@ Namespace FlarenetFramework
 
         ''' <summary>Physical property columns: name after the prefix, unit type, PhaseState property.</summary>
         Private Shared ReadOnly PropertyColumns(,) As String = {
-            {"Density", "Density", "Density"}, {"Enthalpy", "", "Enthalpy"}, {"Entropy", "", "Entropy"},
-            {"Fraction", "", "Fraction"}, {"HeatCapacity", "", "HeatCapacity"}, {"MolWt", "", "MolWt"},
-            {"SurfaceTension", "", "SurfaceTension"}, {"ThermCond", "ThermalConductivity", "ThermCond"},
-            {"Viscosity", "", "Viscosity"}, {"ZFactor", "", "ZFactor"}}
+            {"Density", "Density", "Density"}, {"Enthalpy", "Enthalpy", "Enthalpy"}, {"Entropy", "Entropy", "Entropy"},
+            {"Fraction", "", "Fraction"}, {"HeatCapacity", "HeatCapacity", "HeatCapacity"}, {"MolWt", "", "MolWt"},
+            {"SurfaceTension", "SurfaceTension", "SurfaceTension"}, {"ThermCond", "ThermalConductivity", "ThermCond"},
+            {"Viscosity", "Viscosity", "Viscosity"}, {"ZFactor", "", "ZFactor"}}
 
 #Region "Detailed tables of one pipe"
 

@@ -133,8 +133,8 @@ Namespace FlarenetFramework
 #Region "Dynamic sources"
 
         ''' <summary>
-        ''' Dynamic boundary of every source: Name, ValveCount (integer), BoundaryType (MassFlow, Pressure
-        ''' or Tank), MassFlowRate, CurrentPressure, CurrentTemperature, Type. "PropertyName" is the path
+        ''' Dynamic boundary of every source: Name, ValveCount (Integer), BoundaryType (MassFlow, Pressure
+        ''' or Tank), MassFlowRate, CurrentPressure, CurrentTemperature (Double), Type. "PropertyName" is the path
         ''' the grid writes; schema only with no case.
         ''' </summary>
         Public Function GetNullableDynamicSourceDataTable() As DataTable
@@ -143,8 +143,9 @@ Namespace FlarenetFramework
                                      "DynamicBoundary.CurrentPressure", "DynamicBoundary.CurrentTemperature", ""}
             Dim units() As String = {"", "", "", "MassFlow", "Pressure", "Temperature", ""}
             Dim names() As String = {"Name", "ValveCount", "BoundaryType", "MassFlowRate", "CurrentPressure", "CurrentTemperature", "Type"}
+            Dim types() As Type = {GetType(Object), GetType(Integer), GetType(Object), GetType(Double), GetType(Double), GetType(Double), GetType(Object)}
             For i As Integer = 0 To names.Length - 1
-                Dim column As DataColumn = AddColumn(table, names(i), GetType(Object), units(i))
+                Dim column As DataColumn = AddColumn(table, names(i), types(i), units(i))
                 If paths(i).Length > 0 Then column.ExtendedProperties("PropertyName") = paths(i)
             Next
             For Each source As SourceBase In Me.UnitOps(Of SourceBase)()

@@ -96,14 +96,14 @@ Namespace FlarenetFramework
 #Region "Source summary and KO drums"
 
         ''' <summary>
-        ''' One row per source with its data and results in the current scenario.
+        ''' One row per source with its data and results in the current scenario; read-only (results).
         ''' </summary>
         Public Function GetSourceSummaryTable() As DataTable
             Dim table As DataTable = NewUnitOpTable("SourceSummary")
             Dim names() As String = {"Name", "Type", "MassFlow", "MolWt", "TempCalc", "PresAllow", "PresCalc", "BackPressureMargin", "MachNo", "Velocity", "Noise"}
             Dim units() As String = {"", "", "MassFlow", "", "Temperature", "Pressure", "Pressure", "PressureDrop", "", "Velocity", "Noise"}
             For i As Integer = 0 To names.Length - 1
-                AddColumn(table, names(i), If(i < 2, GetType(String), GetType(Double)), units(i))
+                AddColumn(table, names(i), If(i < 2, GetType(String), GetType(Double)), units(i)).ReadOnly = True
             Next
             For Each source As SourceBase In Me.UnitOps(Of SourceBase)()
                 Dim data As SourceData = source.SrcData

@@ -33,7 +33,12 @@ Namespace FlarenetFramework.UnitConversion
             en_UnitEnum.ENERGY, "W|1|0;kW|0.001|0;kJ/h|3.6|0;Btu/h|3.412142|0;Btu/h|3.412142|0",
             en_UnitEnum.THERMAL_CONDUCTIVITY, "W/m/K|1|0;W/m/C|1|0;W/m/C|1|0;Btu/h/ft/F|0.5777893|0;Btu/h/ft/F|0.5777893|0",
             en_UnitEnum.DENSITY, "kg/m3|1|0;kg/m3|1|0;kg/m3|1|0;lb/ft3|0.06242796|0;lb/ft3|0.06242796|0",
-            en_UnitEnum.TIME, "s|1|0;s|1|0;s|1|0;s|1|0;s|1|0")
+            en_UnitEnum.TIME, "s|1|0;s|1|0;s|1|0;s|1|0;s|1|0",
+            en_UnitEnum.ENTHALPY, "J/kg|1|0;kJ/kg|0.001|0;kJ/kg|0.001|0;Btu/lb|4.299226E-04|0;Btu/lb|4.299226E-04|0",
+            en_UnitEnum.ENTROPY, "J/kg/K|1|0;kJ/kg/C|0.001|0;kJ/kg/C|0.001|0;Btu/lb/F|2.388459E-04|0;Btu/lb/F|2.388459E-04|0",
+            en_UnitEnum.HEAT_CAPACITY, "J/kg/K|1|0;kJ/kg/C|0.001|0;kJ/kg/C|0.001|0;Btu/lb/F|2.388459E-04|0;Btu/lb/F|2.388459E-04|0",
+            en_UnitEnum.SURFACE_TENSION, "N/m|1|0;dyne/cm|1000|0;dyne/cm|1000|0;lbf/ft|0.06852177|0;dyne/cm|1000|0",
+            en_UnitEnum.VISCOSITY, "Pa.s|1|0;cP|1000|0;cP|1000|0;lb/ft/s|0.6719689|0;cP|1000|0")
 
         Private Function BuildSpecs(ByVal ParamArray items() As Object) As Dictionary(Of en_UnitEnum, UnitSpec())
             Dim specs As New Dictionary(Of en_UnitEnum, UnitSpec())

@@ -274,6 +274,11 @@ Namespace Infragistics.Windows.DataPresenter
             Return field.Layout.DataPresenter.PresenterOf(record.Cells(field.Index))
         End Function
 
+        ''' <summary>A transparent fill over the whole cell, so a click anywhere in it reaches the presenter.</summary>
+        Protected Overrides Sub OnRender(ByVal dc As Media.DrawingContext)
+            dc.DrawRectangle(Media.Brushes.Transparent, Nothing, New Rect(Me.RenderSize))
+        End Sub
+
         Protected Overrides Sub OnPreviewMouseLeftButtonDown(ByVal e As Input.MouseButtonEventArgs)
             If Me.Cell IsNot Nothing AndAlso Not Me.Cell.IsInEditMode Then Me.Cell.Field.Layout.DataPresenter.OnCellMouseDown(Me.Cell)
             MyBase.OnPreviewMouseLeftButtonDown(e)

@@ -140,7 +140,8 @@ Public Class FrameworkTests
         Dim t1 As Tee = Add(New Tee("T1"))
         Dim t2 As Tee = Add(New Tee("T2"))
         Dim tip As FlareTip = Add(New FlareTip("Tip"))
-        Connect("P1", rv1, t1)
+        ' P1 is drawn against its calculated flow: the loop beyond it is still reached.
+        Connect("P1", t1, rv1).ResObj.MassFlow.InternalValue = -1
         Connect("P2", t1, t2)
         Connect("P3", t1, t2)
         Connect("P4", t2, tip)

@@ -97,10 +97,15 @@ Public Class ViewModelTests
         Assert.Equal(1.01325, DirectCast(table.Rows(5)(1), DoubleSimVar).Value, 6)
         Assert.Equal(3600.0, DirectCast(table.Rows(1)(3), DoubleSimVar).Value, 6)
 
-        ' A pipe whose flow runs from its To end to its From end lists the To end first.
+        ' P3 drawn against its flow (Tip → T1, mass flow −3): the path still runs to the tip, with
+        ' P3's ends in flow order (its To end, T1, first).
+        Me.m_P3.Connect(Me.m_Tip, Me.m_Tee)
         Me.m_P3.ResObj.MassFlow.InternalValue = -3
+        vm.RefreshData()
         vm.SelectedSource = Me.m_Cv
-        Assert.Equal({"Tip", "T1"}, table.Rows.Cast(Of DataRow).Skip(3).Take(2).Select(Function(r) CStr(r(0))))
+        table = vm.SourcesTable
+        Assert.Equal({"CV1", "CV1", "T1", "T1", "Tip", "Tip"}, table.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Equal(1.5, DirectCast(table.Rows(3)(1), DoubleSimVar).Value, 6)
     End Sub
 
     <DisplayFact>

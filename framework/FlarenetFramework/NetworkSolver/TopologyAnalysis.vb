@@ -2,7 +2,8 @@ Namespace FlarenetFramework.NetworkSolver
 
     ''' <summary>
     ''' Topology of a scenario's network: from each source that relieves, follows the pipes
-    ''' downstream (From → To) and records the flow path; finds whether the network has a loop.
+    ''' downstream (in flow direction: From → To, or To → From for a pipe whose calculated mass flow
+    ''' is negative) and records the flow path; finds whether the network has a loop.
     ''' Ignored unit operations are left out of the network.
     ''' </summary>
     Public Class TopologyAnalysis
@@ -20,8 +21,9 @@ Namespace FlarenetFramework.NetworkSolver
                 Dim fromNode As UnitOperationBase = p.GetConnectionObjectByPosition(ConnectionPosition.From)
                 Dim toNode As UnitOperationBase = p.GetConnectionObjectByPosition(ConnectionPosition.To)
                 If p.Ignore OrElse fromNode Is Nothing OrElse toNode Is Nothing OrElse fromNode.Ignore OrElse toNode.Ignore Then Continue For
-                If Not downstream.ContainsKey(fromNode) Then downstream.Add(fromNode, New List(Of Pipe))
-                downstream(fromNode).Add(p)
+                Dim upstream As UnitOperationBase = If(p.ResObj.MassFlow.IsSet AndAlso p.ResObj.MassFlow.InternalValue < 0, toNode, fromNode)
+                If Not downstream.ContainsKey(upstream) Then downstream.Add(upstream, New List(Of Pipe))
+                downstream(upstream).Add(p)
             Next
 
             Dim starts As New List(Of UnitOperationBase)
@@ -36,7 +38,7 @@ Namespace FlarenetFramework.NetworkSolver
                     data.FlowPath.Add(node.UID, node)
                     If Not downstream.ContainsKey(node) Then Exit Do
                     Dim p As Pipe = downstream(node)(0)
-                    node = p.GetConnectionObjectByPosition(ConnectionPosition.To)
+                    node = OtherEnd(p, node)
                     If data.FlowPath.ContainsKey(node.UID) Then Exit Do
                     data.FlowPath.Add(p.UID, p)
                 Loop
@@ -72,7 +74,7 @@ Namespace FlarenetFramework.NetworkSolver
                 If Not downstream.ContainsKey(node) Then Continue While
                 For Each p As Pipe In downstream(node)
                     If Not seenPipes.Add(p) Then Continue For
-                    Dim toNode As UnitOperationBase = p.GetConnectionObjectByPosition(ConnectionPosition.To)
+                    Dim toNode As UnitOperationBase = OtherEnd(p, node)
                     Dim a As UnitOperationBase = root(node), b As UnitOperationBase = root(toNode)
                     If a Is b Then Return True
                     parent(a) = b
@@ -80,6 +82,14 @@ Namespace FlarenetFramework.NetworkSolver
                 Next
             End While
             Return False
+        End Function
+
+        ''' <summary>
+        ''' The end of the pipe that is not the given node.
+        ''' </summary>
+        Private Shared Function OtherEnd(ByVal p As Pipe, ByVal node As UnitOperationBase) As UnitOperationBase
+            Dim toNode As UnitOperationBase = p.GetConnectionObjectByPosition(ConnectionPosition.To)
+            Return If(toNode Is node, p.GetConnectionObjectByPosition(ConnectionPosition.From), toNode)
         End Function
 
     End Class

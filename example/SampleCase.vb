@@ -143,6 +143,8 @@ Public Module SampleCase
         drum.ResObj.MolarFlow.InternalValue = outlet.MolarFlow.InternalValue
         drum.ResObj.VelVap(0).InternalValue = inlet.VelVap(1).InternalValue
         drum.ResObj.VelLiq(0).InternalValue = inlet.VelLiq(1).InternalValue
+        ' The drum's inlet vapour velocity checked against a 60 m/s limit (the KO drums grid marks it).
+        drum.ResObj.ProbVelVap(0) = drum.ResObj.VelVap(0).InternalValue > 60
         c.Messages.Add(New CalculationMessage(en_MessageKind.Information, 2, "Scenario Fire calculated."))
         c.ScenManager.SetDirtyStatus(False)
     End Sub

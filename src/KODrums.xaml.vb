@@ -56,6 +56,7 @@ Public Class KODrums
       Dim NewRow As DataRow = m_Table.NewRow
       xamDataGrid1.DataSource = Nothing
       xamDataGrid1.DataSource = m_Table.DefaultView
+      HightLightedViolation()
    End Sub
 
    Private Sub CVP_ToolTipOpening(sender As Object, e As ToolTipEventArgs)
@@ -122,9 +123,9 @@ Public Class KODrums
 
    Private Sub HightLightedViolation()
       For Each TheRecord As Record In xamDataGrid1.Records
-         ' The record index is the key into m_DictionaryUOs, so every row needs an entry at its
-         ' own index, and that entry must be a Pipe.
-         Dim TheUO As Pipe = m_DictionaryUOs(TheRecord.Index)
+         ' The record's data item index is the key into m_DictionaryUOs, so every row needs an
+         ' entry at that index.
+         Dim TheUO As UnitOperationBase = m_DictionaryUOs(CType(TheRecord, DataRecord).DataItemIndex)
          For Each TheCell As Cell In CType(TheRecord, DataRecord).Cells
             Dim CurentCellDataKey As String = m_Table.Columns.Item(TheCell.Field.Index).ExtendedProperties.Item("DataKey")
             Dim CurentCellDataType As String = m_Table.Columns.Item(TheCell.Field.Index).ExtendedProperties.Item("DataType")

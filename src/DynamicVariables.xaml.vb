@@ -93,15 +93,14 @@ Partial Public Class DynamicVariables
 
             ' Loggers get their own Variable built from the picked one's name, type and property,
             ' not the instance added to ListVariables.
-            Dim newVariable As New Variable (variablesNavigator.selectedVariable.ObjectName,variablesNavigator.selectedVariable.ObjectType,variablesNavigator.selectedVariable.ObjectProperty,"Hi")
-            ' A single VariableHistory instance is appended to every logger, so all loggers share
-            ' it.
-            Dim newVariableHistory As New VariableHistory
-
-            newVariableHistory.VariableReference = newVariable
+            Dim newVariable As New Variable (variablesNavigator.selectedVariable.ObjectName,variablesNavigator.selectedVariable.ObjectType,variablesNavigator.selectedVariable.ObjectProperty,variablesNavigator.selectedVariable.TagForPlotLegend)
 
             If solver.ListDataLoggerObjects.Count > 0 Then
                 For Each itm In solver.ListDataLoggerObjects
+                    ' Each logger gets its own VariableHistory, so trimming one logger leaves the
+                    ' others' histories alone.
+                    Dim newVariableHistory As New VariableHistory
+                    newVariableHistory.VariableReference = newVariable
                     itm.VariablesList.Add(newVariable)
                     itm.VariableHistoryList.Add(newVariableHistory)
                 Next
@@ -155,7 +154,7 @@ Partial Public Class DynamicVariables
         Dim solver As DynamicSolver = FlarenetFramework.FlarenetApplication.Instance.GetSolver().Dynamic
 
         ' Each selected record is removed from the solver list and from every logger's
-        ' VariablesList.
+        ' VariablesList and VariableHistoryList.
         For Each rec As Record In xamDataGrid1.SelectedItems.Records
 
             Dim itToRemoveVariable As Variable
@@ -165,6 +164,7 @@ Partial Public Class DynamicVariables
             If solver.ListDataLoggerObjects.Count > 0 Then
                 For Each itm In solver.ListDataLoggerObjects
                     itm.VariablesList.Remove(itToRemoveVariable)
+                    itm.VariableHistoryList.Remove(New VariableHistory With {.VariableReference = itToRemoveVariable})
                 Next
             End If
         Next

@@ -376,6 +376,9 @@ Partial Public Class Historical
         End If
 
         xamDataGrid1.DataSource = table1.DefaultView
+        ' The kept samples may be fewer than before, so the next time search starts from the
+        ' beginning of TimeArray.
+        iIndex = 0
 
     End Sub
 

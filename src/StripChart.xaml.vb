@@ -360,6 +360,9 @@ Partial Public Class StripChart
 
         ' clear any data already plotted...
         currentGraph.DataSeriesCollection.Clear()
+        ' The kept samples may be fewer than before, so the next time search starts from the
+        ' beginning of TimeArray.
+        iIndex = 0
         If Data.VariableHistoryList IsNot Nothing AndAlso Data.VariableHistoryList.Count > 0 Then
 
             count = Data.TimeArray.Count

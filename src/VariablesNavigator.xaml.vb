@@ -67,6 +67,13 @@ Public Class VariablesNavigator
             Return
         End If
         Dim legend As String = obj.Name & " - " & quantity
+        Dim variable As New Variable(obj.Name, obj.GetType().Name, quantity, legend)
+        ' An object and quantity the logger already logs are refused (when editing, the edited
+        ' variable itself aside).
+        If m_Logger.VariablesList.Any(Function(v) v IsNot selectedVariable AndAlso v.Equals(variable)) Then
+            MessageBox.Show(legend & " is already logged.", Me.Title)
+            Return
+        End If
 
         If FlagEdit AndAlso selectedVariable IsNot Nothing Then
             selectedVariable.ObjectName = obj.Name
@@ -81,11 +88,6 @@ Public Class VariablesNavigator
                 Next
             Next
         Else
-            Dim variable As New Variable(obj.Name, obj.GetType().Name, quantity, legend)
-            If m_Logger.VariablesList.Contains(variable) Then
-                MessageBox.Show(legend & " is already logged.", Me.Title)
-                Return
-            End If
             ' The logger gives the history a missing sample for each time already logged.
             Dim history As New VariableHistory()
             history.VariableReference = variable

@@ -15,7 +15,7 @@ Public Class DynamicTests
             logger.VariableHistoryList.Add(New VariableHistory With {.VariableReference = copy})
         Next
 
-        ' DynamicVariables removes the original; DataLoggerChild removes a new history wrapper.
+        ' DynamicVariables removes the original and a new history wrapper of it, as DataLoggerChild does.
         logger.VariablesList.Remove(original)
         logger.VariableHistoryList.Remove(New VariableHistory With {.VariableReference = original})
 
@@ -32,6 +32,18 @@ Public Class DynamicTests
         logger.VariableHistoryList.Add(history)
 
         Assert.Equal({-32767.0, -32767.0, -32767.0}, history.Histrory)
+    End Sub
+
+    <Fact>
+    Public Sub Variable_NotifiesAnEditSoItsGridRowFollows()
+        ' VariablesNavigator edits the variable that a logger page's grid row shows.
+        Dim v As New Variable("P-101", "Pipe", "PresCalc", "P-101 - PresCalc")
+        Dim changed As New List(Of String)
+        AddHandler v.PropertyChanged, Sub(s, e) changed.Add(e.PropertyName)
+        v.ObjectName = "P-102"
+        v.ObjectProperty = "TempCalc"
+        v.ObjectName = "P-102"
+        Assert.Equal({"ObjectName", "ObjectProperty", "PropertyFriendlyName"}, changed)
     End Sub
 
 End Class

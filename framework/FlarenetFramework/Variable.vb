@@ -1,12 +1,23 @@
+Imports System.ComponentModel
+
 Namespace FlarenetFramework
 
     ''' <summary>
     ''' A quantity followed during a dynamic run: one property of one model object. Two variables
     ''' are equal when they name the same object and property, so a copy stands for the original.
+    ''' Its property changes are notified, so a grid row showing it follows an edit.
     ''' </summary>
     Public Class Variable
+        Implements INotifyPropertyChanged
 
+        Private m_ObjectName As String
+        Private m_ObjectType As String
+        Private m_ObjectProperty As String
         Private m_PropertyFriendlyName As String
+        Private m_IsChecked As Boolean = True
+        Private m_TagForPlotLegend As String
+
+        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         Public Sub New(ByVal objectName As String, ByVal objectType As String, ByVal objectProperty As String, ByVal tagForPlotLegend As String)
             Me.ObjectName = objectName
@@ -19,16 +30,38 @@ Namespace FlarenetFramework
         ''' Name of the model object.
         ''' </summary>
         Public Property ObjectName As String
+            Get
+                Return Me.m_ObjectName
+            End Get
+            Set(ByVal value As String)
+                Me.SetField(Me.m_ObjectName, value, "ObjectName")
+            End Set
+        End Property
 
         ''' <summary>
         ''' Kind of the model object (e.g. "Pipe").
         ''' </summary>
         Public Property ObjectType As String
+            Get
+                Return Me.m_ObjectType
+            End Get
+            Set(ByVal value As String)
+                Me.SetField(Me.m_ObjectType, value, "ObjectType")
+            End Set
+        End Property
 
         ''' <summary>
-        ''' The logged property of the object.
+        ''' The logged property of the object; the display name follows it until one is given.
         ''' </summary>
         Public Property ObjectProperty As String
+            Get
+                Return Me.m_ObjectProperty
+            End Get
+            Set(ByVal value As String)
+                Me.SetField(Me.m_ObjectProperty, value, "ObjectProperty")
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PropertyFriendlyName"))
+            End Set
+        End Property
 
         ''' <summary>
         ''' Display name of the property; the property itself until one is given.
@@ -38,19 +71,39 @@ Namespace FlarenetFramework
                 Return If(String.IsNullOrEmpty(Me.m_PropertyFriendlyName), Me.ObjectProperty, Me.m_PropertyFriendlyName)
             End Get
             Set(ByVal value As String)
-                Me.m_PropertyFriendlyName = value
+                Me.SetField(Me.m_PropertyFriendlyName, value, "PropertyFriendlyName")
             End Set
         End Property
 
         ''' <summary>
         ''' True when strip charts plot this variable.
         ''' </summary>
-        Public Property IsChecked As Boolean = True
+        Public Property IsChecked As Boolean
+            Get
+                Return Me.m_IsChecked
+            End Get
+            Set(ByVal value As Boolean)
+                Me.SetField(Me.m_IsChecked, value, "IsChecked")
+            End Set
+        End Property
 
         ''' <summary>
         ''' Label of the variable's series in a strip-chart legend.
         ''' </summary>
         Public Property TagForPlotLegend As String
+            Get
+                Return Me.m_TagForPlotLegend
+            End Get
+            Set(ByVal value As String)
+                Me.SetField(Me.m_TagForPlotLegend, value, "TagForPlotLegend")
+            End Set
+        End Property
+
+        Private Sub SetField(Of T)(ByRef field As T, ByVal value As T, ByVal name As String)
+            If Object.Equals(field, value) Then Return
+            field = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
+        End Sub
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
             Dim other As Variable = TryCast(obj, Variable)

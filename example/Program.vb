@@ -187,18 +187,14 @@ Public Module Program
     End Sub
 
     ''' <summary>
-    ''' Opens the strip chart of the logger the screen subject names, floating or on a tab.
+    ''' Opens the strip chart of the logger the screen subject names, floating.
     ''' </summary>
     Private Sub ShowScreen(ByVal args As ShowScreenEventArgs)
         If args.ScreenFactoryKey <> FlarenetScreenFactoryKeys.StripChartScreenKey Then Return
         Dim logger As DataLoggerObject = DirectCast(args.ScreenSubject, FlarenetScreenSubject).MyDataLogger
         Dim chart As New StripChart(logger.Name, m_Window, logger)
-        If args.InitialLocation = ScreenLocation.Floating Then
-            Dim size As Size = If(args.InitialSize.Width > 0, args.InitialSize, New Size(600, 400))
-            Call New Window() With {.Title = "Strip chart - " & logger.Name, .Content = chart, .Owner = m_Window, .Width = size.Width, .Height = size.Height}.Show()
-        Else
-            OpenScreen("Strip chart - " & logger.Name, chart)
-        End If
+        Dim size As Size = If(args.InitialSize.Width > 0, args.InitialSize, New Size(600, 400))
+        Call New Window() With {.Title = "Strip chart - " & logger.Name, .Content = chart, .Owner = m_Window, .Width = size.Width, .Height = size.Height}.Show()
     End Sub
 #End Region
 

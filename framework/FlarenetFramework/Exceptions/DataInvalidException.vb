@@ -9,10 +9,6 @@ Namespace FlarenetFramework.Exceptions
         Public Sub New(ByVal message As String)
             MyBase.New(message)
         End Sub
-
-        Public Sub New(ByVal message As String, ByVal inner As System.Exception)
-            MyBase.New(message, inner)
-        End Sub
     End Class
 
 End Namespace

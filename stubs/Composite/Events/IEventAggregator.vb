@@ -1,5 +1,5 @@
 ' Stands in for Prism 2's event aggregator contracts (Microsoft.Practices.Composite.Events):
-' IEventAggregator, EventBase and SubscriptionToken, with the members the screens call.
+' IEventAggregator and EventBase, with the members the screens call.
 
 Namespace Microsoft.Practices.Composite.Events
 
@@ -14,12 +14,6 @@ Namespace Microsoft.Practices.Composite.Events
     ''' Base of every event the aggregator hands out.
     ''' </summary>
     Public MustInherit Class EventBase
-    End Class
-
-    ''' <summary>
-    ''' Identifies one subscription; returned by Subscribe.
-    ''' </summary>
-    Public Class SubscriptionToken
     End Class
 
 End Namespace

@@ -99,12 +99,6 @@ Namespace Infragistics.Windows.DataPresenter
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_Cells.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator(Of Cell) Implements IEnumerable(Of Cell).GetEnumerator
             Return m_Cells.GetEnumerator()
         End Function

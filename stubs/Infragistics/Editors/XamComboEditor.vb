@@ -152,12 +152,6 @@ Namespace Infragistics.Windows.Editors
             End Get
         End Property
 
-        Public ReadOnly Property DisplayText As String
-            Get
-                Return m_DisplayText
-            End Get
-        End Property
-
         Public Overrides Function ToString() As String
             Return m_DisplayText
         End Function

@@ -18,7 +18,6 @@ Namespace Microsoft.Practices.Composite.Presentation.Events
         ''' One subscriber: the method, and its target held weakly (Nothing for a shared method).
         ''' </summary>
         Private Class Subscription
-            Public ReadOnly Token As New SubscriptionToken
             Public ReadOnly Method As MethodInfo
             Public ReadOnly Target As WeakReference
 
@@ -50,14 +49,13 @@ Namespace Microsoft.Practices.Composite.Presentation.Events
         Public Sub New()
         End Sub
 
-        Public Function Subscribe(ByVal action As Action(Of TPayload)) As SubscriptionToken
+        Public Sub Subscribe(ByVal action As Action(Of TPayload))
             If action Is Nothing Then Throw New ArgumentNullException("action")
             Dim item As New Subscription(action)
             SyncLock Me.m_Subscriptions
                 Me.m_Subscriptions.Add(item)
             End SyncLock
-            Return item.Token
-        End Function
+        End Sub
 
         ''' <summary>
         ''' Removes the first subscription made with the same method on the same target.

@@ -15,7 +15,6 @@ Namespace AspenTech.Visualisation.CommonShell
 
     Public Enum ScreenLocation
         Floating
-        Docked
     End Enum
 
     Public Class ShowScreenEventArgs

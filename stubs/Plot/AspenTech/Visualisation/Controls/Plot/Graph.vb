@@ -198,19 +198,17 @@ Namespace AspenTech.Visualisation.Controls.Plot
     End Class
 
     ''' <summary>
-    ''' Where a right-click fell, in the data units of the frame under it.
+    ''' Where a right-click fell: its x in the data units of the frame under it.
     ''' </summary>
     Public Class PlotClickEventArgs
         Inherits EventArgs
 
-        Friend Sub New(ByVal x As Double, ByVal y As Double, ByVal layout As GraphLayout)
+        Friend Sub New(ByVal x As Double, ByVal layout As GraphLayout)
             Me.X = x
-            Me.Y = y
             Me.Layout = layout
         End Sub
 
         Public ReadOnly Property X As Double
-        Public ReadOnly Property Y As Double
         ''' <summary>
         ''' The layout of the frame clicked; Nothing when the plot has no frame.
         ''' </summary>

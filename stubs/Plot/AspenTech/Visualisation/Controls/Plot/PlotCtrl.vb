@@ -306,8 +306,8 @@ Namespace AspenTech.Visualisation.Controls.Plot
             Dim position As Point = e.GetPosition(Me)
             Dim drawn As DrawnFrame = Me.m_Drawn.Find(Function(d) d.Area.Contains(position))
             If drawn Is Nothing AndAlso Me.m_Drawn.Count > 0 Then drawn = Me.m_Drawn(0)
-            If drawn Is Nothing Then Return New PlotClickEventArgs(Double.NaN, Double.NaN, Nothing)
-            Return New PlotClickEventArgs(drawn.X.ToValue(position.X), drawn.Y.ToValue(position.Y), drawn.Layout)
+            If drawn Is Nothing Then Return New PlotClickEventArgs(Double.NaN, Nothing)
+            Return New PlotClickEventArgs(drawn.X.ToValue(position.X), drawn.Layout)
         End Function
 
         Private Sub ShowScooterMenu(ByVal scooter As GraphScooter, ByVal e As MouseButtonEventArgs)

@@ -8,10 +8,6 @@ Namespace BelneLia.Visualisation.Controls.Support
     Public Class GetActionsEventArgs(Of T)
         Inherits EventArgs
 
-        Friend Sub New(ByVal actions As IList(Of ActionMenu(Of T)))
-            Me.Actions = actions
-        End Sub
-
         Public ReadOnly Property Actions As IList(Of ActionMenu(Of T))
     End Class
 

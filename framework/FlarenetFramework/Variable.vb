@@ -58,8 +58,7 @@ Namespace FlarenetFramework
                 Return Me.m_ObjectProperty
             End Get
             Set(ByVal value As String)
-                Me.SetField(Me.m_ObjectProperty, value, "ObjectProperty")
-                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PropertyFriendlyName"))
+                If Me.SetField(Me.m_ObjectProperty, value, "ObjectProperty") Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PropertyFriendlyName"))
             End Set
         End Property
 
@@ -99,11 +98,15 @@ Namespace FlarenetFramework
             End Set
         End Property
 
-        Private Sub SetField(Of T)(ByRef field As T, ByVal value As T, ByVal name As String)
-            If Object.Equals(field, value) Then Return
+        ''' <summary>
+        ''' Sets the field and notifies the change; False when the value was already there.
+        ''' </summary>
+        Private Function SetField(Of T)(ByRef field As T, ByVal value As T, ByVal name As String) As Boolean
+            If Object.Equals(field, value) Then Return False
             field = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
-        End Sub
+            Return True
+        End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
             Dim other As Variable = TryCast(obj, Variable)

@@ -91,7 +91,7 @@ Partial Public Class SourceSummary
             xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
             xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
             xamDataGrid1.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EnterEditModeIfAllowed
-            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
             ' Display formatting follows the current culture, while keyboard input is set to
             ' en-US.
             xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
@@ -116,13 +116,13 @@ Partial Public Class SourceSummary
         Dim exporter As New ExcelExporter.DataPresenterExcelExporter()
         Dim ops As New ExcelExporter.ExportOptions()
         ' Excel 2007 to 2016 get .xlsx and 2003 gets .xls; any other version only shows a message.
-        ' Only IO errors are caught.
+        ' A failure to write or open the file shows its message.
         If version = 2007 Or version = 2010 Or version = 2013 Or version = 2016 Then
             Dim xlsFile As String = FlarenetFramework.Common.GetTempFileName(".xlsx")
             Try
                 exporter.Export(xamDataGrid1, xlsFile, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, ops)
                 System.Diagnostics.Process.Start(xlsFile)
-            Catch excp As System.IO.IOException
+            Catch excp As Exception
                 System.Windows.MessageBox.Show(excp.Message)
             End Try
         ElseIf version = 2003 Then
@@ -130,7 +130,7 @@ Partial Public Class SourceSummary
             Try
                 exporter.Export(xamDataGrid1, xlsFile, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, ops)
                 System.Diagnostics.Process.Start(xlsFile)
-            Catch excp As System.IO.IOException
+            Catch excp As Exception
                 System.Windows.MessageBox.Show(excp.Message)
             End Try
         Else

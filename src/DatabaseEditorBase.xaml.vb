@@ -32,7 +32,7 @@ Public Class DatabaseEditorBase
                     worker.Export(Me.xamDataGrid1, saveFile.FileName, format)
                     ' Opens the exported file in whatever application is associated with .xlsx.
                     System.Diagnostics.Process.Start(saveFile.FileName)
-                Catch ex As IO.IOException
+                Catch ex As Exception
                     System.Windows.MessageBox.Show(ex.Message)
                 End Try
             End If

@@ -343,8 +343,8 @@ Partial Public Class ComponentDataBaseEditor
 
         Next
 
-        ' The last record is taken to be the new component.
-        Dim lastRec As Record = UC.xamDataGrid1.Records.LastOrDefault
+        ' The record of the new component, wherever sorting puts it.
+        Dim lastRec As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CInt(CType(r.DataItem, DataRowView)("id")) = component_id)
         UC.xamDataGrid1.ActiveRecord = lastRec
         UC.xamDataGrid1.SelectedItems.Records.Clear()
         UC.xamDataGrid1.SelectedItems.Records.Add(lastRec)

@@ -208,8 +208,8 @@ Public Class PipeScheduleDatabaseEditor
 
         DirectCast(UC.xamDataGrid1.DataSource, DataView).Table.Rows.Add(NewRow)
 
-        ''To Highlight the newly added row
-        Dim dr As Record = UC.xamDataGrid1.Records.LastOrDefault()
+        ''To Highlight the newly added row, wherever sorting puts it
+        Dim dr As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CType(r.DataItem, DataRowView).Row Is NewRow)
         UC.xamDataGrid1.ActiveRecord = dr
         UC.xamDataGrid1.SelectedItems.Records.Clear()
         UC.xamDataGrid1.SelectedItems.Records.Add(dr)

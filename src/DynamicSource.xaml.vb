@@ -94,8 +94,8 @@ Public Class DynamicSource : Inherits UserControl
 
         Me.xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = Infragistics.Windows.DataPresenter.RecordSelectorLocation.Default
         Me.xamDataGrid1.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EnterEditModeIfAllowed
-        ' Cut and paste are allowed. Copy is not in this set.
-        Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Cut Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
+        ' Copy and paste are allowed.
+        Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
 
         fieldLayout.FieldSettings.LabelHeight = 60
         fieldLayout.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EnterEditModeIfAllowed

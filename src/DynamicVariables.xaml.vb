@@ -239,7 +239,7 @@ Partial Public Class DynamicVariables
 
         xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
         xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
  
 
         ' Grid value formatting follows the thread's current culture.

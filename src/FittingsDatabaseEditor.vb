@@ -138,9 +138,9 @@ Public Class FittingsDatabaseEditor
         objrow("Changable") = -1
         table1.Rows.Add(objrow)
 
-        ' The last grid record is treated as the row just added. Selecting it lets the selection
-        ' handler enable Delete.
-        Dim record As Infragistics.Windows.DataPresenter.Record = Me.UC.xamDataGrid1.Records.LastOrDefault
+        ' The grid record of the row just added, wherever sorting puts it. Selecting it lets the
+        ' selection handler enable Delete.
+        Dim record As Infragistics.Windows.DataPresenter.Record = Me.UC.xamDataGrid1.Records.OfType(Of Infragistics.Windows.DataPresenter.DataRecord)().FirstOrDefault(Function(r) CType(r.DataItem, System.Data.DataRowView).Row Is objrow)
         Me.UC.xamDataGrid1.ActiveRecord = record
         Me.UC.xamDataGrid1.SelectedItems.Records.Clear()
         Me.UC.xamDataGrid1.SelectedItems.Records.Add(record)

@@ -201,7 +201,7 @@ Partial Public Class Historical
         Me.xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
         Me.xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = Infragistics.Windows.DataPresenter.RecordSelectorLocation.Default
         Me.xamDataGrid1.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EditCell
-        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Cut Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
+        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy
         Me.xamDataGrid1.Language = Markup.XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
 
         Dim inputlanguage = System.Windows.Input.InputLanguageManager.Current
@@ -429,9 +429,8 @@ Partial Public Class Historical
                 excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel2007, m_ExportOptions)
                 'open Excel with the saved file
                 Process.Start(_path)
-            Catch ex As IOException
-                ' Only IOException is caught here. Other export or launch failures pass up to the
-                ' caller.
+            Catch ex As Exception
+                ' An export or launch failure is shown here.
                 MessageBox.Show(ex.Message)
 
             End Try
@@ -446,7 +445,7 @@ Partial Public Class Historical
                 excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel97To2003, m_ExportOptions)
                 'open Excel with the saved file
                 Process.Start(_path)
-            Catch ex As IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
 
             End Try

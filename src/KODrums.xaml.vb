@@ -107,7 +107,7 @@ Public Class KODrums
          xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
          xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
          xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-         xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+         xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
          xamDataGrid1.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
          System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage = System.Globalization.CultureInfo.GetCultureInfo("en-US")
          ' Tall enough for the two-line header of name plus unit.
@@ -151,13 +151,11 @@ Public Class KODrums
                   TheFound = TheUO.ResObj.ProbTemp(1)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "Velocity") = 0) Then
-               ' The column name here is the header text built in RefreshDataInternal, so Velocity
-               ' columns are told apart only by that text starting with "upstream" or "downstream"
-               ' after lowercasing.
-               Dim CurrentCellField As String = m_Table.Columns.Item(TheCell.Field.Index).ToString.ToLower
-               If (CurrentCellField.StartsWith("upstream")) Then
+               ' The end comes from DataType, as for the other limits, not from the localised
+               ' header text built in RefreshDataInternal.
+               If (String.Compare(CurentCellDataType, "Property1", True) = 0) Then
                   TheFound = IIf(TheUO.ResObj.ProbVelVap(0) OrElse TheUO.ResObj.ProbVelLiq(0), True, False)
-               ElseIf (CurrentCellField.StartsWith("downstream")) Then
+               ElseIf (String.Compare(CurentCellDataType, "Property2", True) = 0) Then
                   TheFound = IIf(TheUO.ResObj.ProbVelVap(1) OrElse TheUO.ResObj.ProbVelLiq(1), True, False)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "Noise") = 0) Then
@@ -196,15 +194,14 @@ Public Class KODrums
       Dim dpExcelExporter As New Infragistics.Windows.DataPresenter.ExcelExporter.DataPresenterExcelExporter
       Dim exportOptions As New Infragistics.Windows.DataPresenter.ExcelExporter.ExportOptions
       ' Only these versions get an .xlsx file and only 2003 gets .xls; any other value shows a
-      ' message and exports nothing. Only IOException is caught, so other export or launch
-      ' failures propagate.
+      ' message and exports nothing. A failure to write or open the file shows its message.
       If (excelVersion = 2007) Or (excelVersion = 2010) Or (excelVersion = 2013) Or (excelVersion = 2016) Then
          Dim FileName = Common.GetTempFileName(".xlsx")
          Try
             dpExcelExporter.Export(xamDataGrid1, FileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, exportOptions)
             'show excel
             Process.Start(FileName)
-         Catch exIO As System.IO.IOException
+         Catch exIO As Exception
             MessageBox.Show(exIO.Message)
          End Try
       ElseIf (excelVersion = 2003) Then
@@ -213,7 +210,7 @@ Public Class KODrums
             dpExcelExporter.Export(xamDataGrid1, FileName, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, exportOptions)
             'show excel
             Process.Start(FileName)
-         Catch exIO As System.IO.IOException
+         Catch exIO As Exception
             MessageBox.Show(exIO.Message)
          End Try
       Else

@@ -131,7 +131,7 @@ Partial Public Class Messages
         xamDataGrid.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
 
         xamDataGrid.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-        xamDataGrid.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+        xamDataGrid.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
         xamDataGrid.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         Input.InputLanguageManager.Current.CurrentInputLanguage = Globalization.CultureInfo.GetCultureInfo("en-US")
         fieldLayout.FieldSettings.LabelHeight = 60
@@ -176,15 +176,14 @@ Partial Public Class Messages
             Else
                 xamDataGrid = xamDataGrid5
             End If
-            ' Only an IOException is caught and shown to the user. Any other exception from
-            ' the export or open passes to the caller.
+            ' A failure of the export or open is caught and shown to the user.
             Try
                 Dim fileName As String = Common.GetTempFileName(".xlsx")
                 DataGridExcelExporter.Export(xamDataGrid, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, Options)
                 ' Opens the temporary workbook with the application registered for its
                 ' extension.
                 System.Diagnostics.Process.Start(fileName)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         ElseIf versionOfExcel = 2003 Then
@@ -206,7 +205,7 @@ Partial Public Class Messages
                 Dim fileName As String = Common.GetTempFileName(".xls")
                 DataGridExcelExporter.Export(xamDataGrid, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, Options)
                 System.Diagnostics.Process.Start(fileName)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         Else

@@ -169,8 +169,8 @@ Public Class Nodes
             ' Open the edit cell with a single click
             XamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
 
-            ' Clipboard allows Cut and Paste only; Copy is not in the flags.
-            XamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+            ' Clipboard allows Copy and Paste.
+            XamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy Or AllowClipboardOperations.Paste
 
             'Set the xml language
             XamDataGrid1.Language = XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
@@ -452,8 +452,7 @@ Public Class Nodes
     ''' <remarks></remarks>
     Private Sub UltraButtonExcel_Click(sender As Object, e As EventArgs)
         ' Only the 2003 and 2007–2016 versions export. The file is written to a temporary path
-        ' and opened through its shell association. Only IOException is caught and shown;
-        ' other exceptions propagate.
+        ' and opened through its shell association. A failure is caught and shown.
         Dim excelVersion As Int32 = VersionOfExcel()
         Dim excelExporter As New DataPresenterExcelExporter
         Dim excelOptions As New ExportOptions()
@@ -463,7 +462,7 @@ Public Class Nodes
             Try
                 excelExporter.Export(XamDataGrid1, fileName, WorkbookFormat.Excel2007, excelOptions)
                 Process.Start(fileName)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         ElseIf excelVersion = 2003 Then
@@ -472,7 +471,7 @@ Public Class Nodes
             Try
                 excelExporter.Export(XamDataGrid1, fileName, WorkbookFormat.Excel97To2003, excelOptions)
                 Process.Start(fileName)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         Else
@@ -565,7 +564,7 @@ Public Class Nodes
                 Me.Dispatcher.BeginInvoke(Sub() Go2NextRow(grid))
                 e.Handled = True
             Case System.Windows.Input.Key.Escape
-                grid.ActiveCell.EndEditMode()
+                grid.ExecuteCommand(Infragistics.Windows.DataPresenter.DataPresenterCommands.EndEditModeAndDiscardChanges)
                 e.Handled = True
             Case System.Windows.Input.Key.Right
                 If grid.ActiveCell.Field.Index = grid.FieldLayouts(0).Fields.Count - 1 Then

@@ -139,7 +139,7 @@ Public Class PhysicalProperties
             xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
             xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = Infragistics.Windows.DataPresenter.RecordSelectorLocation.Default
             xamDataGrid1.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EnterEditModeIfAllowed
-            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Cut Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
+            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy
             xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
             'Command key for cell select
             System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage = System.Globalization.CultureInfo.GetCultureInfo("en-US")
@@ -158,15 +158,15 @@ Public Class PhysicalProperties
         Dim exporter As DataPresenterExcelExporter = New DataPresenterExcelExporter()
         Dim options As ExportOptions = New ExportOptions()
         ' Excel 2007 to 2016 get an .xlsx file and 2003 gets an .xls file. Any other version
-        ' number only shows a message. An IOException while writing or opening the file shows
-        ' its message.
+        ' number only shows a message. A failure while writing or opening the file shows its
+        ' message.
         If ((vExcel = 2007) Or (vExcel = 2010) Or (vExcel = 2013) Or (vExcel = 2016)) Then
             Dim fileName As String = FlarenetFramework.Common.GetTempFileName(".xlsx")
             Try
                 exporter.Export(Me.xamDataGrid1, fileName, WorkbookFormat.Excel2007, options)
                 System.Diagnostics.Process.Start(fileName)
 
-            Catch ex As System.IO.IOException
+            Catch ex As Exception
                 System.Windows.MessageBox.Show(ex.Message)
             End Try
         ElseIf (vExcel = 2003) Then
@@ -174,7 +174,7 @@ Public Class PhysicalProperties
             Try
                 exporter.Export(Me.xamDataGrid1, fileName, WorkbookFormat.Excel97To2003, options)
                 System.Diagnostics.Process.Start(fileName)
-            Catch ex As System.IO.IOException
+            Catch ex As Exception
                 System.Windows.MessageBox.Show(ex.Message)
             End Try
         Else

@@ -248,7 +248,7 @@ Partial Public Class PipeDetailResult
             xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
             xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
             xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
             ' Grid values follow the thread's current culture.
             Me.xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
             ' This sets the keyboard input language for the current thread, not only for this
@@ -365,10 +365,10 @@ Partial Public Class PipeDetailResult
 
             Try
                 exporter.Export(xamDataGrid1, file1, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, options)
-                ' The temp file opens in the program associated with its extension. Only
-                ' IOException is caught and shown, and other errors propagate.
+                ' The temp file opens in the program associated with its extension. A failure
+                ' is caught and shown.
                 Process.Start(file1)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 Windows.MessageBox.Show(ex.Message)
             End Try
 
@@ -380,7 +380,7 @@ Partial Public Class PipeDetailResult
             Try
                 exporter.Export(xamDataGrid1, file2, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, options)
                 Process.Start(file2)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 Windows.MessageBox.Show(ex.Message)
             End Try
         End If

@@ -230,7 +230,7 @@ Public Class Pipes
 
         ' A rejected value reverts to the old one.
         xamDataGrid1.FieldSettings.InvalidValueBehavior = InvalidValueBehavior.RevertValue
-        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = DataPresenter.AllowClipboardOperations.Cut Or DataPresenter.AllowClipboardOperations.Paste
+        xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = DataPresenter.AllowClipboardOperations.Copy Or DataPresenter.AllowClipboardOperations.Paste
 
         'change the keyboard type to 'en-US' otherwise '.' is not allowed by the textboxes
         Me.xamDataGrid1.Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
@@ -899,7 +899,8 @@ Public Class Pipes
             Else
                 Dim row = e.Cell.Record.DataItemIndex
                 Dim column = e.Cell.Field.Index
-                Dim result As String = e.Editor.Value.ToString
+                ' A cleared cell has no editor value and stores as an empty string.
+                Dim result As String = Convert.ToString(e.Editor.Value)
 
                 Dim unitOp As UnitOperationBase = CType(Me.m_DictionaryUOs.Item(row), UnitOperationBase)
                 Dim datakey As String = Me.m_Table.Columns.Item(column).ExtendedProperties.Item("DataKey")
@@ -1039,7 +1040,7 @@ Public Class Pipes
         Dim oExportOption As New Infragistics.Windows.DataPresenter.ExcelExporter.ExportOptions
 
         ' Excel 2007 to 2016 get .xlsx, 2003 gets .xls, and any other detected version only shows
-        ' a message. Only IO errors are caught.
+        ' a message. A failure to write or open the file shows its message.
         If iVersionExcel = 2007 Or iVersionExcel = 2010 Or iVersionExcel = 2013 Or iVersionExcel = 2016 Then
             'Excel 2007
             Dim sTempFileName As String = GetTempFileName(".xlsx")
@@ -1047,7 +1048,7 @@ Public Class Pipes
                 oDataPresenterExcelExportter.Export(xamDataGrid1, sTempFileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, oExportOption)
                 Process.Start(sTempFileName)
 
-            Catch ex As System.IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
 
             End Try
@@ -1062,7 +1063,7 @@ Public Class Pipes
                                                     oExportOption)
                 Process.Start(sTempFileName)
 
-            Catch ex As System.IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
 
             End Try

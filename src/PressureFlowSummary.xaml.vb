@@ -71,7 +71,7 @@ Public Class PressureFlowSummary
                     columnName = String.Concat(columnName, vbCrLf, "(", XmlUtility.GetUnitString(unittype), ")")
                 End If
                 ' Renaming is permanent for this table: the localised, unit-suffixed name is what
-                ' the grid shows and what the Velocity check in HightLightedViolation reads.
+                ' the grid shows.
                 column.ColumnName = columnName
             Next
 
@@ -134,7 +134,7 @@ Public Class PressureFlowSummary
         ' Make clicking on cells immediately enables editing.
         Me.xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
 
-        Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+        Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy
 
         'Added for Japanese
         xamDataGrid1.Language = XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
@@ -199,12 +199,11 @@ Public Class PressureFlowSummary
                         greaterThanLimit = pipe.ResObj.ProbTemp(en_ResultsLocation.DownstreamTPEnd)
                     End If
                 ElseIf String.Compare(datakey, "Velocity") = 0 Then 'Velocity
-                    Dim columnName As String = m_Table.Columns(cell.Field.Index).ToString().ToLower()
-                    ' Matches the lowercased, localised header, so this only fires when the
-                    ' translated name starts with "upstream" or "downstream".
-                    If columnName.StartsWith("upstream") Then
+                    ' The end comes from DataType, as for the other limits, not from the
+                    ' localised header.
+                    If String.Compare(datatype, "Property1", True) = 0 Then
                         greaterThanLimit = IIf(pipe.ResObj.ProbVelVap(en_ResultsLocation.UpstreamTPBegin) OrElse pipe.ResObj.ProbVelLiq(en_ResultsLocation.UpstreamTPBegin), True, False)
-                    ElseIf columnName.StartsWith("downstream") Then
+                    ElseIf String.Compare(datatype, "Property2", True) = 0 Then
                         greaterThanLimit = IIf(pipe.ResObj.ProbVelVap(en_ResultsLocation.DownstreamTPEnd) OrElse pipe.ResObj.ProbVelLiq(en_ResultsLocation.DownstreamTPEnd), True, False)
                     End If
                 ElseIf String.Compare(datakey, "Noise") = 0 Then
@@ -252,7 +251,7 @@ Public Class PressureFlowSummary
             Try
                 exporter.Export(Me.xamDataGrid1, filePath, WorkbookFormat.Excel2007, options)
                 Process.Start(filePath)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
 
@@ -261,7 +260,7 @@ Public Class PressureFlowSummary
             Try
                 exporter.Export(Me.xamDataGrid1, filePath, WorkbookFormat.Excel97To2003, options)
                 Process.Start(filePath)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         Else

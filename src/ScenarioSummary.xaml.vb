@@ -46,8 +46,9 @@ Public Class ScenarioSummary
         ' Populate the Sources here to avoid making a second call later to obtain the sources
         Sources.ItemsSource = tmpSources
 
-        ' When nothing was selected, the first source is loaded; with no sources, an empty name is
-        ' passed.
+        ' When nothing was selected, or the selected index is past the end of a shorter list, the
+        ' first source is loaded; with no sources, an empty name is passed.
+        If previousIndex >= tmpSources.Count Then previousIndex = 0
         Dim detailsDataTable As DataTable = dataRetriever.GetScenarioSummaryTable(If(tmpSources.Count > 0, tmpSources(previousIndex), String.Empty))
 
 
@@ -62,8 +63,11 @@ Public Class ScenarioSummary
 
     Private Sub Sources_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         Mouse.OverrideCursor = Cursors.Wait
-        RefreshData()
-        Mouse.OverrideCursor = Cursors.Arrow
+        Try
+            RefreshData()
+        Finally
+            Mouse.OverrideCursor = Nothing
+        End Try
     End Sub
 
 #End Region
@@ -109,7 +113,7 @@ Public Class ScenarioSummary
             xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = Infragistics.Windows.DataPresenter.RecordSelectorLocation.Default
 
             xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Cut Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
+            xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy
 
             Me.xamDataGrid1.Language = XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
             InputLanguageManager.Current.CurrentInputLanguage = CultureInfo.GetCultureInfo("en-US")
@@ -131,13 +135,13 @@ Public Class ScenarioSummary
         Dim exporter As New DataPresenterExcelExporter
         Dim option1 As New ExportOptions
         ' Excel 2007 to 2016 get .xlsx, 2003 gets .xls, and any other version only shows a
-        ' message. Only IOException is reported to the user.
+        ' message. A failure to write or open the file is reported to the user.
         If Excel__Version = 2007 Or Excel__Version = 2010 Or Excel__Version = 2013 Or Excel__Version = 2016 Then
             Dim fileName As String = FlarenetFramework.Common.GetTempFileName(".xlsx")
             Try
                 exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel2007, option1)
                 System.Diagnostics.Process.Start(fileName)
-            Catch IOE As IOException
+            Catch IOE As Exception
                 MessageBox.Show(IOE.Message)
             End Try
         ElseIf Excel__Version = 2003 Then
@@ -145,7 +149,7 @@ Public Class ScenarioSummary
             Try
                 exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel97To2003, option1)
                 System.Diagnostics.Process.Start(fileName)
-            Catch IOE As IOException
+            Catch IOE As Exception
                 MessageBox.Show(IOE.Message)
             End Try
         Else

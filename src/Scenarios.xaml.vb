@@ -151,7 +151,7 @@ Partial Public Class Scenarios
                xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
                xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = Infragistics.Windows.DataPresenter.RecordSelectorLocation.Default
                xamDataGrid1.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EnterEditModeIfAllowed
-               xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Cut Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
+               xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy Or Infragistics.Windows.DataPresenter.AllowClipboardOperations.Paste
                xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
                System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage = CultureInfo.GetCultureInfo("en-US")
                xamDataGrid1.ViewSettings.Orientation = Orientation.Vertical
@@ -385,7 +385,7 @@ Partial Public Class Scenarios
                Try
                    excelExporter.Export(Me.xamDataGrid1, tempFile, WorkbookFormat.Excel2007, options)
                    System.Diagnostics.Process.Start(tempFile)
-               Catch ex As IO.IOException
+               Catch ex As Exception
                    MessageBox.Show(ex.Message)
                End Try
 
@@ -394,7 +394,7 @@ Partial Public Class Scenarios
                Try
                    excelExporter.Export(Me.xamDataGrid1, tempFile, WorkbookFormat.Excel97To2003, options)
                    System.Diagnostics.Process.Start(tempFile)
-               Catch ex As IO.IOException
+               Catch ex As Exception
                    MessageBox.Show(ex.Message)
                End Try
            Else

@@ -307,7 +307,7 @@ Public Class Sources
             Me.xamDataGrid1.FieldLayoutSettings.HighlightAlternateRecords = True
             Me.xamDataGrid1.FieldLayoutSettings.RecordSelectorLocation = RecordSelectorLocation.Default
             Me.xamDataGrid1.FieldSettings.CellClickAction = CellClickAction.EnterEditModeIfAllowed
-            Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Cut Or AllowClipboardOperations.Paste
+            Me.xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = AllowClipboardOperations.Copy Or AllowClipboardOperations.Paste
             ' set ultrawingrid control's language as current culture.
             Me.xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
             ' Numbers display in the current culture through Language, while keyboard input is
@@ -1367,12 +1367,12 @@ Public Class Sources
             ' Export to new excel
             Dim file As String = FlarenetFramework.Common.GetTempFileName(".xlsx")
 
-            ' Only IO failures are reported here. The exported file opens with the program
+            ' Export and open failures are reported here. The exported file opens with the program
             ' associated with its extension.
             Try
                 exporter.Export(xamDataGrid1, file, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, options)
                 System.Diagnostics.Process.Start(file)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         ElseIf (excelVER = 2003) Then
@@ -1380,7 +1380,7 @@ Public Class Sources
             Try
                 exporter.Export(xamDataGrid1, file, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, options)
                 System.Diagnostics.Process.Start(file)
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
         Else

@@ -162,7 +162,7 @@ Partial Public Class Composition
     ''' <summary>
     ''' Exports whatever the grid currently shows to a temporary file and opens it with the
     ''' default program. Excel 2007 to 2016 get .xlsx and 2003 gets .xls. Any other version only
-    ''' shows a message, and only IO errors are caught.
+    ''' shows a message, and a failure to write or open the file shows its message.
     ''' </summary>
     Private Sub UltraButtonExcel_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim tmpver As Integer = Common.VersionOfExcel
@@ -175,7 +175,7 @@ Partial Public Class Composition
             Try
                 exporter.Export(xamDataGrid1, excelfile, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, exportOptions)
                 Process.Start(excelfile)
-            Catch ioex As System.IO.IOException
+            Catch ioex As Exception
                 System.Windows.MessageBox.Show(ioex.Message)
             End Try
         ElseIf (tmpver = 2003) Then
@@ -183,7 +183,7 @@ Partial Public Class Composition
             Try
                 exporter.Export(xamDataGrid1, excelfile, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, exportOptions)
                 Process.Start(excelfile)
-            Catch ioex As System.IO.IOException
+            Catch ioex As Exception
                 System.Windows.MessageBox.Show(ioex.Message)
             End Try
         Else

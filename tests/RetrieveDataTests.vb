@@ -92,6 +92,9 @@ Public Class RetrieveDataTests
         Assert.Equal("Slug", table.Rows(0)(27))
         Assert.Equal(3.0, CDbl(table.Rows(0)("SourcePres")), 6)
         Assert.Equal("Property1", table.Columns("UpstreamMachNo").ExtendedProperties("DataType"))
+        ' The velocity limits are marked by end, whatever language the headers are shown in.
+        Assert.Equal("Property2", table.Columns("DownstreamLiquidVelocity").ExtendedProperties("DataType"))
+        Assert.Equal("Property1", New RetrieveData().GetResultDataforKODrums().Columns("UpstreamVapourVelocity").ExtendedProperties("DataType"))
     End Sub
 
     <Fact>

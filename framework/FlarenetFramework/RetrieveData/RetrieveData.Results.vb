@@ -20,9 +20,9 @@ Namespace FlarenetFramework
             {"PressureDrop", "PressureDrop", "", ""}, {"UpstreamTotalPressure", "Pressure", "", ""},
             {"DownstreamTotalPressure", "Pressure", "", ""}, {"UpstreamTemperature", "Temperature", "Temperature", "Property1"},
             {"DownstreamTemperature", "Temperature", "Temperature", "Property2"}, {"UpstreamMachNo", "", "MachNo", "Property1"},
-            {"DownstreamMachNo", "", "MachNo", "Property2"}, {"UpstreamVapourVelocity", "Velocity", "Velocity", ""},
-            {"DownstreamVapourVelocity", "Velocity", "Velocity", ""}, {"UpstreamLiquidVelocity", "Velocity", "Velocity", ""},
-            {"DownstreamLiquidVelocity", "Velocity", "Velocity", ""}, {"UpstreamRhoV2", "RhoV2", "RhoV2", "Property1"},
+            {"DownstreamMachNo", "", "MachNo", "Property2"}, {"UpstreamVapourVelocity", "Velocity", "Velocity", "Property1"},
+            {"DownstreamVapourVelocity", "Velocity", "Velocity", "Property2"}, {"UpstreamLiquidVelocity", "Velocity", "Velocity", "Property1"},
+            {"DownstreamLiquidVelocity", "Velocity", "Velocity", "Property2"}, {"UpstreamRhoV2", "RhoV2", "RhoV2", "Property1"},
             {"DownstreamRhoV2", "RhoV2", "RhoV2", "Property2"}, {"Noise", "Noise", "Noise", ""}, {"SPL", "Noise", "SPL", ""},
             {"Length", "Length", "", ""}, {"Elevation", "Length", "", ""}, {"InternalDiameter", "SmallLength", "", ""},
             {"SourcePres", "Pressure", "SourcePres", ""}, {"Duty", "Energy", "", ""}, {"WallThickness", "SmallLength", "", ""},
@@ -127,8 +127,8 @@ Namespace FlarenetFramework
             AddColumn(table, "OutletTemperature", GetType(Double), "Temperature", "Temperature", 0, "Property2")
             AddColumn(table, "MassFlow", GetType(Double), "MassFlow")
             AddColumn(table, "MolarFlow", GetType(Double), "MolarFlow")
-            AddColumn(table, "UpstreamVapourVelocity", GetType(Double), "Velocity", "Velocity")
-            AddColumn(table, "UpstreamLiquidVelocity", GetType(Double), "Velocity", "Velocity")
+            AddColumn(table, "UpstreamVapourVelocity", GetType(Double), "Velocity", "Velocity", 0, "Property1")
+            AddColumn(table, "UpstreamLiquidVelocity", GetType(Double), "Velocity", "Velocity", 0, "Property1")
             For Each drum As KODrum In Me.UnitOps(Of KODrum)()
                 Dim r As Result = drum.ResObj
                 AddUnitOpRow(table, drum, {drum.Name, Number(r.PresStatic(0)), Number(r.PresStatic(1)), Number(r.Temperature(0)),

@@ -45,7 +45,7 @@ Namespace Infragistics.Windows.DataPresenter
         Private m_SortDescending As Boolean
 
         Shared Sub New()
-            For Each cmd In {DataPresenterCommands.StartEditMode, DataPresenterCommands.CellBelow, DataPresenterCommands.CellNextByTab, DataPresenterCommands.DeleteSelectedDataRecords}
+            For Each cmd In {DataPresenterCommands.StartEditMode, DataPresenterCommands.CellBelow, DataPresenterCommands.CellNextByTab, DataPresenterCommands.DeleteSelectedDataRecords, DataPresenterCommands.EndEditModeAndDiscardChanges}
                 CommandManager.RegisterClassCommandBinding(GetType(DataPresenterBase), New CommandBinding(cmd, Sub(s, e) CType(s, DataPresenterBase).ExecuteCommand(CType(e.Command, RoutedCommand)), Sub(s, e) e.CanExecute = True))
             Next
         End Sub
@@ -572,6 +572,8 @@ Namespace Infragistics.Windows.DataPresenter
                 Return Me.MoveActive(1, 0)
             ElseIf command Is DataPresenterCommands.DeleteSelectedDataRecords Then
                 Return Me.DeleteSelected()
+            ElseIf command Is DataPresenterCommands.EndEditModeAndDiscardChanges Then
+                Return Me.EndEdit(False, False)
             End If
             Return False
         End Function
@@ -670,6 +672,7 @@ Namespace Infragistics.Windows.DataPresenter
         Public Shared ReadOnly CellBelow As New RoutedUICommand("Cell below", "CellBelow", GetType(DataPresenterCommands))
         Public Shared ReadOnly CellNextByTab As New RoutedUICommand("Next cell", "CellNextByTab", GetType(DataPresenterCommands))
         Public Shared ReadOnly DeleteSelectedDataRecords As New RoutedUICommand("Delete selected records", "DeleteSelectedDataRecords", GetType(DataPresenterCommands))
+        Public Shared ReadOnly EndEditModeAndDiscardChanges As New RoutedUICommand("End edit mode and discard changes", "EndEditModeAndDiscardChanges", GetType(DataPresenterCommands))
     End Class
 
 End Namespace

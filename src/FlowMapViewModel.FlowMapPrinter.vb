@@ -70,8 +70,9 @@ Partial Public Class FlowMapViewModel
             _Width = width
             _Height = height
             ' Printers are checked again on each call, because one may be added after
-            ' construction.
+            ' construction; the page constants are then read from it.
             If PrinterSettings.InstalledPrinters.Count > 0 Then
+                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintPreDialog.ShowDialog()
             Else
                 System.Windows.MessageBox.Show(ResourcesMessage.Message_NoPrinter, "Warning")
@@ -85,6 +86,7 @@ Partial Public Class FlowMapViewModel
             _Width = width
             _Height = height
             If PrinterSettings.InstalledPrinters.Count > 0 Then
+                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintDocument.Print()
             Else
                 System.Windows.MessageBox.Show(ResourcesMessage.Message_NoPrinter, "Warning")
@@ -152,6 +154,7 @@ Partial Public Class FlowMapViewModel
             Dim map As Bitmap = Resources.aspenone_white
             ' The logo's right edge lines up with the right edge of the content area.
             g.DrawImage(map, LeftMargin + PageContentWidth - map.Width, TopMargin)
+            map.Dispose()
             g.DrawString("Version 38.0.0.380", DefaultPrintingFont, DefaultForeBrush,
                          CSng(LeftMargin + PageContentWidth / 3), CSng(TopMargin + DefaultRowHeight * 2))
             g.DrawString("User Name:", DefaultPrintingFont, DefaultForeBrush,
@@ -187,9 +190,14 @@ Partial Public Class FlowMapViewModel
             ' 600x400 map at 750 wide prints 500 tall. The stream must stay open until the page is
             ' drawn, and is read from its start, also when the page is drawn again.
             _ImageStream.Position = 0
-            g.DrawImage(System.Drawing.Image.FromStream(_ImageStream),
-                        CSng(LeftMargin), CSng(TopMargin + DefaultRowHeight * 12),
-                        CSng(PageContentWidth), CSng(_Height * PageContentWidth / _Width))
+            Using flowMap As System.Drawing.Image = System.Drawing.Image.FromStream(_ImageStream)
+                g.DrawImage(flowMap,
+                            CSng(LeftMargin), CSng(TopMargin + DefaultRowHeight * 12),
+                            CSng(PageContentWidth), CSng(_Height * PageContentWidth / _Width))
+            End Using
+            fontTitle.Dispose()
+            fontSmallTitle.Dispose()
+            fontTableHeader.Dispose()
 
             OnePagePrintFinished(g)
 
@@ -210,6 +218,7 @@ Partial Public Class FlowMapViewModel
             ' The print time uses the current culture's date format.
             Dim strFootRight As String = "Printed At " & DateTime.Now.ToString(Globalization.CultureInfo.CurrentCulture.DateTimeFormat)
             g.DrawString(strFootRight, DefaultPrintingFont, DefaultForeBrush, New RectangleF(LeftMargin, TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight * 2, PageContentWidth, DefaultRowHeight))
+            p.Dispose()
 
         End Sub
 

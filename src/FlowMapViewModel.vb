@@ -176,14 +176,15 @@ Public Class FlowMapViewModel
 
             If Not String.IsNullOrEmpty(dlg.FileName) Then
                 ' File.Create replaces an existing file; the dialog has already asked before
-                ' overwriting.
-                Dim fs = File.Create(dlg.FileName)
+                ' overwriting. A file that cannot be created shows the failure message too.
+                Dim fs As FileStream = Nothing
                 Try
+                    fs = File.Create(dlg.FileName)
                     encoder.Save(fs)
                 Catch ex As Exception
                     MessageBox.Show(String.Format(CultureInfo.InvariantCulture, "{0} {1}!", ResourcesMessage.Message_FailtoSave, dlg.FileName))
                 Finally
-                    fs.Close()
+                    If fs IsNot Nothing Then fs.Close()
                 End Try
             End If
         End If
@@ -202,10 +203,11 @@ Public Class FlowMapViewModel
         If SelectedPipe Is Nothing Then Return
         Dim imageStream As MemoryStream = GetImageStream(element)
         Try
-            ' A printing error ends the command with no message. The stream is closed either way,
-            ' and only after the printer returns.
+            ' A printing error ends the command with its message. The stream is closed either
+            ' way, and only after the printer returns.
             _Printer.Preview(SelectedPipe.Name, imageStream, element.ActualWidth, element.ActualHeight)
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         Finally
             If imageStream IsNot Nothing Then
                 imageStream.Close()
@@ -219,6 +221,7 @@ Public Class FlowMapViewModel
         Try
             _Printer.Print(SelectedPipe.Name, imageStream, element.ActualWidth, element.ActualHeight)
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         Finally
             If imageStream IsNot Nothing Then
                 imageStream.Close()

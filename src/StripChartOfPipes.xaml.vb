@@ -321,9 +321,9 @@ Partial Public Class StripChartOfPipes
 
     Private Sub GenerateSerieOfPlot(ByVal args As ChangeTheSeriesOfPlotEventArgs)
 
-        ' The branch is chosen by the ScrParent carried in the event arguments, not by
-        ' m_ScreenParent, so every published event is handled against this control's current
-        ' tables.
+        ' Every open chart receives the published event. A chart with no pipe results, or one
+        ' showing another screen's tables, has nothing to redraw for it.
+        If m_tableExpandedBB Is Nothing OrElse args.ScrParent <> m_ScreenParent Then Return
         Select Case args.ScrParent
             Case Common.en_ScreenParent.Composition
                 GenerateSeriesForComposition(args.SelectedProperty)
@@ -694,6 +694,7 @@ Partial Public Class StripChartOfPipes
         Try
             _Printer.Print(m_ChartHeader, stream, element.ActualWidth, element.ActualHeight)
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         Finally
             If stream IsNot Nothing Then
                 ' The stream is closed as soon as Print returns, so the printer has to consume it

@@ -165,6 +165,8 @@ Partial Public Class StripChartProfile
         myPlot.Series.Clear()
         Dim listStack = New List(Of SeriesItemObject)()
         _ListStack = listStack
+        ' The table row of each plotted point, parallel to listStack.
+        Dim pointRows = New List(Of Integer)()
         If index >= 0 Then
 
 
@@ -228,6 +230,7 @@ Partial Public Class StripChartProfile
                 If index + 1 < SourceTable.Rows(index2).ItemArray.Count AndAlso SourceTable.Rows(index2).Item(index + 1).ToString <> "" Then    ' it could be a blank string for profile cutoff
                     newitem.SeriesItemValue = Double.Parse(SourceTable.Rows(index2).Item(index + 1).ToString)
                     listStack.Add(newitem)
+                    pointRows.Add(index2)
                 End If
 
             Next
@@ -301,49 +304,31 @@ Partial Public Class StripChartProfile
                 Dim templAllow2 As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
 
 
-                ' count steps by 2 because each pipe takes an inlet and an outlet point in
-                ' listStack. For example, the third pipe uses listStack(4) and listStack(5). The
-                ' count < listStack.Count test stops adding limits once the plotted points run
-                ' out.
-                Dim count As Integer = 0
+                ' count steps by 2 because each pipe takes two table rows, its inlet and its
+                ' outlet; row 0 is the source. For example, the third pipe has rows 5 and 6. A
+                ' row left out of listStack as blank gets no limits, so the limit points stay
+                ' in step with the plotted points.
+                Dim count As Integer = 1
                 For Each pp In _viewmodel._FlowPathDict(_viewmodel.SelectedSource)
-                    Dim p1 = New SeriesItemObject
-                    Dim p1r = New SeriesItemObject
-                    Dim p2 = New SeriesItemObject
-                    Dim p2r = New SeriesItemObject
-                    If count < listStack.Count Then
+                    For Each point As Integer In {pointRows.IndexOf(count), pointRows.IndexOf(count + 1)}
+                        If point < 0 Then Continue For
+                        Dim p1 = New SeriesItemObject
+                        Dim p2 = New SeriesItemObject
+                        p1.NoteName = listStack(point).NoteName
+                        p2.NoteName = listStack(point).NoteName
                         If pp.Material = Common.en_Material.GAS_MATERIAL Then
-                            p1.NoteName = listStack(count).NoteName
                             p1.SeriesItemValue = maxTemp
-                            p2.NoteName = listStack(count).NoteName
                             p2.SeriesItemValue = minTemp
-                            p1r.NoteName = listStack(count + 1).NoteName
-                            p1r.SeriesItemValue = maxTemp
-                            p2r.NoteName = listStack(count + 1).NoteName
-                            p2r.SeriesItemValue = minTemp
-                            ' Minimum values go into templAllow1, which feeds templ4, the
-                            ' min-allowable line. Maximum values go into templAllow2, which feeds
-                            ' templ3.
-                            templAllow1.Add(p2)
-                            templAllow1.Add(p2r)
-                            templAllow2.Add(p1)
-                            templAllow2.Add(p1r)
                         Else
-                            p1.NoteName = listStack(count).NoteName
                             p1.SeriesItemValue = solidMaxTemp
-                            p2.NoteName = listStack(count).NoteName
                             p2.SeriesItemValue = solidMinTemp
-                            p1r.NoteName = listStack(count + 1).NoteName
-                            p1r.SeriesItemValue = solidMaxTemp
-                            p2r.NoteName = listStack(count + 1).NoteName
-                            p2r.SeriesItemValue = solidMinTemp
-                            templAllow1.Add(p2)
-                            templAllow1.Add(p2r)
-                            templAllow2.Add(p1)
-                            templAllow2.Add(p1r)
                         End If
-
-                    End If
+                        ' Minimum values go into templAllow1, which feeds templ4, the
+                        ' min-allowable line. Maximum values go into templAllow2, which feeds
+                        ' templ3.
+                        templAllow1.Add(p2)
+                        templAllow2.Add(p1)
+                    Next
                     count += 2
 
                 Next

@@ -620,15 +620,17 @@ Public Class ViewProfileViewModel
 
                 If Not String.IsNullOrEmpty(dlg.FileName) Then
                     ' Creates or truncates the file. OverwritePrompt has already asked the user
-                    ' before replacing one.
-                    Dim stream As FileStream = File.Create(dlg.FileName)
+                    ' before replacing one. A file that cannot be created shows the failure
+                    ' message too.
+                    Dim stream As FileStream = Nothing
                     Try
+                        stream = File.Create(dlg.FileName)
                         encoder.Save(stream)
                     Catch ex As Exception
                         MessageBox.Show(String.Format(CultureInfo.InvariantCulture, "{0} {1}!", FnetResources.ResourcesMessage.Message_FailtoSave, dlg.FileName))
                     Finally
                         ' Close the stream
-                        stream.Close()
+                        If stream IsNot Nothing Then stream.Close()
                     End Try
                 End If
             End If
@@ -653,9 +655,9 @@ Public Class ViewProfileViewModel
             If dlg.ShowDialog() <> Forms.DialogResult.None Then
                 If Not String.IsNullOrEmpty(dlg.FileName) Then
                     ' The Using block closes the file on the error path as well. The message box
-                    ' only reports the failure.
-                    Using txt As StreamWriter = File.CreateText(dlg.FileName)
-                        Try
+                    ' only reports the failure, also of a file that cannot be created.
+                    Try
+                        Using txt As StreamWriter = File.CreateText(dlg.FileName)
                             Dim count As Integer = _SourcesTable.Columns.Count
 
                             For Each row As DataRow In _SourcesTable.Rows
@@ -682,10 +684,10 @@ Public Class ViewProfileViewModel
                             Next 'row
 
                             txt.Flush()
-                        Catch ex As Exception
-                            MessageBox.Show(String.Format(CultureInfo.InvariantCulture, "{0} {1}!", FnetResources.ResourcesMessage.Message_FailtoSave, dlg.FileName))
-                        End Try
-                    End Using
+                        End Using
+                    Catch ex As Exception
+                        MessageBox.Show(String.Format(CultureInfo.InvariantCulture, "{0} {1}!", FnetResources.ResourcesMessage.Message_FailtoSave, dlg.FileName))
+                    End Try
                 End If
             End If
         End If
@@ -709,13 +711,14 @@ Public Class ViewProfileViewModel
     ''' <param name="element">View profile control.</param>
     Private Sub Preview(element As FrameworkElement)
 
-        ' Printing errors are swallowed. The stream is closed only after Preview returns, because
-        ' the modal preview reads it while it is open.
+        ' Printing errors show their message. The stream is closed only after Preview returns,
+        ' because the modal preview reads it while it is open.
         If IsShowProfile Then
             Dim imageStream = GetImageStream(element)
             Try
                 _Printer.Preview(DirectCast(SelectedSource, UnitOperationBase).Name, imageStream, element.ActualWidth, element.ActualHeight)
             Catch ex As Exception
+                MessageBox.Show(ex.Message)
             Finally
                 If imageStream IsNot Nothing Then imageStream.Close()
             End Try
@@ -735,6 +738,7 @@ Public Class ViewProfileViewModel
             Try
                 _Printer.Print(DirectCast(SelectedSource, UnitOperationBase).Name, imageStream, element.ActualWidth, element.ActualHeight)
             Catch ex As Exception
+                MessageBox.Show(ex.Message)
             Finally
                 If imageStream IsNot Nothing Then imageStream.Close()
             End Try
@@ -829,7 +833,7 @@ Public Class ViewProfileViewModel
 
         ''' <summary>
         ''' Page constants are read once, from the default printer, when the printer is constructed.
-        ''' With no printer installed they all stay zero.
+        ''' With no printer installed they stay zero until a preview or print finds one.
         ''' </summary>
         Public Sub New()
             InitializePrintingConstants()
@@ -864,8 +868,10 @@ Public Class ViewProfileViewModel
             _Height = height
 
 
-            ' Without an installed printer only a warning is shown and no dialog opens.
+            ' Without an installed printer only a warning is shown and no dialog opens. A printer
+            ' added after construction gives the page constants now.
             If (PrinterSettings.InstalledPrinters.Count > 0) Then
+                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintPreDialog.ShowDialog()
             Else
                 MessageBox.Show(FnetResources.ResourcesMessage.Message_NoPrinter, "Warning")
@@ -889,6 +895,7 @@ Public Class ViewProfileViewModel
             _Height = height
 
             If (PrinterSettings.InstalledPrinters.Count > 0) Then
+                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintDocument.Print()
             Else
                 MessageBox.Show(FnetResources.ResourcesMessage.Message_NoPrinter, "Warning")
@@ -978,6 +985,7 @@ Public Class ViewProfileViewModel
             Dim img As Bitmap = FnetResources.Resources.aspenone_white
             ' Places the logo so its right edge meets the right edge of the content area.
             g.DrawImage(img, LeftMargin + PageContentWidth - img.Width, TopMargin)
+            img.Dispose()
 
             g.DrawString("Version 38.0.0.380", DefaultPrintingFont,
                           DefaultForeBrush, LeftMargin + PageContentWidth / 3, TopMargin + DefaultRowHeight * 2)
@@ -1011,7 +1019,12 @@ Public Class ViewProfileViewModel
             ' ratio kept. An element 600 by 400 printed 750 wide becomes 500 high. The stream is
             ' read from its start, also when the page is drawn again.
             _ImageStream.Position = 0
-            g.DrawImage(Drawing.Image.FromStream(_ImageStream), LeftMargin, TopMargin + DefaultRowHeight * 12, PageContentWidth, CSng(_Height * PageContentWidth / _Width))
+            Using chart As Drawing.Image = Drawing.Image.FromStream(_ImageStream)
+                g.DrawImage(chart, LeftMargin, TopMargin + DefaultRowHeight * 12, PageContentWidth, CSng(_Height * PageContentWidth / _Width))
+            End Using
+            font.Dispose()
+            font1.Dispose()
+            font2.Dispose()
 
             OnePagePrintFinished(g)
         End Sub
@@ -1033,6 +1046,7 @@ Public Class ViewProfileViewModel
             g.DrawString(str, DefaultPrintingFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin), CSng(TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight), CSng(PageContentWidth), CSng(DefaultRowHeight)))
             ' The timestamp uses the current culture's date format.
             g.DrawString("Printed At " + DateTime.Now.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat), DefaultPrintingFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin), CSng(TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight * 2), CSng(PageContentWidth), CSng(DefaultRowHeight)))
+            summaryLine.Dispose()
         End Sub
 
 #End Region

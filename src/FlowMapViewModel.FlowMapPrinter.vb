@@ -70,9 +70,8 @@ Partial Public Class FlowMapViewModel
             _Width = width
             _Height = height
             ' Printers are checked again on each call, because one may be added after
-            ' construction; the page constants are then read from it.
+            ' construction.
             If PrinterSettings.InstalledPrinters.Count > 0 Then
-                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintPreDialog.ShowDialog()
             Else
                 System.Windows.MessageBox.Show(ResourcesMessage.Message_NoPrinter, "Warning")
@@ -86,7 +85,6 @@ Partial Public Class FlowMapViewModel
             _Width = width
             _Height = height
             If PrinterSettings.InstalledPrinters.Count > 0 Then
-                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintDocument.Print()
             Else
                 System.Windows.MessageBox.Show(ResourcesMessage.Message_NoPrinter, "Warning")
@@ -138,7 +136,9 @@ Partial Public Class FlowMapViewModel
 #Region "Root Printing methods"
 
         Private Sub PrintDocument_PrintPage(sender As Object, e As PrintPageEventArgs)
-            ' HasMorePages is never set, so every print job ends after this one page.
+            ' HasMorePages is never set, so every print job ends after this one page. A printer
+            ' added after construction gives the page constants now.
+            If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
             DrawHeader(e.Graphics)
         End Sub
 

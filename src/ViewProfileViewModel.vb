@@ -868,10 +868,8 @@ Public Class ViewProfileViewModel
             _Height = height
 
 
-            ' Without an installed printer only a warning is shown and no dialog opens. A printer
-            ' added after construction gives the page constants now.
+            ' Without an installed printer only a warning is shown and no dialog opens.
             If (PrinterSettings.InstalledPrinters.Count > 0) Then
-                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintPreDialog.ShowDialog()
             Else
                 MessageBox.Show(FnetResources.ResourcesMessage.Message_NoPrinter, "Warning")
@@ -895,7 +893,6 @@ Public Class ViewProfileViewModel
             _Height = height
 
             If (PrinterSettings.InstalledPrinters.Count > 0) Then
-                If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
                 _PrintDocument.Print()
             Else
                 MessageBox.Show(FnetResources.ResourcesMessage.Message_NoPrinter, "Warning")
@@ -966,7 +963,9 @@ Public Class ViewProfileViewModel
         ''' <param name="e">The print page parameters</param>
         ''' <remarks></remarks>
         Private Sub PrintDocument_PrintPage(ByVal sender As Object, ByVal e As Drawing.Printing.PrintPageEventArgs)
-            ' e.HasMorePages is never set, so the document is always a single page.
+            ' e.HasMorePages is never set, so the document is always a single page. A printer added
+            ' after construction gives the page constants now.
+            If DefaultPrintingFont Is Nothing Then InitializePrintingConstants()
             DrawHeader(e.Graphics)
         End Sub
 

@@ -103,10 +103,6 @@ Namespace FlarenetFramework.Common
         Tank = 2
     End Enum
 
-End Namespace
-
-Namespace FlarenetFramework.Common
-
     ''' <summary>
     ''' Standard relief-valve orifice letters.
     ''' </summary>

@@ -24,7 +24,7 @@ Namespace FlarenetFramework
         Private Sub OnVariableHistoryListChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
             If e.NewItems Is Nothing Then Return
             For Each history As VariableHistory In e.NewItems
-                history.Histrory.AddRange(Enumerable.Repeat(-32767.0, Math.Max(0, Me.m_TimeArray.Count - history.Histrory.Count)))
+                history.Histrory.AddRange(Enumerable.Repeat(SimVarBase(Of Double).UnsetValue, Math.Max(0, Me.m_TimeArray.Count - history.Histrory.Count)))
             Next
         End Sub
 

@@ -140,9 +140,9 @@ Namespace FlarenetFramework
                 End If
                 If value IsNot Nothing Then Return [Enum].ToObject(type, value)
             ElseIf type Is GetType(Boolean) Then
-                Dim flag As Boolean
+                Dim parsed As Boolean
                 If text Is Nothing AndAlso value IsNot Nothing Then Return Convert.ToBoolean(value, CultureInfo.CurrentCulture)
-                If Boolean.TryParse(text, flag) Then Return flag
+                If Boolean.TryParse(text, parsed) Then Return parsed
                 Throw New FormatException(String.Format("'{0}' is not True or False for {1}.", text, prop.Name))
             ElseIf type Is GetType(String) Then
                 If value Is Nothing Then Return String.Empty

@@ -119,16 +119,16 @@ Public Module SampleCase
         For Each source As SourceBase In c.GetUnitOps().OfType(Of SourceBase)()
             source.SrcData.PresCalc.InternalValue = pressure(source)
             ' The source's own results (sources grid and summary): those at the inlet of its outlet pipe, no tail pipe.
-            Dim outletPipe As Result = pipes.First(Function(x) x.GetConnectionObjectByPosition(ConnectionPosition.From) Is source).ResObj
+            Dim outletPipeResult As Result = pipes.First(Function(x) x.GetConnectionObjectByPosition(ConnectionPosition.From) Is source).ResObj
             For i As Integer = 0 To 1
                 source.ResObj.PresStatic(i).InternalValue = pressure(source)
-                source.ResObj.PresTotal(i).InternalValue = outletPipe.PresTotal(0).InternalValue
+                source.ResObj.PresTotal(i).InternalValue = outletPipeResult.PresTotal(0).InternalValue
                 source.ResObj.Temperature(i).InternalValue = source.SrcData.TempCalc.InternalValue
-                source.ResObj.MachNo(i).InternalValue = outletPipe.MachNo(0).InternalValue
-                source.ResObj.VelVap(i).InternalValue = outletPipe.VelVap(0).InternalValue
-                source.ResObj.RhoV2(i).InternalValue = outletPipe.RhoV2(0).InternalValue
+                source.ResObj.MachNo(i).InternalValue = outletPipeResult.MachNo(0).InternalValue
+                source.ResObj.VelVap(i).InternalValue = outletPipeResult.VelVap(0).InternalValue
+                source.ResObj.RhoV2(i).InternalValue = outletPipeResult.RhoV2(0).InternalValue
             Next
-            source.ResObj.Noise.InternalValue = outletPipe.Noise.InternalValue
+            source.ResObj.Noise.InternalValue = outletPipeResult.Noise.InternalValue
             ' A source above its allowable back pressure flags every pipe on its path (the overview reads pipes).
             For Each p As Pipe In pipes.Where(Function(x) source.SrcData.FlowPath.ContainsKey(x.UID))
                 p.ResObj.ProbSourcePres = p.ResObj.ProbSourcePres OrElse pressure(source) > source.SrcData.PresAllow.InternalValue

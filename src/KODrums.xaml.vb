@@ -130,33 +130,33 @@ Public Class KODrums
             Dim CurentCellDataKey As String = m_Table.Columns.Item(TheCell.Field.Index).ExtendedProperties.Item("DataKey")
             Dim CurentCellDataType As String = m_Table.Columns.Item(TheCell.Field.Index).ExtendedProperties.Item("DataType")
             Dim TheFound As Boolean = False
-            ' DataKey is matched case-sensitively and DataType ignoring case; Property1 reads flag
-            ' index 0 and Property2 index 1.
+            ' DataKey is matched case-sensitively and DataType ignoring case; Property1 reads the
+            ' upstream begin flag and Property2 the downstream end one.
             If (String.Compare(CurentCellDataKey, "MachNo") = 0) Then
                If (String.Compare(CurentCellDataType, "Property1", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbMachNo(0)
+                  TheFound = TheUO.ResObj.ProbMachNo(en_ResultsLocation.UpstreamTPBegin)
                ElseIf (String.Compare(CurentCellDataType, "Property2", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbMachNo(1)
+                  TheFound = TheUO.ResObj.ProbMachNo(en_ResultsLocation.DownstreamTPEnd)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "RhoV2") = 0) Then
                If (String.Compare(CurentCellDataType, "Property1", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbRhoV2(0)
+                  TheFound = TheUO.ResObj.ProbRhoV2(en_ResultsLocation.UpstreamTPBegin)
                ElseIf (String.Compare(CurentCellDataType, "Property2", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbRhoV2(1)
+                  TheFound = TheUO.ResObj.ProbRhoV2(en_ResultsLocation.DownstreamTPEnd)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "Temperature") = 0) Then
                If (String.Compare(CurentCellDataType, "Property1", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbTemp(0)
+                  TheFound = TheUO.ResObj.ProbTemp(en_ResultsLocation.UpstreamTPBegin)
                ElseIf (String.Compare(CurentCellDataType, "Property2", True) = 0) Then
-                  TheFound = TheUO.ResObj.ProbTemp(1)
+                  TheFound = TheUO.ResObj.ProbTemp(en_ResultsLocation.DownstreamTPEnd)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "Velocity") = 0) Then
                ' The end comes from DataType, as for the other limits, not from the localised
                ' header text built in RefreshDataInternal.
                If (String.Compare(CurentCellDataType, "Property1", True) = 0) Then
-                  TheFound = IIf(TheUO.ResObj.ProbVelVap(0) OrElse TheUO.ResObj.ProbVelLiq(0), True, False)
+                  TheFound = IIf(TheUO.ResObj.ProbVelVap(en_ResultsLocation.UpstreamTPBegin) OrElse TheUO.ResObj.ProbVelLiq(en_ResultsLocation.UpstreamTPBegin), True, False)
                ElseIf (String.Compare(CurentCellDataType, "Property2", True) = 0) Then
-                  TheFound = IIf(TheUO.ResObj.ProbVelVap(1) OrElse TheUO.ResObj.ProbVelLiq(1), True, False)
+                  TheFound = IIf(TheUO.ResObj.ProbVelVap(en_ResultsLocation.DownstreamTPEnd) OrElse TheUO.ResObj.ProbVelLiq(en_ResultsLocation.DownstreamTPEnd), True, False)
                End If
             ElseIf (String.Compare(CurentCellDataKey, "Noise") = 0) Then
                TheFound = TheUO.ResObj.ProbNoise

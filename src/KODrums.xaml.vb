@@ -115,7 +115,7 @@ Public Class KODrums
          xamDataGrid1.RecordContainerGenerationMode = Infragistics.Windows.Controls.ItemContainerGenerationMode.Recycle
          xamDataGrid1.RecordLoadMode = RecordLoadMode.LoadOnDemand
          ' Pins the first column to the left edge; this throws if the layout has no fields.
-         CType(fieldLayout.Fields(0), FieldItem).FixedLocation = FixedFieldLocation.FixedToNearEdge
+         fieldLayout.Fields(0).FixedLocation = FixedFieldLocation.FixedToNearEdge
          xamDataGrid1.FieldLayoutSettings.FixedFieldUIType = FixedFieldUIType.None
          xamDataGrid1.FieldSettings.DataValueChangedNotificationsActive = True
       End If

@@ -129,7 +129,7 @@ Partial Public Class Composition
 
     Private Sub CustomizeGrid(ByVal fieldLayout As Infragistics.Windows.DataPresenter.FieldLayout)
 
-        If CInt(xamDataGrid1.FieldLayouts.Count) > 0 Then
+        If xamDataGrid1.FieldLayouts.Count > 0 Then
             ' Cell values are formatted with the thread's current culture. Keyboard input on
             ' the current thread is switched to en-US.
             xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)

@@ -201,8 +201,8 @@ Public Class KODrums
             dpExcelExporter.Export(xamDataGrid1, FileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, exportOptions)
             'show excel
             Process.Start(FileName)
-         Catch exIO As Exception
-            MessageBox.Show(exIO.Message)
+         Catch ex As Exception
+            MessageBox.Show(ex.Message)
          End Try
       ElseIf (excelVersion = 2003) Then
          Dim FileName = Common.GetTempFileName(".xls")
@@ -210,8 +210,8 @@ Public Class KODrums
             dpExcelExporter.Export(xamDataGrid1, FileName, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, exportOptions)
             'show excel
             Process.Start(FileName)
-         Catch exIO As Exception
-            MessageBox.Show(exIO.Message)
+         Catch ex As Exception
+            MessageBox.Show(ex.Message)
          End Try
       Else
          MessageBox.Show(ResourcesMessage.Message_Wrong_Excel_Version)

@@ -175,16 +175,16 @@ Partial Public Class Composition
             Try
                 exporter.Export(xamDataGrid1, excelfile, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, exportOptions)
                 Process.Start(excelfile)
-            Catch ioex As Exception
-                System.Windows.MessageBox.Show(ioex.Message)
+            Catch ex As Exception
+                System.Windows.MessageBox.Show(ex.Message)
             End Try
         ElseIf (tmpver = 2003) Then
             Dim excelfile As String = Common.GetTempFileName(".xls")
             Try
                 exporter.Export(xamDataGrid1, excelfile, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, exportOptions)
                 Process.Start(excelfile)
-            Catch ioex As Exception
-                System.Windows.MessageBox.Show(ioex.Message)
+            Catch ex As Exception
+                System.Windows.MessageBox.Show(ex.Message)
             End Try
         Else
             System.Windows.MessageBox.Show(ResourcesMessage.Message_Wrong_Excel_Version)

@@ -92,8 +92,8 @@ Partial Public Class Messages
     Private Sub xamDataGrid_FieldLayoutInitialized(ByVal sender As Object, ByVal e As Events.FieldLayoutInitializedEventArgs)
         ' All five grids share this handler, so the sender tells which grid's layout is being
         ' set up.
-        Dim xamDataGrid1 As XamDataGrid = DirectCast(sender, XamDataGrid)
-        CustomizeGrid(xamDataGrid1, e.FieldLayout)
+        Dim xamDataGrid As XamDataGrid = DirectCast(sender, XamDataGrid)
+        CustomizeGrid(xamDataGrid, e.FieldLayout)
     End Sub
 
     ''' <summary>

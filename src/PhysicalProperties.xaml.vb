@@ -5,16 +5,16 @@ Public Class PhysicalProperties
     ''' <summary>
     ''' Holds every row, with the columns renamed to their localised headings.
     ''' </summary>
-    Dim table1 As DataTable = Nothing
+    Dim tableExpanded As DataTable = Nothing
     ''' <summary>
     ''' Holds only the rows whose first column has a value. This is the filled-rows view shown
     ''' by default.
     ''' </summary>
-    Dim table2 As DataTable = Nothing
+    Dim tableCollapsed As DataTable = Nothing
 
     ''' <summary>
-    ''' True while table1 (all rows) is bound and the button shows "-". False while table2 is
-    ''' bound and it shows "+".
+    ''' True while tableExpanded (all rows) is bound and the button shows "-". False while
+    ''' tableCollapsed is bound and it shows "+".
     ''' </summary>
     Dim clickedFlag As Boolean = False
     Public Event RowDoubleClick(ByVal sender As Object, ByVal args As FlarenetInfrastructure.DataGridRowDoubleClickEventArgs)
@@ -40,10 +40,10 @@ Public Class PhysicalProperties
     End Sub
     Private Sub RefreshDataInternal()
         Dim retriveData = New FlarenetFramework.RetrieveData()
-        table1 = retriveData.GetNullablePhysicalPropertiesDataTable()
+        tableExpanded = retriveData.GetNullablePhysicalPropertiesDataTable()
         Dim row As DataRow
         'table changing
-        For Each column As DataColumn In table1.Columns
+        For Each column As DataColumn In tableExpanded.Columns
             Dim localText As String = FnetResources.ResourceHelper.GetString("Column_" & column.ColumnName)
             ' If the lookup returns the key itself, the raw column name is used. A column with
             ' a UnitType then gets the unit on a second line, e.g. "Heading" + CRLF +
@@ -51,28 +51,28 @@ Public Class PhysicalProperties
             If String.Compare("Column_" & column.ColumnName, localText, True) = 0 Then
                 localText = column.ColumnName
             End If
-            Dim unitType As String = CType(table1.Columns(column.Ordinal).ExtendedProperties("UnitType"), String)
+            Dim unitType As String = CType(tableExpanded.Columns(column.Ordinal).ExtendedProperties("UnitType"), String)
             If Not String.IsNullOrEmpty(unitType) Then
                 localText = localText & vbCrLf & "(" & FlarenetFramework.XmlUtility.GetUnitString(unitType) & ")"
             End If
             column.ColumnName = localText
         Next
 
-        ' Clone copies only the schema with the renamed columns, so table2 starts with no
-        ' rows.
-        table2 = table1.Clone()
+        ' Clone copies only the schema with the renamed columns, so tableCollapsed starts with
+        ' no rows.
+        tableCollapsed = tableExpanded.Clone()
 
 
-        For Each row In table1.Rows
+        For Each row In tableExpanded.Rows
             ' Only rows with a value in the first column are copied to the filled-rows view.
             If Not row(0) Is DBNull.Value AndAlso CStr(row(0)) <> "" Then
-                table2.ImportRow(row)
+                tableCollapsed.ImportRow(row)
             End If
 
         Next
-        table2.AcceptChanges()
+        tableCollapsed.AcceptChanges()
         xamDataGrid1.DataSource = Nothing
-        xamDataGrid1.DataSource = table2.DefaultView
+        xamDataGrid1.DataSource = tableCollapsed.DefaultView
         ' Resets the toggle to match the filled-rows table just bound.
         Extend.Content = "+"
         clickedFlag = False
@@ -81,10 +81,10 @@ Public Class PhysicalProperties
 
     Private Sub UltraButtonExtend_Click(sender As Object, e As EventArgs)
         If (clickedFlag) Then
-            xamDataGrid1.DataSource = table2.DefaultView
+            xamDataGrid1.DataSource = tableCollapsed.DefaultView
             Extend.Content = "+"
         Else
-            xamDataGrid1.DataSource = table1.DefaultView
+            xamDataGrid1.DataSource = tableExpanded.DefaultView
             Extend.Content = "-"
         End If
         clickedFlag = Not clickedFlag

@@ -361,13 +361,13 @@ Partial Public Class PipeDetailResult
         ' Excel 2007 to 2016 get .xlsx and 2003 gets .xls. Any other detected version exports
         ' nothing.
         If excelVersion = 2007 Or excelVersion = 2010 Or excelVersion = 2013 Or excelVersion = 2016 Then
-            Dim file1 As String = Common.GetTempFileName(".xlsx")
+            Dim fileName As String = Common.GetTempFileName(".xlsx")
 
             Try
-                exporter.Export(xamDataGrid1, file1, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, options)
+                exporter.Export(xamDataGrid1, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, options)
                 ' The temp file opens in the program associated with its extension. A failure
                 ' is caught and shown.
-                Process.Start(file1)
+                Process.Start(fileName)
             Catch ex As Exception
                 Windows.MessageBox.Show(ex.Message)
             End Try
@@ -375,11 +375,11 @@ Partial Public Class PipeDetailResult
         End If
 
         If excelVersion = 2003 Then
-            Dim file2 As String = Common.GetTempFileName(".xls")
+            Dim fileName As String = Common.GetTempFileName(".xls")
 
             Try
-                exporter.Export(xamDataGrid1, file2, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, options)
-                Process.Start(file2)
+                exporter.Export(xamDataGrid1, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, options)
+                Process.Start(fileName)
             Catch ex As Exception
                 Windows.MessageBox.Show(ex.Message)
             End Try

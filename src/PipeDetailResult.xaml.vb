@@ -144,8 +144,7 @@ Partial Public Class PipeDetailResult
         ' The summary table takes only the schema. Its rows are copied below from rows that
         ' have a value in the first column.
         m_tableCollapsed = m_tableExpanded.Clone()
-        Dim rows As DataRowCollection = m_tableExpanded.Rows
-        For Each row As DataRow In rows
+        For Each row As DataRow In m_tableExpanded.Rows
             If row(0) IsNot DBNull.Value AndAlso CStr(row(0)) <> "" Then
                 m_tableCollapsed.ImportRow(row)
             End If
@@ -176,8 +175,7 @@ Partial Public Class PipeDetailResult
         Next
 
         m_tableCollapsed = m_tableExpanded.Clone()
-        Dim rows As DataRowCollection = m_tableExpanded.Rows
-        For Each row As DataRow In rows
+        For Each row As DataRow In m_tableExpanded.Rows
             If row(0) IsNot DBNull.Value AndAlso CStr(row(0)) <> "" Then
                 m_tableCollapsed.ImportRow(row)
             End If

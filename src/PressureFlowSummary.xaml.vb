@@ -223,12 +223,12 @@ Public Class PressureFlowSummary
                     If (Not backupStyle Is Nothing) Then
                         ' The new style is based on the field's editor style, so its other setters
                         ' are kept and only the foreground turns red.
-                        Dim style1 As New Style(backupStyle.TargetType, backupStyle)
+                        Dim newStyle As New Style(backupStyle.TargetType, backupStyle)
                         Dim setter As New Setter()
                         setter.Property = Control.ForegroundProperty
                         setter.Value = Brushes.Red
-                        style1.Setters.Add(setter)
-                        cell.EditorStyle = style1
+                        newStyle.Setters.Add(setter)
+                        cell.EditorStyle = newStyle
                     Else
                         cell.EditorStyle = TryCast(xamDataGrid1.TryFindResource("profit1"), Style)
                     End If

@@ -281,20 +281,20 @@ Public Class DoubleComparer
 
     Private Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
 
-        Dim data1 As String = CType(x, String)
-        Dim data2 As String = CType(y, String)
+        Dim xText As String = CType(x, String)
+        Dim yText As String = CType(y, String)
 
-        Dim Check1 As Boolean = (data1).Equals("")
-        Dim Check2 As Boolean = (data2).Equals("")
+        Dim xIsEmpty As Boolean = (xText).Equals("")
+        Dim yIsEmpty As Boolean = (yText).Equals("")
 
         ' Two empty values compare equal.
-        If Check1 Or Check2 Then
-            If Check1 AndAlso Not Check2 Then
+        If xIsEmpty Or yIsEmpty Then
+            If xIsEmpty AndAlso Not yIsEmpty Then
                 Return -1
-            ElseIf Check2 AndAlso Not Check1 Then
+            ElseIf yIsEmpty AndAlso Not xIsEmpty Then
                 Return 1
-            ElseIf Check1 Then
-                If Check2 Then
+            ElseIf xIsEmpty Then
+                If yIsEmpty Then
                     Return 0
                 End If
             End If

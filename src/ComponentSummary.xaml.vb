@@ -24,21 +24,21 @@ Partial Public Class SourceSummary
             Dim research As New FlarenetFramework.RetrieveData
             m_Table = research.GetSourceSummaryTable()
             For Each col As System.Data.DataColumn In m_Table.Columns
-                Dim strTemp As String
-                strTemp = FnetResources.ResourceHelper.GetString("Column_" + col.ColumnName)
+                Dim headerText As String
+                headerText = FnetResources.ResourceHelper.GetString("Column_" + col.ColumnName)
                 ' A missing resource comes back as the key itself, compared case-insensitively, so
                 ' the raw column name is kept.
-                If String.Compare("Column_" + col.ColumnName, strTemp, True) = 0 Then
-                    strTemp = col.ColumnName
+                If String.Compare("Column_" + col.ColumnName, headerText, True) = 0 Then
+                    headerText = col.ColumnName
                 End If
-                Dim strUnits As String = m_Table.Columns(col.Ordinal).ExtendedProperties("UnitType")
-                If Not String.IsNullOrEmpty(strUnits) Then
+                Dim unitType As String = m_Table.Columns(col.Ordinal).ExtendedProperties("UnitType")
+                If Not String.IsNullOrEmpty(unitType) Then
                     ' A column with a unit type gets a two-line header, the name and then the unit
                     ' in parentheses; LabelHeight 60 leaves room for both.
-                    strTemp = strTemp + Chr(13) + Chr(10) + "(" + FlarenetFramework.XmlUtility.GetUnitString(strUnits) + ")"
+                    headerText = headerText + Chr(13) + Chr(10) + "(" + FlarenetFramework.XmlUtility.GetUnitString(unitType) + ")"
                 End If
                 ' This renames the columns of the table just loaded.
-                col.ColumnName = strTemp
+                col.ColumnName = headerText
             Next
             ' Cleared first so the grid binds the new view afresh.
             xamDataGrid1.DataSource = Nothing
@@ -60,17 +60,17 @@ Partial Public Class SourceSummary
         Dim table As DataTable
         table = research.GetSourceSummaryTable()
         For Each col As System.Data.DataColumn In table.Columns
-            Dim strTemp As String
-            strTemp = FnetResources.ResourceHelper.GetString("Column_" + col.ColumnName)
+            Dim headerText As String
+            headerText = FnetResources.ResourceHelper.GetString("Column_" + col.ColumnName)
             ' A missing resource comes back as the key itself, so the raw column name is kept.
-            If String.Compare("Column_" + col.ColumnName, strTemp, True) = 0 Then
-                strTemp = col.ColumnName
+            If String.Compare("Column_" + col.ColumnName, headerText, True) = 0 Then
+                headerText = col.ColumnName
             End If
-            Dim strUnits As String = table.Columns(col.Ordinal).ExtendedProperties("UnitType")
-            If Not String.IsNullOrEmpty(strUnits) Then
-                strTemp = strTemp + Chr(13) + Chr(10) + "(" + FlarenetFramework.XmlUtility.GetUnitString(strUnits) + ")"
+            Dim unitType As String = table.Columns(col.Ordinal).ExtendedProperties("UnitType")
+            If Not String.IsNullOrEmpty(unitType) Then
+                headerText = headerText + Chr(13) + Chr(10) + "(" + FlarenetFramework.XmlUtility.GetUnitString(unitType) + ")"
             End If
-            col.ColumnName = strTemp
+            col.ColumnName = headerText
         Next
         ' Clone copies only the columns, so the grid gets translated headers but no rows, and
         ' stays empty until a case exists.

@@ -95,8 +95,7 @@ Partial Public Class SourceSummary
             ' Display formatting follows the current culture, while keyboard input is set to
             ' en-US.
             xamDataGrid1.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
-            Dim ime As Windows.Input.InputLanguageManager = Windows.Input.InputLanguageManager.Current
-            ime.CurrentInputLanguage = System.Globalization.CultureInfo.GetCultureInfo("en-US")
+            Windows.Input.InputLanguageManager.Current.CurrentInputLanguage = System.Globalization.CultureInfo.GetCultureInfo("en-US")
             fieldLayout.FieldSettings.LabelHeight = 60
 
             xamDataGrid1.RecordContainerGenerationMode = Infragistics.Windows.Controls.ItemContainerGenerationMode.Virtualize

@@ -50,20 +50,20 @@ Partial Public Class Composition
             Dim GetData As New FlarenetFramework.RetrieveData
             data = GetData.GetMoleFractionsDataTable
             For Each dc As DataColumn In data.Columns
-                Dim str As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
+                Dim headerText As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
                 ' If the lookup comes back equal to its key, ignoring case, the raw column
                 ' name is kept. For example, "Column_Name" returned for column "Name" leaves
                 ' the column as "Name".
-                If String.Compare("Column_" & dc.ColumnName, str, True) = 0 Then str = dc.ColumnName
-                dc.ColumnName = str
+                If String.Compare("Column_" & dc.ColumnName, headerText, True) = 0 Then headerText = dc.ColumnName
+                dc.ColumnName = headerText
             Next
         Else
             Dim GetData As New FlarenetFramework.RetrieveData
             data = GetData.GetMassFractionsDataTable
             For Each dc As DataColumn In data.Columns
-                Dim str As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
-                If String.Compare("Column_" & dc.ColumnName, str, True) = 0 Then str = dc.ColumnName
-                dc.ColumnName = str
+                Dim headerText As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
+                If String.Compare("Column_" & dc.ColumnName, headerText, True) = 0 Then headerText = dc.ColumnName
+                dc.ColumnName = headerText
             Next
         End If
         data = data.Clone()
@@ -84,17 +84,17 @@ Partial Public Class Composition
             Dim GetData As New FlarenetFramework.RetrieveData
             data = GetData.GetMoleFractionsDataTable()
             For Each dc As DataColumn In data.Columns
-                Dim str As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
-                If String.Compare("Column_" & dc.ColumnName, str, True) = 0 Then str = dc.ColumnName
-                dc.ColumnName = str
+                Dim headerText As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
+                If String.Compare("Column_" & dc.ColumnName, headerText, True) = 0 Then headerText = dc.ColumnName
+                dc.ColumnName = headerText
             Next
         Else
             Dim GetData As New FlarenetFramework.RetrieveData
             data = GetData.GetMassFractionsDataTable()
             For Each dc As DataColumn In data.Columns
-                Dim str As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
-                If String.Compare("Column_" & dc.ColumnName, str, True) = 0 Then str = dc.ColumnName
-                dc.ColumnName = str
+                Dim headerText As String = ResourceHelper.GetString("Column_" & dc.ColumnName)
+                If String.Compare("Column_" & dc.ColumnName, headerText, True) = 0 Then headerText = dc.ColumnName
+                dc.ColumnName = headerText
             Next
         End If
         ' The view is cleared before the new one is assigned, so the grid always rebinds to

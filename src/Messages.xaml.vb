@@ -92,8 +92,8 @@ Partial Public Class Messages
     Private Sub xamDataGrid_FieldLayoutInitialized(ByVal sender As Object, ByVal e As Events.FieldLayoutInitializedEventArgs)
         ' All five grids share this handler, so the sender tells which grid's layout is being
         ' set up.
-        Dim xamDataGrid As XamDataGrid = DirectCast(sender, XamDataGrid)
-        CustomizeGrid(xamDataGrid, e.FieldLayout)
+        Dim grid As XamDataGrid = DirectCast(sender, XamDataGrid)
+        CustomizeGrid(grid, e.FieldLayout)
     End Sub
 
     ''' <summary>

@@ -270,12 +270,12 @@ Public Class Nodes
     ''' </summary>
     Private Sub OnValueChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object))
 
-        Dim iPress = CType(sender, XamDataGrid)
+        Dim grid = CType(sender, XamDataGrid)
 
-        If iPress.ActiveCell Is Nothing Then
+        If grid.ActiveCell Is Nothing Then
 
         Else
-            If iPress.ActiveCell.IsInEditMode = False Then
+            If grid.ActiveCell.IsInEditMode = False Then
                 e.OriginalSource.StartEditMode()
                 e.OriginalSource.EndEditMode(True, True)
             End If
@@ -339,11 +339,11 @@ Public Class Nodes
                 ' The Ignore value arrives as the string "True" or "False", matching the combo
                 ' values, so it is compared as text.
                 If key = "Ignore" Then
-                    Dim LookupRecord = e.Cell.Record
+                    Dim record = e.Cell.Record
                     If e.Cell.Value.ToString = "True" Then
-                        GrayoutRecord(LookupRecord)
+                        GrayoutRecord(record)
                     Else
-                        RestoreBlackRecord(LookupRecord)
+                        RestoreBlackRecord(record)
                     End If
                 End If
 

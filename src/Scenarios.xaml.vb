@@ -87,15 +87,15 @@ Partial Public Class Scenarios
                ' The result is treated as missing when it equals the key, ignoring case; the raw
                ' column name is used instead. With a UnitType, a column "X" becomes "X(unit)".
                ' Field lookups elsewhere depend on this exact form.
-               Dim str As String = FnetResources.ResourceHelper.GetString("Column_" & col.ColumnName)
-               If String.Compare("Column_" & col.ColumnName, str, True) = 0 Then
-                   str = col.ColumnName
+               Dim caption As String = FnetResources.ResourceHelper.GetString("Column_" & col.ColumnName)
+               If String.Compare("Column_" & col.ColumnName, caption, True) = 0 Then
+                   caption = col.ColumnName
                End If
                Dim strUnitType As String = m_Table.Columns(col.Ordinal).ExtendedProperties("UnitType")
                If Not (String.IsNullOrEmpty(strUnitType)) Then
-                   str &= "(" & XmlUtility.GetUnitString(strUnitType) & ")"
+                   caption &= "(" & XmlUtility.GetUnitString(strUnitType) & ")"
                End If
-               col.ColumnName = str
+               col.ColumnName = caption
            Next
            ' Clearing first makes the grid drop the previous view before the new table's view is
            ' bound.
@@ -111,15 +111,15 @@ Partial Public Class Scenarios
            m_DictionaryScens = CType(m_Table.ExtendedProperties("Scens"), Dictionary(Of Integer, Scenario))
            'Popular columns titles
            For Each col As DataColumn In m_Table.Columns
-               Dim str As String = FnetResources.ResourceHelper.GetString("Column_" & col.ColumnName)
-               If String.Compare("Column_" & col.ColumnName, str, True) = 0 Then
-                   str = col.ColumnName
+               Dim caption As String = FnetResources.ResourceHelper.GetString("Column_" & col.ColumnName)
+               If String.Compare("Column_" & col.ColumnName, caption, True) = 0 Then
+                   caption = col.ColumnName
                End If
                Dim strUnitType As String = m_Table.Columns(col.Ordinal).ExtendedProperties("UnitType")
                If Not (String.IsNullOrEmpty(strUnitType)) Then
-                   str &= "(" & XmlUtility.GetUnitString(strUnitType) & ")"
+                   caption &= "(" & XmlUtility.GetUnitString(strUnitType) & ")"
                End If
-               col.ColumnName = str
+               col.ColumnName = caption
            Next
            'Clear data for defining layout.
            m_Table = m_Table.Clone()
@@ -191,33 +191,33 @@ Partial Public Class Scenarios
                    End If
                    'Get format info 
                    Dim nStyle As New Style()
-                   Dim s1 As New Setter()
-                   Dim key As String = XmlUtility.GetFormat("Scenario", m_Table.Columns(field.Name).ExtendedProperties("DataKey"))
-                   s1.Property = XamNumericEditor.FormatProperty
-                   s1.Value = key
-                   nStyle.Setters.Add(s1)
-                   Dim s2 As New Setter()
-                   s2.Property = XamMaskedEditor.MaskProperty
+                   Dim formatSetter As New Setter()
+                   Dim numberFormat As String = XmlUtility.GetFormat("Scenario", m_Table.Columns(field.Name).ExtendedProperties("DataKey"))
+                   formatSetter.Property = XamNumericEditor.FormatProperty
+                   formatSetter.Value = numberFormat
+                   nStyle.Setters.Add(formatSetter)
+                   Dim maskSetter As New Setter()
+                   maskSetter.Property = XamMaskedEditor.MaskProperty
                    Dim nDec As Integer
-                   ' The first character of the key is dropped and the rest is parsed as the
+                   ' The first character of the format is dropped and the rest is parsed as the
                    ' decimal count, so "f3" gives 3 and the mask "{double:-10.3}". CInt throws if
                    ' the rest is not a number.
-                   If Not String.IsNullOrEmpty(key) AndAlso key.IndexOf("f") > -1 Then
-                       nDec = CInt(key.Remove(0, 1))
-                       s2.Value = "{double:-10." & nDec & "}"
-                   ElseIf Not String.IsNullOrEmpty(key) AndAlso key.IndexOf("e") > -1 Then
-                       nDec = CInt(key.Remove(0, 1))
-                       s2.Value = "{double:-10." & nDec & "}"
+                   If Not String.IsNullOrEmpty(numberFormat) AndAlso numberFormat.IndexOf("f") > -1 Then
+                       nDec = CInt(numberFormat.Remove(0, 1))
+                       maskSetter.Value = "{double:-10." & nDec & "}"
+                   ElseIf Not String.IsNullOrEmpty(numberFormat) AndAlso numberFormat.IndexOf("e") > -1 Then
+                       nDec = CInt(numberFormat.Remove(0, 1))
+                       maskSetter.Value = "{double:-10." & nDec & "}"
                    Else
-                       s2.Value = key
+                       maskSetter.Value = numberFormat
                    End If
-                   nStyle.Setters.Add(s2)
-                   Dim s3 As New Setter()
-                   s3.Property = XamMaskedEditor.PromptCharProperty
+                   nStyle.Setters.Add(maskSetter)
+                   Dim promptSetter As New Setter()
+                   promptSetter.Property = XamMaskedEditor.PromptCharProperty
                    ' A prompt character of Chr(0) leaves unfilled mask positions blank.
                    Dim temp As Char = Chr(0)
-                   s3.Value = temp
-                   nStyle.Setters.Add(s3)
+                   promptSetter.Value = temp
+                   nStyle.Setters.Add(promptSetter)
                    nStyle.TargetType = GetType(XamNumericEditor)
                    field.Settings.EditAsType = t
                    field.Settings.EditorType = GetType(XamNumericEditor)
@@ -297,8 +297,8 @@ Partial Public Class Scenarios
                                    ' SourceName exactly for the match.
                                    srcData.Ignored = CBool(e.Editor.Value)
                                    Dim nActiveCount As Integer
-                                   For Each sourceData1 As SourceData In scen.SourceData
-                                       If (Not sourceData1.Ignored) Then 'True means it is disabled
+                                   For Each source As SourceData In scen.SourceData
+                                       If (Not source.Ignored) Then 'True means it is disabled
                                            nActiveCount += 1
                                        End If
                                    Next
@@ -317,11 +317,11 @@ Partial Public Class Scenarios
                            End If
 
                        Else
-                           Dim var As Object = e.Editor.Value
+                           Dim value As Object = e.Editor.Value
                            ' An empty string from Validate means the value passed. Any other text
                            ' rejects the edit, and the cell keeps its old value.
-                           If String.IsNullOrEmpty(scen.Validate(dataKey, var, 0)) Then
-                               scen.SetPropertyValue(dataKey, var)
+                           If String.IsNullOrEmpty(scen.Validate(dataKey, value, 0)) Then
+                               scen.SetPropertyValue(dataKey, value)
                                If String.Equals(dataKey, FnetResources.Resources.Column_name) Then
                                    RaiseEvent NodeUpdatedFromGrid(Me)
                                End If
@@ -349,9 +349,9 @@ Partial Public Class Scenarios
 	''' <param name="e">The <see cref="ToolTipEventArgs"/> instance containing the event data.</param>
 	Private Sub CVP_ToolTipOpening(ByVal sender As Object, ByVal e As ToolTipEventArgs)
 		If sender.[GetType]().Equals(GetType(CellValuePresenter)) AndAlso sender IsNot Nothing Then
-			Dim toolTip As CellValuePresenter = CType(sender, CellValuePresenter)
+			Dim presenter As CellValuePresenter = CType(sender, CellValuePresenter)
 			' Cells whose tooltip text is blank show no tooltip.
-			If String.IsNullOrEmpty(toolTip.ToolTip.ToString().Trim()) Then
+			If String.IsNullOrEmpty(presenter.ToolTip.ToString().Trim()) Then
 				e.Handled = True
 			End If
 		End If
@@ -364,9 +364,9 @@ Partial Public Class Scenarios
 		' The active record's DataItemIndex is the same dictionary key that EditModeEnding
 		' uses.
 		Dim active As Integer = CType(xamDataGrid1.ActiveRecord, DataRecord).DataItemIndex
-		Dim scen As List(Of BaseObject) = New List(Of BaseObject)()
-		scen.Add(m_DictionaryScens(active))
-		Dim editorWindow As Window = New ScenarioEditor(scen)
+		Dim objects As List(Of BaseObject) = New List(Of BaseObject)()
+		objects.Add(m_DictionaryScens(active))
+		Dim editorWindow As Window = New ScenarioEditor(objects)
 		editorWindow.Title = "Scenario Editor"
 		editorWindow.Owner = Application.Current.MainWindow
 		editorWindow.WindowStartupLocation = WindowStartupLocation.CenterOwner
@@ -403,65 +403,65 @@ Partial Public Class Scenarios
 
        End Sub
        Private Sub xamDataGrid1_PreviewKeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
-           Dim ds As XamDataGrid = CType(sender, XamDataGrid)
-           If ds.ActiveCell IsNot Nothing AndAlso Not ds.ActiveCell.IsInEditMode Then
+           Dim grid As XamDataGrid = CType(sender, XamDataGrid)
+           If grid.ActiveCell IsNot Nothing AndAlso Not grid.ActiveCell.IsInEditMode Then
                Select Case e.Key
                    Case Key.Enter 'Enter
                        ' The move to the row below is posted so it runs after this key event
                        ' finishes.
-                       Me.Dispatcher.BeginInvoke(Sub() Go2NextRow(ds))
+                       Me.Dispatcher.BeginInvoke(Sub() Go2NextRow(grid))
                        e.Handled = True
                    Case Key.Escape 'Escape
-                       ds.ActiveCell.EndEditMode()
+                       grid.ActiveCell.EndEditMode()
                        e.Handled = True
                    Case Key.Right 'Right
                        ' At the last field the key is swallowed so the active cell stays put.
                        ' Otherwise edit mode ends and the grid navigates as usual.
-                       If ds.ActiveCell.Field.Index = ds.FieldLayouts(0).Fields().Count - 1 Then
+                       If grid.ActiveCell.Field.Index = grid.FieldLayouts(0).Fields().Count - 1 Then
                            e.Handled = True
                        Else
-                           ds.ActiveCell.EndEditMode()
+                           grid.ActiveCell.EndEditMode()
                        End If
                    Case Key.Left 'Left
-                       If ds.ActiveCell.Field.Index = 0 Then
+                       If grid.ActiveCell.Field.Index = 0 Then
                            e.Handled = True
                        Else
-                           ds.ActiveCell.EndEditMode()
+                           grid.ActiveCell.EndEditMode()
                        End If
 
                    Case Key.Tab
                        If e.KeyboardDevice.Modifiers = ModifierKeys.Shift Then
-                           If ds.ActiveCell.Field.Index = 0 Then
+                           If grid.ActiveCell.Field.Index = 0 Then
                                e.Handled = True
                            Else
-                               ds.ActiveCell.EndEditMode()
+                               grid.ActiveCell.EndEditMode()
                            End If
                        Else
                            'Shift is Not Down
-                           If ds.ActiveCell.Field.Index = ds.FieldLayouts(0).Fields().Count - 1 Then
+                           If grid.ActiveCell.Field.Index = grid.FieldLayouts(0).Fields().Count - 1 Then
                                e.Handled = True
                            Else
-                               ds.ActiveCell.EndEditMode()
+                               grid.ActiveCell.EndEditMode()
                            End If
                        End If
                    Case Key.Up 'Up
-                       If ds.ActiveRecord.Index = 0 Then
+                       If grid.ActiveRecord.Index = 0 Then
                            e.Handled = True
                        Else
-                           ds.ActiveCell.EndEditMode()
+                           grid.ActiveCell.EndEditMode()
                        End If
                    Case Key.Down
                        ' The last data item stops Down from moving past the final row.
-                       If ds.ActiveRecord.Index = ds.DataItems.Count - 1 Then
+                       If grid.ActiveRecord.Index = grid.DataItems.Count - 1 Then
                            e.Handled = True
                        Else
-                           ds.ActiveCell.EndEditMode()
+                           grid.ActiveCell.EndEditMode()
                        End If
                    Case Else
                        ' Any unmodified key starts editing, so typing goes straight into the
                        ' cell.
                        If Keyboard.Modifiers = ModifierKeys.None Then
-                           ds.ExecuteCommand(DataPresenterCommands.StartEditMode)
+                           grid.ExecuteCommand(DataPresenterCommands.StartEditMode)
                        End If
                End Select
 

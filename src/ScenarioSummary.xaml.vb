@@ -35,7 +35,7 @@ Public Class ScenarioSummary
 
     Public Sub RefreshData()
         Dim dataRetriever As New FlarenetFramework.RetrieveData
-        Dim tmpSources As List(Of String) = dataRetriever.GetAllSourceNames()
+        Dim sourceNames As List(Of String) = dataRetriever.GetAllSourceNames()
         Dim previousIndex As Integer = 0
         If Sources.SelectedItem Is Nothing Then
             Sources.SelectedIndex = 0
@@ -44,12 +44,12 @@ Public Class ScenarioSummary
         End If
 
         ' Populate the Sources here to avoid making a second call later to obtain the sources
-        Sources.ItemsSource = tmpSources
+        Sources.ItemsSource = sourceNames
 
         ' When nothing was selected, or the selected index is past the end of a shorter list, the
         ' first source is loaded; with no sources, an empty name is passed.
-        If previousIndex >= tmpSources.Count Then previousIndex = 0
-        Dim detailsDataTable As DataTable = dataRetriever.GetScenarioSummaryTable(If(tmpSources.Count > 0, tmpSources(previousIndex), String.Empty))
+        If previousIndex >= sourceNames.Count Then previousIndex = 0
+        Dim detailsDataTable As DataTable = dataRetriever.GetScenarioSummaryTable(If(sourceNames.Count > 0, sourceNames(previousIndex), String.Empty))
 
 
         ' With no sources the grid is emptied and no greying is attempted.
@@ -131,26 +131,26 @@ Public Class ScenarioSummary
 
 
     Private Sub UltraButtonExcel_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Dim Excel__Version As Integer = VersionOfExcel()
+        Dim excelVersion As Integer = VersionOfExcel()
         Dim exporter As New DataPresenterExcelExporter
-        Dim option1 As New ExportOptions
+        Dim options As New ExportOptions
         ' Excel 2007 to 2016 get .xlsx, 2003 gets .xls, and any other version only shows a
         ' message. A failure to write or open the file is reported to the user.
-        If Excel__Version = 2007 Or Excel__Version = 2010 Or Excel__Version = 2013 Or Excel__Version = 2016 Then
+        If excelVersion = 2007 Or excelVersion = 2010 Or excelVersion = 2013 Or excelVersion = 2016 Then
             Dim fileName As String = FlarenetFramework.Common.GetTempFileName(".xlsx")
             Try
-                exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel2007, option1)
+                exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel2007, options)
                 System.Diagnostics.Process.Start(fileName)
-            Catch IOE As Exception
-                MessageBox.Show(IOE.Message)
+            Catch ex As Exception
+                MessageBox.Show(ex.Message)
             End Try
-        ElseIf Excel__Version = 2003 Then
+        ElseIf excelVersion = 2003 Then
             Dim fileName As String = FlarenetFramework.Common.GetTempFileName(".xls")
             Try
-                exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel97To2003, option1)
+                exporter.Export(xamDataGrid1, fileName, WorkbookFormat.Excel97To2003, options)
                 System.Diagnostics.Process.Start(fileName)
-            Catch IOE As Exception
-                MessageBox.Show(IOE.Message)
+            Catch ex As Exception
+                MessageBox.Show(ex.Message)
             End Try
         Else
             MessageBox.Show(FnetResources.ResourcesMessage.Message_Wrong_Excel_Version)
@@ -162,15 +162,15 @@ Public Class ScenarioSummary
     Private Sub GrayoutIgnoredSources(ByRef table As DataTable)
         ' Row 4 holds each source's ignored flag; a source column is greyed only when that cell
         ' equals "Yes", so the table must have at least five rows.
-        Dim shouldBeGray As DataRow = table.Rows(4)
+        Dim ignoredRow As DataRow = table.Rows(4)
         For Each column As DataColumn In table.Columns
             ' Column 0 holds the detail names and is never greyed; source columns start at ordinal
             ' 1.
             If column.Ordinal > 0 Then
                 ' Grid fields are looked up by the same ordinal as the table columns, so their
                 ' order must match.
-                Dim nameField As Field = xamDataGrid1.DefaultFieldLayout.Fields(column.Ordinal)
-                Dim style As Style = nameField.Settings.EditorStyle
+                Dim sourceField As Field = xamDataGrid1.DefaultFieldLayout.Fields(column.Ordinal)
+                Dim style As Style = sourceField.Settings.EditorStyle
                 ' The new style is based on any existing editor style so its other setters are
                 ' kept while the foreground changes.
                 Dim newStyle As New Style(GetType(Infragistics.Windows.Editors.ValueEditor))
@@ -180,13 +180,13 @@ Public Class ScenarioSummary
                 End If
                 Dim setter As New Setter()
                 setter.Property = System.Windows.Controls.Control.ForegroundProperty
-                If shouldBeGray(column) = "Yes" Then
+                If ignoredRow(column) = "Yes" Then
                     setter.Value = Brushes.Gray
                 Else
                     setter.Value = Brushes.Black
                 End If
                 newStyle.Setters.Add(setter)
-                nameField.Settings.EditorStyle = newStyle
+                sourceField.Settings.EditorStyle = newStyle
             End If
         Next
     End Sub

@@ -215,8 +215,7 @@ Partial Public Class Scenarios
                    Dim promptSetter As New Setter()
                    promptSetter.Property = XamMaskedEditor.PromptCharProperty
                    ' A prompt character of Chr(0) leaves unfilled mask positions blank.
-                   Dim temp As Char = Chr(0)
-                   promptSetter.Value = temp
+                   promptSetter.Value = Chr(0)
                    nStyle.Setters.Add(promptSetter)
                    nStyle.TargetType = GetType(XamNumericEditor)
                    field.Settings.EditAsType = t

@@ -151,10 +151,10 @@ Partial Public Class FlowMapViewModel
             g.DrawString("Flare System Analyzer", fontTitle, DefaultForeBrush,
                          CSng(LeftMargin + PageContentWidth / 3), CSng(TopMargin + 0))
 
-            Dim map As Bitmap = Resources.aspenone_white
+            Dim logo As Bitmap = Resources.aspenone_white
             ' The logo's right edge lines up with the right edge of the content area.
-            g.DrawImage(map, LeftMargin + PageContentWidth - map.Width, TopMargin)
-            map.Dispose()
+            g.DrawImage(logo, LeftMargin + PageContentWidth - logo.Width, TopMargin)
+            logo.Dispose()
             g.DrawString("Version 38.0.0.380", DefaultPrintingFont, DefaultForeBrush,
                          CSng(LeftMargin + PageContentWidth / 3), CSng(TopMargin + DefaultRowHeight * 2))
             g.DrawString("User Name:", DefaultPrintingFont, DefaultForeBrush,

@@ -246,15 +246,15 @@ Public Class FlowMapViewModel
         ' is restored before the coordinates are published.
         FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(Common.en_Units.U_SI)
         'Upstream coordinate. y axis in flowmap starts at the bottom,  so -y = +y 
-        Dim upwardY As Double = result.VelLiq(0).Value / FeetFactor
-        Dim upwardX As Double = result.VelVap(0).Value / FeetFactor
+        Dim upstreamY As Double = result.VelLiq(0).Value / FeetFactor
+        Dim upstreamX As Double = result.VelVap(0).Value / FeetFactor
         'Downstream coordinate
-        Dim downY As Double = result.VelLiq(1).Value / FeetFactor
-        Dim downX As Double = result.VelVap(1).Value / FeetFactor
+        Dim downstreamY As Double = result.VelLiq(1).Value / FeetFactor
+        Dim downstreamX As Double = result.VelVap(1).Value / FeetFactor
         FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(oldUnit)
 
-        UpstreamCoordinate = New Point(upwardX, upwardY)
-        DownstreamCoordinate = New Point(downX, downY)
+        UpstreamCoordinate = New Point(upstreamX, upstreamY)
+        DownstreamCoordinate = New Point(downstreamX, downstreamY)
     End Sub
 
     Private Function GetImageStream(element As FrameworkElement) As MemoryStream

@@ -146,9 +146,9 @@ Public Class FlowMapViewModel
         If FlarenetApplication.Instance.CurrentCase.CurrentScenario.Dirty Then Return Nothing
         Dim foundPipes = New List(Of Pipe)()
         For Each candidate As Pipe In FlarenetApplication.Instance.CurrentCase.GetUnitOps().OfType(Of Pipe)()
-            ' Only pipes where neither mass nor molar flow equals -32767 are listed.
-            If candidate.ResObj.MassFlow.Value <> -32767 AndAlso
-                candidate.ResObj.MolarFlow.Value <> -32767 Then
+            ' Only pipes where neither mass nor molar flow is unset (-32767) are listed.
+            If candidate.ResObj.MassFlow.Value <> SimVarBase(Of Double).UnsetValue AndAlso
+                candidate.ResObj.MolarFlow.Value <> SimVarBase(Of Double).UnsetValue Then
 
                 foundPipes.Add(candidate)
             End If

@@ -491,7 +491,7 @@ Public Class ViewProfileViewModel
         newRow = table.NewRow()
         ' The source's own row fills only the name and its calculated pressure. The other cells
         ' stay DBNull.
-        newRow(0) = DirectCast(source, UnitOperationBase).Name
+        newRow(0) = source.Name
         newRow(1) = source.SrcData.PresCalc
         table.Rows.Add(newRow)
 
@@ -507,22 +507,22 @@ Public Class ViewProfileViewModel
             Dim result As Result = p.ResObj
             ' For the two-ended results, index 0 is the From end and 1 is the To end. MassFlow,
             ' MolarFlow and Noise hold a single value that is copied into both rows.
-            newRowFrom(1) = CObj(result.PresProp(0))
-            newRowTo(1) = CObj(result.PresProp(1))
-            newRowFrom(2) = CObj(result.Temperature(0))
-            newRowTo(2) = CObj(result.Temperature(1))
-            newRowFrom(3) = CObj(result.MassFlow)
-            newRowTo(3) = CObj(result.MassFlow)
-            newRowFrom(4) = CObj(result.MolarFlow)
-            newRowTo(4) = CObj(result.MolarFlow)
-            newRowFrom(5) = CObj(result.MachNo(0))
-            newRowTo(5) = CObj(result.MachNo(1))
-            newRowFrom(6) = CObj(result.Noise)
-            newRowTo(6) = CObj(result.Noise)
-            newRowFrom(7) = CObj(result.RhoV2(0))
-            newRowTo(7) = CObj(result.RhoV2(1))
-            newRowFrom(8) = CObj(result.PresTotal(0))
-            newRowTo(8) = CObj(result.PresTotal(1))
+            newRowFrom(1) = result.PresProp(0)
+            newRowTo(1) = result.PresProp(1)
+            newRowFrom(2) = result.Temperature(0)
+            newRowTo(2) = result.Temperature(1)
+            newRowFrom(3) = result.MassFlow
+            newRowTo(3) = result.MassFlow
+            newRowFrom(4) = result.MolarFlow
+            newRowTo(4) = result.MolarFlow
+            newRowFrom(5) = result.MachNo(0)
+            newRowTo(5) = result.MachNo(1)
+            newRowFrom(6) = result.Noise
+            newRowTo(6) = result.Noise
+            newRowFrom(7) = result.RhoV2(0)
+            newRowTo(7) = result.RhoV2(1)
+            newRowFrom(8) = result.PresTotal(0)
+            newRowTo(8) = result.PresTotal(1)
 
             ' Negative mass flow means flow runs from the To end to the From end. The rows are
             ' swapped so the table lists nodes in flow direction. Zero counts as forward.
@@ -537,10 +537,10 @@ Public Class ViewProfileViewModel
 
         'Add data of flow tip.
         If _TipDict.ContainsKey(source) AndAlso _TipDict(source) IsNot Nothing Then
-            Dim tip As FlareTip = DirectCast(_TipDict(source), FlareTip)
+            Dim tip As FlareTip = _TipDict(source)
             newRow = table.NewRow()
             newRow(0) = tip.Name
-            newRow(1) = DirectCast(tip.ResObj.PresStatic(1), Object)
+            newRow(1) = tip.ResObj.PresStatic(1)
             table.Rows.Add(newRow)
         End If
     End Sub
@@ -616,7 +616,7 @@ Public Class ViewProfileViewModel
                 Dim render As RenderTargetBitmap = GetRenderTargetBitmap(element)
 
                 Dim encoder As New JpegBitmapEncoder()
-                encoder.Frames.Add(BitmapFrame.Create(CType(render, BitmapSource)))
+                encoder.Frames.Add(BitmapFrame.Create(render))
 
                 If Not String.IsNullOrEmpty(dlg.FileName) Then
                     ' Creates or truncates the file. OverwritePrompt has already asked the user
@@ -716,7 +716,7 @@ Public Class ViewProfileViewModel
         If IsShowProfile Then
             Dim imageStream = GetImageStream(element)
             Try
-                _Printer.Preview(DirectCast(SelectedSource, UnitOperationBase).Name, imageStream, element.ActualWidth, element.ActualHeight)
+                _Printer.Preview(SelectedSource.Name, imageStream, element.ActualWidth, element.ActualHeight)
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
             Finally
@@ -736,7 +736,7 @@ Public Class ViewProfileViewModel
         If IsShowProfile Then
             Dim imageStream = GetImageStream(element)
             Try
-                _Printer.Print(DirectCast(SelectedSource, UnitOperationBase).Name, imageStream, element.ActualWidth, element.ActualHeight)
+                _Printer.Print(SelectedSource.Name, imageStream, element.ActualWidth, element.ActualHeight)
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
             Finally
@@ -920,12 +920,12 @@ Public Class ViewProfileViewModel
                 LeftMargin = _PrintDocument.DefaultPageSettings.Margins.Left
                 RightMargin = _PrintDocument.DefaultPageSettings.Margins.Right
                 ' we really want the smallest margins we can get to optimize the printable page area 
-                TopMargin /= CInt(2)
+                TopMargin /= 2
                 ' /= divides as a Double, then rounds back to Integer using banker's rounding. A
                 ' margin of 75 becomes 38, and 25 becomes 12.
-                LeftMargin /= CInt(2)
-                RightMargin /= CInt(2)
-                BottomMargin /= CInt(2)
+                LeftMargin /= 2
+                RightMargin /= 2
+                BottomMargin /= 2
 
                 ' this is in hundredths of an inch
                 ' We need to calc total paper size in pixels using the PrinterResolution which is in Dpi (dots per inch) 

@@ -390,16 +390,16 @@ Public Class ViewProfileViewModel
     ''' <param name="source">FlareNET source.</param>
     ''' <returns>List of pipes or compressors.</returns>
     Private Function GetFlowPath(source As SourceBase) As IList(Of Pipe)
-        Dim collection As Dictionary(Of Guid, UnitOperationBase).ValueCollection = source.SrcData.FlowPath.Values
+        Dim flowPath As Dictionary(Of Guid, UnitOperationBase).ValueCollection = source.SrcData.FlowPath.Values
         _TipDict(source) = Nothing
         ' The last value of the path, if any, is treated as its end. The type match is exact, so
         ' a type derived from FlareTip is not kept.
-        If collection.LastOrDefault() IsNot Nothing AndAlso collection.LastOrDefault.[GetType]().Equals(GetType(FlareTip)) Then
-            _TipDict(source) = DirectCast(collection.LastOrDefault, FlareTip)
+        If flowPath.LastOrDefault() IsNot Nothing AndAlso flowPath.LastOrDefault.[GetType]().Equals(GetType(FlareTip)) Then
+            _TipDict(source) = DirectCast(flowPath.LastOrDefault, FlareTip)
         End If
         ' Only Pipe instances are returned. The tip and any other unit operations on the path add
         ' no pipe rows.
-        Return collection.OfType(Of Pipe)().ToList()
+        Return flowPath.OfType(Of Pipe)().ToList()
     End Function
 
     ''' <summary>
@@ -977,9 +977,9 @@ Public Class ViewProfileViewModel
         Private Sub DrawHeader(ByVal g As Graphics)
 
             ' A title font 4 points larger than the 8 pt default, in bold.
-            Dim font = New Drawing.Font(DefaultPrintingFont.FontFamily, DefaultPrintingFont.Size + 4, Drawing.FontStyle.Bold, DefaultPrintingFont.Unit)
+            Dim fontTitle = New Drawing.Font(DefaultPrintingFont.FontFamily, DefaultPrintingFont.Size + 4, Drawing.FontStyle.Bold, DefaultPrintingFont.Unit)
 
-            g.DrawString("Aspen Flare System Analyzer", font, DefaultForeBrush, LeftMargin + PageContentWidth / 3, TopMargin)
+            g.DrawString("Aspen Flare System Analyzer", fontTitle, DefaultForeBrush, LeftMargin + PageContentWidth / 3, TopMargin)
 
             Dim img As Bitmap = FnetResources.Resources.aspenone_white
             ' Places the logo so its right edge meets the right edge of the content area.
@@ -1009,10 +1009,10 @@ Public Class ViewProfileViewModel
             ' The scenario is read at print time, not when the source was selected.
             g.DrawString(FlareNETApplication.Instance.CurrentCase.CurrentScenario.Name, DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + DefaultRowHeight * 7)
 
-            Dim font1 = New Drawing.Font(DefaultPrintingFont.FontFamily, DefaultPrintingFont.Size + 2, Drawing.FontStyle.Bold, DefaultPrintingFont.Unit)
-            g.DrawString("Profile for " + _SourceName, font1, DefaultForeBrush, LeftMargin + PageContentWidth / 3, TopMargin + DefaultRowHeight * 9)
+            Dim fontSmallTitle = New Drawing.Font(DefaultPrintingFont.FontFamily, DefaultPrintingFont.Size + 2, Drawing.FontStyle.Bold, DefaultPrintingFont.Unit)
+            g.DrawString("Profile for " + _SourceName, fontSmallTitle, DefaultForeBrush, LeftMargin + PageContentWidth / 3, TopMargin + DefaultRowHeight * 9)
 
-            Dim font2 = New Drawing.Font(DefaultPrintingFont, Drawing.FontStyle.Bold)
+            Dim fontTableHeader = New Drawing.Font(DefaultPrintingFont, Drawing.FontStyle.Bold)
 
             ' The chart starts 12 rows down and is scaled to the content width with its aspect
             ' ratio kept. An element 600 by 400 printed 750 wide becomes 500 high. The stream is
@@ -1021,9 +1021,9 @@ Public Class ViewProfileViewModel
             Using chart As Drawing.Image = Drawing.Image.FromStream(_ImageStream)
                 g.DrawImage(chart, LeftMargin, TopMargin + DefaultRowHeight * 12, PageContentWidth, CSng(_Height * PageContentWidth / _Width))
             End Using
-            font.Dispose()
-            font1.Dispose()
-            font2.Dispose()
+            fontTitle.Dispose()
+            fontSmallTitle.Dispose()
+            fontTableHeader.Dispose()
 
             OnePagePrintFinished(g)
         End Sub
@@ -1040,9 +1040,9 @@ Public Class ViewProfileViewModel
             ' the sizes above that is 1100 − 48 − 50 = 1002.
             g.DrawLine(summaryLine, LeftMargin, TotalPageHeight - DefaultPageBottomHeight - BottomMargin, LeftMargin + PageContentWidth, TotalPageHeight - DefaultPageBottomHeight - BottomMargin)
 
-            Dim str As String = FlarenetApplication.Instance.CurrentCase.CaseFileName
-            str += vbTab + "Page 1"
-            g.DrawString(str, DefaultPrintingFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin), CSng(TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight), CSng(PageContentWidth), CSng(DefaultRowHeight)))
+            Dim strFootLeft As String = FlarenetApplication.Instance.CurrentCase.CaseFileName
+            strFootLeft += vbTab + "Page 1"
+            g.DrawString(strFootLeft, DefaultPrintingFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin), CSng(TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight), CSng(PageContentWidth), CSng(DefaultRowHeight)))
             ' The timestamp uses the current culture's date format.
             g.DrawString("Printed At " + DateTime.Now.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat), DefaultPrintingFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin), CSng(TotalPageHeight - DefaultPageBottomHeight - BottomMargin + DefaultRowHeight * 2), CSng(PageContentWidth), CSng(DefaultRowHeight)))
             summaryLine.Dispose()

@@ -186,19 +186,19 @@ Partial Public Class StripChart
 
                         For i As Integer = iFirstIndex To iCountOfData - 1
 
-                            Dim timeInHour As Double
+                            Dim sampleTime As Double
                             Dim val As Double
                             ' -32767 marks a missing sample. It is plotted as 0 at the same time,
                             ' so the time axis keeps no gaps.
                             If varInfo.Histrory(i) <> -32767 Then
-                                timeInHour = Data.TimeArray(i)
+                                sampleTime = Data.TimeArray(i)
                                 val = varInfo.Histrory(i)
                             Else
-                                timeInHour = Data.TimeArray(i)
+                                sampleTime = Data.TimeArray(i)
                                 val = 0
                             End If
 
-                            psource.AddPoint(timeInHour, val)
+                            psource.AddPoint(sampleTime, val)
 
                         Next
                     End If
@@ -327,23 +327,23 @@ Partial Public Class StripChart
                     ' This must stay in the same format as where the series are created.
                     If ds.Tag.ToString() = varInfo.VariableReference.ObjectName + " " + varInfo.VariableReference.PropertyFriendlyName Then
                         Dim psource As IPlotDataStore = DirectCast(ds.DataSource, IPlotDataStore)
-                        Dim timeInHour As Double
+                        Dim sampleTime As Double
                         Dim val As Double
                         If varInfo.Histrory(iTimeIndex) <> -32767 Then
-                            timeInHour = Data.TimeArray(iTimeIndex)
+                            sampleTime = Data.TimeArray(iTimeIndex)
                             val = varInfo.Histrory(iTimeIndex)
                         Else
-                            timeInHour = Data.TimeArray(iTimeIndex)
+                            sampleTime = Data.TimeArray(iTimeIndex)
                             val = 0
                         End If
 
                         ' Once a series holds LoggerSize points, the oldest point is dropped
                         ' before each add, so the window keeps a fixed length.
                         If psource.Count < Data.LoggerSize Then
-                            psource.AddPoint(timeInHour, val)
+                            psource.AddPoint(sampleTime, val)
                         Else
                             psource.RemoveAt(0)
-                            psource.AddPoint(timeInHour, val)
+                            psource.AddPoint(sampleTime, val)
                         End If
 
                     End If
@@ -389,17 +389,17 @@ Partial Public Class StripChart
 
                     For i As Integer = iFirstIndex To count - 1
 
-                        Dim timeInHour As Double
+                        Dim sampleTime As Double
                         Dim val As Double
                         If varInfo.Histrory(i) <> -32767 Then
-                            timeInHour = Data.TimeArray(i)
+                            sampleTime = Data.TimeArray(i)
                             val = varInfo.Histrory(i)
                         Else
-                            timeInHour = Data.TimeArray(i)
+                            sampleTime = Data.TimeArray(i)
                             val = 0
                         End If
 
-                        psource.AddPoint(timeInHour, val)
+                        psource.AddPoint(sampleTime, val)
 
                     Next
                 End If

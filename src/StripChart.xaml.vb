@@ -220,7 +220,6 @@ Partial Public Class StripChart
 
     Private Sub GetTheInterval()
 
-        Dim Data As DataLoggerObject = Me.Data
         ' SampleInterval is read as "hh:mm:ss" and converted to seconds, so "00:01:30" gives 90.
         Dim time() As String = Data.SampleInterval.Split(":")
         Dim SampleInterval As Double = Double.Parse(Convert.ToInt32(time(0)) * 3600 + Convert.ToInt32(time(1)) * 60 + Convert.ToInt32(time(2)))
@@ -411,17 +410,14 @@ Partial Public Class StripChart
 
     Private Sub UpdateDataLoggerName(newName As String)
         Dim currentGraph = CType(plot.Frames(0).GraphLayout.Graph, Graph)
-        Dim newTitle As String
         ' Keeps the same title format that InitializePlotUI used.
-        newTitle = "Strip Chart - " + newName
-        currentGraph.Title = newTitle
+        currentGraph.Title = "Strip Chart - " + newName
         myPlot.Refresh()
     End Sub
 
     Private Sub UpdateDataLoggerSampleInterval()
         Dim currentSolver = FlarenetApplication.Instance.GetSolver.Dynamic
-        Dim Data As DataLoggerObject = m_DataLoggerObject
-        Dim time() As String = Data.SampleInterval.Split(":")
+        Dim time() As String = m_DataLoggerObject.SampleInterval.Split(":")
         Dim SampleInterval As Double = Double.Parse(Convert.ToInt32(time(0)) * 3600 + Convert.ToInt32(time(1)) * 60 + Convert.ToInt32(time(2)))
         Dim updateInterval As Double = currentSolver.Integrator.DisplayInterval.Value
 

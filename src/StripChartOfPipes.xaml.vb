@@ -347,15 +347,15 @@ Partial Public Class StripChartOfPipes
 
             Case "Pressure"
 
-                Dim DistSeriesMaxPoint As IDataSeries = Me.graphNew.NewDataSeries()
-                DistSeriesMaxPoint.SymbolStyle = SymbolStyle.Cross
-                DistSeriesMaxPoint.Tag = propertyOption + " F"
-                DistSeriesMaxPoint.Label = propertyOption + " F"
-                DistSeriesMaxPoint.LineColour = Colors.Red
-                DistSeriesMaxPoint.SymbolColour = Colors.Red
+                Dim series As IDataSeries = Me.graphNew.NewDataSeries()
+                series.SymbolStyle = SymbolStyle.Cross
+                series.Tag = propertyOption + " F"
+                series.Label = propertyOption + " F"
+                series.LineColour = Colors.Red
+                series.SymbolColour = Colors.Red
                 ' The points go into the new series' own data store, so each option rebuilds its
                 ' line from the current table.
-                Dim dataStore As IPlotDataStore = DistSeriesMaxPoint.DataSource
+                Dim dataStore As IPlotDataStore = series.DataSource
 
                 For i As Integer = 0 To Me.m_tableCollapsedBB.Rows.Count - 1
                     Dim xValue, yValue As Double
@@ -373,13 +373,13 @@ Partial Public Class StripChartOfPipes
 
             Case "Temperature"
 
-                Dim DistSeriesMaxPoint As IDataSeries = Me.graphNew.NewDataSeries()
-                DistSeriesMaxPoint.SymbolStyle = SymbolStyle.Cross
-                DistSeriesMaxPoint.Tag = propertyOption + " F"
-                DistSeriesMaxPoint.Label = propertyOption + " F"
-                DistSeriesMaxPoint.LineColour = Colors.Red
-                DistSeriesMaxPoint.SymbolColour = Colors.Red
-                Dim dataStore As IPlotDataStore = DistSeriesMaxPoint.DataSource
+                Dim series As IDataSeries = Me.graphNew.NewDataSeries()
+                series.SymbolStyle = SymbolStyle.Cross
+                series.Tag = propertyOption + " F"
+                series.Label = propertyOption + " F"
+                series.LineColour = Colors.Red
+                series.SymbolColour = Colors.Red
+                Dim dataStore As IPlotDataStore = series.DataSource
 
                 For i As Integer = 0 To Me.m_tableCollapsedBB.Rows.Count - 1
                     Dim xValue, yValue As Double
@@ -401,13 +401,13 @@ Partial Public Class StripChartOfPipes
 
             Case "Hold Up"
 
-                Dim DistSeriesMaxPoint As IDataSeries = Me.graphNew.NewDataSeries()
-                DistSeriesMaxPoint.SymbolStyle = SymbolStyle.Cross
-                DistSeriesMaxPoint.Tag = propertyOption + " L"
-                DistSeriesMaxPoint.Label = propertyOption + " L"
-                DistSeriesMaxPoint.LineColour = Colors.Red
-                DistSeriesMaxPoint.SymbolColour = Colors.Red
-                Dim dataStore As IPlotDataStore = DistSeriesMaxPoint.DataSource
+                Dim series As IDataSeries = Me.graphNew.NewDataSeries()
+                series.SymbolStyle = SymbolStyle.Cross
+                series.Tag = propertyOption + " L"
+                series.Label = propertyOption + " L"
+                series.LineColour = Colors.Red
+                series.SymbolColour = Colors.Red
+                Dim dataStore As IPlotDataStore = series.DataSource
 
                 '' the holdup data is the same for all phases of a block, so the
                 '' holdup data in the last row of each block is plotted, which is shown as liquid
@@ -608,29 +608,29 @@ Partial Public Class StripChartOfPipes
         f.SymbolColour = Colors.Red
         Dim dataStoreF As IPlotDataStore = f.DataSource
 
-        Dim ll As IDataSeries = Me.graphNew.NewDataSeries()
-        ll.SymbolStyle = SymbolStyle.Plus
-        ll.Tag = "Wall Temperature F"
-        ll.Label = "Wall Temperature F"
-        ll.LineColour = Colors.Blue
-        ll.SymbolColour = Colors.Blue
-        Dim dataStoreLL As IPlotDataStore = ll.DataSource
+        Dim wall As IDataSeries = Me.graphNew.NewDataSeries()
+        wall.SymbolStyle = SymbolStyle.Plus
+        wall.Tag = "Wall Temperature F"
+        wall.Label = "Wall Temperature F"
+        wall.LineColour = Colors.Blue
+        wall.SymbolColour = Colors.Blue
+        Dim dataStoreWall As IPlotDataStore = wall.DataSource
 
-        Dim v As IDataSeries = Me.graphNew.NewDataSeries()
-        v.SymbolStyle = SymbolStyle.Circle
-        v.Tag = "Insulation Inner Temperature F"
-        v.Label = "Insulation Inner Temperature F"
-        v.LineColour = Colors.Black
-        v.SymbolColour = Colors.Black
-        Dim dataStoreInsulII As IPlotDataStore = v.DataSource
+        Dim insulationInner As IDataSeries = Me.graphNew.NewDataSeries()
+        insulationInner.SymbolStyle = SymbolStyle.Circle
+        insulationInner.Tag = "Insulation Inner Temperature F"
+        insulationInner.Label = "Insulation Inner Temperature F"
+        insulationInner.LineColour = Colors.Black
+        insulationInner.SymbolColour = Colors.Black
+        Dim dataStoreInsulII As IPlotDataStore = insulationInner.DataSource
 
-        Dim l As IDataSeries = Me.graphNew.NewDataSeries()
-        l.SymbolStyle = SymbolStyle.Star
-        l.Tag = "Insulation Outer Temperature F"
-        l.Label = "Insulation Outer Temperature F"
-        l.LineColour = Colors.Green
-        l.SymbolColour = Colors.Green
-        Dim dataStoreInsulIO As IPlotDataStore = l.DataSource
+        Dim insulationOuter As IDataSeries = Me.graphNew.NewDataSeries()
+        insulationOuter.SymbolStyle = SymbolStyle.Star
+        insulationOuter.Tag = "Insulation Outer Temperature F"
+        insulationOuter.Label = "Insulation Outer Temperature F"
+        insulationOuter.LineColour = Colors.Green
+        insulationOuter.SymbolColour = Colors.Green
+        Dim dataStoreInsulIO As IPlotDataStore = insulationOuter.DataSource
 
         ' Reads the collapsed table, one row per point: column 5 is the same column that the
         ' Temperature option plots, and columns 9 to 11 feed the other three series.
@@ -650,7 +650,7 @@ Partial Public Class StripChartOfPipes
                 yValue = 0
             Else
                 yValue = CDbl(Me.m_tableCollapsedBB.Rows(i).Item(9))
-                dataStoreLL.AddPoint(xValue, yValue)
+                dataStoreWall.AddPoint(xValue, yValue)
             End If
 
             If Me.m_tableCollapsedBB.Rows(i).Item(10) Is Convert.DBNull Then

@@ -272,9 +272,8 @@ Partial Public Class StripChartOfPipes
         ' share the same column names.
         m_tableCollapsedBB = m_tableExpandedBB.Clone()
 
-        Dim rowCollection As System.Data.DataRowCollection = m_tableExpandedBB.Rows
         Dim dr As DataRow
-        For Each dr In rowCollection
+        For Each dr In m_tableExpandedBB.Rows
             ' Rows whose first column is DBNull are left out of the collapsed table; the collapsed
             ' loops plot one point per remaining row.
             If dr.Item(0) IsNot Convert.DBNull AndAlso CStr(dr.Item(0)) <> "" Then
@@ -307,9 +306,8 @@ Partial Public Class StripChartOfPipes
 
         m_tableCollapsedBB = m_tableExpandedBB.Clone()
 
-        Dim rowCollection As System.Data.DataRowCollection = m_tableExpandedBB.Rows
         Dim dr As DataRow
-        For Each dr In rowCollection
+        For Each dr In m_tableExpandedBB.Rows
             If dr.Item(0) IsNot Convert.DBNull AndAlso CStr(dr.Item(0)) <> "" Then
                 m_tableCollapsedBB.ImportRow(dr)
             End If

@@ -171,7 +171,7 @@ Partial Public Class StripChartProfile
 
 
             Dim theTable As DataTable = SourceTable
-            Dim templ1 As LineSeries = New LineSeries()
+            Dim propertySeries As LineSeries = New LineSeries()
             Dim seriestitle As String
             Select Case index
 
@@ -195,42 +195,42 @@ Partial Public Class StripChartProfile
                 Case Else
                     seriestitle = String.Empty
             End Select
-            templ1.Title = seriestitle
-            templ1.Thickness = 1
-            templ1.MarkerType = MarkerType.Circle
-            templ1.MarkerBrush = New SolidColorBrush(System.Windows.Media.Colors.Red)
-            templ1.Brush = New SolidColorBrush(System.Windows.Media.Colors.Red)
-            templ1.IsHighlightingEnabled = True
-            templ1.IsTransitionInEnabled = True
+            propertySeries.Title = seriestitle
+            propertySeries.Thickness = 1
+            propertySeries.MarkerType = MarkerType.Circle
+            propertySeries.MarkerBrush = New SolidColorBrush(System.Windows.Media.Colors.Red)
+            propertySeries.Brush = New SolidColorBrush(System.Windows.Media.Colors.Red)
+            propertySeries.IsHighlightingEnabled = True
+            propertySeries.IsTransitionInEnabled = True
             ' Rows come in pairs: even rows are a pipe's inlet and odd rows its outlet. Column 0
             ' holds the name and column index+1 the selected quantity.
-            For index2 As Integer = 0 To SourceTable.Rows.Count - 1
+            For rowIndex As Integer = 0 To SourceTable.Rows.Count - 1
                 Dim newitem As SeriesItemObject = New SeriesItemObject
 
-                If index2 Mod 2 = 0 Then
+                If rowIndex Mod 2 = 0 Then
                     ' On the last even row, "(in)" is dropped when the row before it is blank,
                     ' where the profile was cut off.
-                    If index2 = SourceTable.Rows.Count - 1 AndAlso SourceTable.Rows(SourceTable.Rows.Count - 2).Item(index + 1).ToString = "" Then
-                        newitem.NoteName = SourceTable.Rows(index2).Item(0).ToString
+                    If rowIndex = SourceTable.Rows.Count - 1 AndAlso SourceTable.Rows(SourceTable.Rows.Count - 2).Item(index + 1).ToString = "" Then
+                        newitem.NoteName = SourceTable.Rows(rowIndex).Item(0).ToString
                     Else
-                        newitem.NoteName = SourceTable.Rows(index2).Item(0).ToString + "(in)"
+                        newitem.NoteName = SourceTable.Rows(rowIndex).Item(0).ToString + "(in)"
                     End If
                 Else
                     ' On the first outlet row, "(out)" is dropped when the first inlet row has no
                     ' value.
-                    If index2 = 1 AndAlso SourceTable.Rows(0).Item(index + 1).ToString = "" Then
-                        newitem.NoteName = SourceTable.Rows(index2).Item(0).ToString
+                    If rowIndex = 1 AndAlso SourceTable.Rows(0).Item(index + 1).ToString = "" Then
+                        newitem.NoteName = SourceTable.Rows(rowIndex).Item(0).ToString
                     Else
-                        newitem.NoteName = SourceTable.Rows(index2).Item(0).ToString + "(out)"
+                        newitem.NoteName = SourceTable.Rows(rowIndex).Item(0).ToString + "(out)"
                     End If
                 End If
                 ' Rows that are blank or too short are left out, so listStack can hold fewer
                 ' points than the table has rows. Double.Parse reads the text with the current
                 ' culture.
-                If index + 1 < SourceTable.Rows(index2).ItemArray.Count AndAlso SourceTable.Rows(index2).Item(index + 1).ToString <> "" Then    ' it could be a blank string for profile cutoff
-                    newitem.SeriesItemValue = Double.Parse(SourceTable.Rows(index2).Item(index + 1).ToString)
+                If index + 1 < SourceTable.Rows(rowIndex).ItemArray.Count AndAlso SourceTable.Rows(rowIndex).Item(index + 1).ToString <> "" Then    ' it could be a blank string for profile cutoff
+                    newitem.SeriesItemValue = Double.Parse(SourceTable.Rows(rowIndex).Item(index + 1).ToString)
                     listStack.Add(newitem)
-                    pointRows.Add(index2)
+                    pointRows.Add(rowIndex)
                 End If
 
             Next
@@ -245,44 +245,44 @@ Partial Public Class StripChartProfile
             ScatterLineYAxis.Title = GetAxisTitle(index)
             ScatterLineYAxis.TitleSettings = tt
 
-            templ1.ItemsSource = listStack
-            templ1.ValueMemberPath = "SeriesItemValue"
+            propertySeries.ItemsSource = listStack
+            propertySeries.ValueMemberPath = "SeriesItemValue"
 
-            templ1.XAxis = ScatterLineXAxis
-            templ1.YAxis = ScatterLineYAxis
-            myPlot.Series.Add(templ1)
+            propertySeries.XAxis = ScatterLineXAxis
+            propertySeries.YAxis = ScatterLineYAxis
+            myPlot.Series.Add(propertySeries)
 
             If index = 0 Then
-                Dim templAllow As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
-                Dim templ2 As LineSeries = New LineSeries()
-                templ2.Brush = New SolidColorBrush(Colors.Blue)
-                templ2.MarkerBrush = New SolidColorBrush(Colors.Blue)
-                templ2.MarkerType = MarkerType.Diamond
-                templ2.Thickness = 1
-                templ2.IsHighlightingEnabled = True
-                templ2.IsTransitionInEnabled = True
-                templ2.Title = FnetResources.Resources.Label_PressureAllow
+                Dim pressureAllowPoints As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
+                Dim pressureAllowSeries As LineSeries = New LineSeries()
+                pressureAllowSeries.Brush = New SolidColorBrush(Colors.Blue)
+                pressureAllowSeries.MarkerBrush = New SolidColorBrush(Colors.Blue)
+                pressureAllowSeries.MarkerType = MarkerType.Diamond
+                pressureAllowSeries.Thickness = 1
+                pressureAllowSeries.IsHighlightingEnabled = True
+                pressureAllowSeries.IsTransitionInEnabled = True
+                pressureAllowSeries.Title = FnetResources.Resources.Label_PressureAllow
                 ' With no selected source, the allowable-pressure series is still added, but with
                 ' no items or axes.
                 If _viewmodel.SelectedSource IsNot Nothing Then
                     ' The allowable pressure is a single value for the selected source. One entry
                     ' is added per plotted point so the line spans the whole profile.
                     Dim pallow = _viewmodel.SelectedSource.SrcData.PresAllow.Value
-                    Dim p1 = New SeriesItemObject
-                    For index2 As Integer = 0 To listStack.Count - 1
-                        p1.NoteName = listStack(index2).NoteName
-                        p1.SeriesItemValue = pallow
-                        templAllow.Add(p1)
+                    Dim allowPoint = New SeriesItemObject
+                    For pointIndex As Integer = 0 To listStack.Count - 1
+                        allowPoint.NoteName = listStack(pointIndex).NoteName
+                        allowPoint.SeriesItemValue = pallow
+                        pressureAllowPoints.Add(allowPoint)
                     Next
-                    templ2.ItemsSource = templAllow
-                    templ2.ValueMemberPath = "SeriesItemValue"
+                    pressureAllowSeries.ItemsSource = pressureAllowPoints
+                    pressureAllowSeries.ValueMemberPath = "SeriesItemValue"
 
 
-                    templ2.XAxis = ScatterLineXAxis
-                    templ2.YAxis = ScatterLineYAxis
+                    pressureAllowSeries.XAxis = ScatterLineXAxis
+                    pressureAllowSeries.YAxis = ScatterLineYAxis
 
                 End If
-                myPlot.Series.Add(templ2)
+                myPlot.Series.Add(pressureAllowSeries)
             ElseIf index = 1 Then
                 ' Slot 0 of MinTemp/MaxTemp is used for gas-material pipes and slot 1 for all
                 ' other materials.
@@ -290,18 +290,18 @@ Partial Public Class StripChartProfile
                 Dim maxTemp As Double = FlarenetApplication.Instance.CurrentCase.GetCurrentSolver.MaxTemp(0).Value
                 Dim solidMinTemp As Double = FlarenetApplication.Instance.CurrentCase.GetCurrentSolver.MinTemp(1).Value
                 Dim solidMaxTemp As Double = FlarenetApplication.Instance.CurrentCase.GetCurrentSolver.MaxTemp(1).Value
-                Dim templ3 As LineSeries = New LineSeries()
-                templ3.Brush = New SolidColorBrush(Colors.Black)
-                templ3.MarkerBrush = New SolidColorBrush(Colors.Black)
-                templ3.MarkerType = MarkerType.Square
-                templ3.Title = FnetResources.Resources.Label_TemperatureMaxAllow
-                Dim templ4 As LineSeries = New LineSeries()
-                templ4.Brush = New SolidColorBrush(Colors.Green)
-                templ4.MarkerBrush = New SolidColorBrush(Colors.Green)
-                templ4.MarkerType = MarkerType.Diamond
-                templ4.Title = FnetResources.Resources.Label_TemperatureMinAllow
-                Dim templAllow1 As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
-                Dim templAllow2 As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
+                Dim maxTempSeries As LineSeries = New LineSeries()
+                maxTempSeries.Brush = New SolidColorBrush(Colors.Black)
+                maxTempSeries.MarkerBrush = New SolidColorBrush(Colors.Black)
+                maxTempSeries.MarkerType = MarkerType.Square
+                maxTempSeries.Title = FnetResources.Resources.Label_TemperatureMaxAllow
+                Dim minTempSeries As LineSeries = New LineSeries()
+                minTempSeries.Brush = New SolidColorBrush(Colors.Green)
+                minTempSeries.MarkerBrush = New SolidColorBrush(Colors.Green)
+                minTempSeries.MarkerType = MarkerType.Diamond
+                minTempSeries.Title = FnetResources.Resources.Label_TemperatureMinAllow
+                Dim minTempPoints As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
+                Dim maxTempPoints As List(Of SeriesItemObject) = New List(Of SeriesItemObject)
 
 
                 ' count steps by 2 because each pipe takes two table rows, its inlet and its
@@ -312,40 +312,37 @@ Partial Public Class StripChartProfile
                 For Each pp In _viewmodel._FlowPathDict(_viewmodel.SelectedSource)
                     For Each point As Integer In {pointRows.IndexOf(count), pointRows.IndexOf(count + 1)}
                         If point < 0 Then Continue For
-                        Dim p1 = New SeriesItemObject
-                        Dim p2 = New SeriesItemObject
-                        p1.NoteName = listStack(point).NoteName
-                        p2.NoteName = listStack(point).NoteName
+                        Dim maxPoint = New SeriesItemObject
+                        Dim minPoint = New SeriesItemObject
+                        maxPoint.NoteName = listStack(point).NoteName
+                        minPoint.NoteName = listStack(point).NoteName
                         If pp.Material = Common.en_Material.GAS_MATERIAL Then
-                            p1.SeriesItemValue = maxTemp
-                            p2.SeriesItemValue = minTemp
+                            maxPoint.SeriesItemValue = maxTemp
+                            minPoint.SeriesItemValue = minTemp
                         Else
-                            p1.SeriesItemValue = solidMaxTemp
-                            p2.SeriesItemValue = solidMinTemp
+                            maxPoint.SeriesItemValue = solidMaxTemp
+                            minPoint.SeriesItemValue = solidMinTemp
                         End If
-                        ' Minimum values go into templAllow1, which feeds templ4, the
-                        ' min-allowable line. Maximum values go into templAllow2, which feeds
-                        ' templ3.
-                        templAllow1.Add(p2)
-                        templAllow2.Add(p1)
+                        minTempPoints.Add(minPoint)
+                        maxTempPoints.Add(maxPoint)
                     Next
                     count += 2
 
                 Next
-                templ3.ItemsSource = templAllow2
-                templ3.ValueMemberPath = "SeriesItemValue"
-                templ3.XAxis = ScatterLineXAxis
-                templ3.YAxis = ScatterLineYAxis
+                maxTempSeries.ItemsSource = maxTempPoints
+                maxTempSeries.ValueMemberPath = "SeriesItemValue"
+                maxTempSeries.XAxis = ScatterLineXAxis
+                maxTempSeries.YAxis = ScatterLineYAxis
 
-                templ4.ItemsSource = templAllow1
-                templ4.ValueMemberPath = "SeriesItemValue"
+                minTempSeries.ItemsSource = minTempPoints
+                minTempSeries.ValueMemberPath = "SeriesItemValue"
 
 
-                templ4.XAxis = ScatterLineXAxis
-                templ4.YAxis = ScatterLineYAxis
+                minTempSeries.XAxis = ScatterLineXAxis
+                minTempSeries.YAxis = ScatterLineYAxis
 
-                myPlot.Series.Add(templ3)
-                myPlot.Series.Add(templ4)
+                myPlot.Series.Add(maxTempSeries)
+                myPlot.Series.Add(minTempSeries)
             End If
 
         End If

@@ -21,7 +21,7 @@ Partial Public Class ComponentDataBaseEditor
     ''' Table 0 holds components and table 1 their properties; the handlers below address both by
     ''' index and by these column names.
     ''' </summary>
-    Private set1 As DataSet
+    Private componentDataSet As DataSet
     
     Public Sub New()
         InitializeComponent()
@@ -63,19 +63,19 @@ Partial Public Class ComponentDataBaseEditor
     End Sub
 
     ''' <summary>
-    ''' Replaces set1 and the grid source, so any unsaved edits are dropped.
+    ''' Replaces componentDataSet and the grid source, so any unsaved edits are dropped.
     ''' </summary>
     Public Sub RefreshData()
 
-        set1 = ComponentDataService.GetComponentDataset()
+        componentDataSet = ComponentDataService.GetComponentDataset()
 
         ' Assigns compoenent and property data to the appropriate tables in the DataSet
         '  Assigns the DataSet to the UltraGrid DataSource
 
-        set1.Tables(0).Columns("name").Caption = FnetResources.Resources.Caption_Component_Name
-        set1.Tables(1).Columns("name").Caption = FnetResources.Resources.Caption_Property_Name
+        componentDataSet.Tables(0).Columns("name").Caption = FnetResources.Resources.Caption_Component_Name
+        componentDataSet.Tables(1).Columns("name").Caption = FnetResources.Resources.Caption_Property_Name
 
-        UC.xamDataGrid1.DataSource = set1.Tables(0).DefaultView
+        UC.xamDataGrid1.DataSource = componentDataSet.Tables(0).DefaultView
     End Sub
 
     ''' <summary>
@@ -88,11 +88,11 @@ Partial Public Class ComponentDataBaseEditor
 
 
         ' customize the appearance of the grid before anything is displayed.
-        If (e.FieldLayout.Key = set1.Tables(0).TableName) Then
+        If (e.FieldLayout.Key = componentDataSet.Tables(0).TableName) Then
             ' The layout is matched by table name here, and the customise methods then replace its
             ' Key with 0 or 1.
             CustomizeParentFieldlayout(e.FieldLayout)
-        ElseIf (e.FieldLayout.Key = set1.Tables(1).TableName) Then
+        ElseIf (e.FieldLayout.Key = componentDataSet.Tables(1).TableName) Then
             CustomizeSubFieldlayout(e.FieldLayout)
         End If
     End Sub
@@ -129,10 +129,10 @@ Partial Public Class ComponentDataBaseEditor
         prov.Items.Add("Amine")
         prov.Items.Add("Alcohol")
         prov.Items.Add("Ketone")
-        Dim acncbs As Style = New Style(GetType(XamComboEditor))
-        Dim acnpcbs As Setter = New Setter(XamComboEditor.ItemsProviderProperty, prov)
-        acncbs.Setters.Add(acnpcbs)
-        fieldLayout.Fields("type").Settings.EditorStyle = acncbs
+        Dim typeEditorStyle As Style = New Style(GetType(XamComboEditor))
+        Dim itemsProviderSetter As Setter = New Setter(XamComboEditor.ItemsProviderProperty, prov)
+        typeEditorStyle.Setters.Add(itemsProviderSetter)
+        fieldLayout.Fields("type").Settings.EditorStyle = typeEditorStyle
 
         ' The other handlers test Key = 0 to identify component records.
         fieldLayout.Key = 0
@@ -170,25 +170,25 @@ Partial Public Class ComponentDataBaseEditor
             Dim record As DataRecord
             record = CType(selectedItems.Records.Item(0), DataRecord)
 
-            Dim canDeleteRecord As Boolean = True
+            Dim isReadOnly As Boolean = True
 
             If record.FieldLayout.Key = 0 AndAlso record.Cells("Changable").Value = -1 Then
-                canDeleteRecord = False
+                isReadOnly = False
             ElseIf record.FieldLayout.Key = 1 Then
                 ' Finds the owning component by scanning top-level records for a matching id. If
-                ' none matches, canDeleteRecord stays True.
-                Dim dg = CType(UC.xamDataGrid1.FieldLayouts(0).DataPresenter.Records, DataRecordCollection)
-                For Each rec In dg
+                ' none matches, isReadOnly stays True.
+                Dim componentRecords = CType(UC.xamDataGrid1.FieldLayouts(0).DataPresenter.Records, DataRecordCollection)
+                For Each rec In componentRecords
                     If record.Cells("component_id").Value = rec.Cells("id").Value Then
                         If rec.Cells("Changable").Value = -1 Then
-                            canDeleteRecord = False
+                            isReadOnly = False
                         End If
                         Exit For
                     End If
                 Next
             End If
 
-            If canDeleteRecord Then
+            If isReadOnly Then
                 UC.Delete.IsEnabled = False
             Else
                 UC.Delete.IsEnabled = True
@@ -217,8 +217,8 @@ Partial Public Class ComponentDataBaseEditor
 
                 ElseIf rd.FieldLayout.Key = 1 Then
                     Dim allowDelete As Boolean = True
-                    Dim dg = CType(UC.xamDataGrid1.FieldLayouts(0).DataPresenter.Records, DataRecordCollection)
-                    For Each rec In dg
+                    Dim componentRecords = CType(UC.xamDataGrid1.FieldLayouts(0).DataPresenter.Records, DataRecordCollection)
+                    For Each rec In componentRecords
                         If rd.Cells("component_id").Value = rec.Cells("id").Value Then
                             If rec.Cells("Changable").Value = -1 Then
                                 allowDelete = False
@@ -289,7 +289,7 @@ Partial Public Class ComponentDataBaseEditor
                 e.AcceptChanges = False
             Else
 
-                Dim rows As DataRowCollection = set1.Tables(0).Rows
+                Dim rows As DataRowCollection = componentDataSet.Tables(0).Rows
 
                 ' check to see if the name is being set to the name of another
                 ' existing component.
@@ -314,16 +314,16 @@ Partial Public Class ComponentDataBaseEditor
 
     Private Sub UltraButtonAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         ' create a new row in the components table
-        Dim newRow As DataRow = set1.Tables(0).NewRow()
+        Dim newRow As DataRow = componentDataSet.Tables(0).NewRow()
         ' Rows.Count is read before the new row is added. With 5 rows, the name is "New Comp(7)".
         ' The name is not checked against existing names.
         newRow(1) = "New Comp(" & _
-                    (set1.Tables(0).Rows.Count + 1 + 1).ToString(System.Globalization.CultureInfo.InvariantCulture) & _
+                    (componentDataSet.Tables(0).Rows.Count + 1 + 1).ToString(System.Globalization.CultureInfo.InvariantCulture) & _
                     ")"
         newRow.Item("type") = "HC"
         newRow.Item("aspen_name") = " "
         newRow.Item("Changable") = -1
-        set1.Tables(0).Rows.Add(newRow)
+        componentDataSet.Tables(0).Rows.Add(newRow)
 
         ' get the index of the newly created component and 
         ' use it as the key to create the properties of 
@@ -334,20 +334,20 @@ Partial Public Class ComponentDataBaseEditor
 
         ' Adds one property row per defined property, starting from its default value.
         For Each dr As DataRow In propertyTable.Rows
-            newRow = set1.Tables(1).NewRow()
+            newRow = componentDataSet.Tables(1).NewRow()
             newRow.Item("name") = dr.Item("name")
             newRow.Item("component_id") = component_id
             newRow.Item("property_id") = dr.Item("id")
             newRow.Item("value") = dr.Item("default_value")
-            set1.Tables(1).Rows.Add(newRow)
+            componentDataSet.Tables(1).Rows.Add(newRow)
 
         Next
 
         ' The record of the new component, wherever sorting puts it.
-        Dim lastRec As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CInt(CType(r.DataItem, DataRowView)("id")) = component_id)
-        UC.xamDataGrid1.ActiveRecord = lastRec
+        Dim newRecord As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CInt(CType(r.DataItem, DataRowView)("id")) = component_id)
+        UC.xamDataGrid1.ActiveRecord = newRecord
         UC.xamDataGrid1.SelectedItems.Records.Clear()
-        UC.xamDataGrid1.SelectedItems.Records.Add(lastRec)
+        UC.xamDataGrid1.SelectedItems.Records.Add(newRecord)
         UC.xamDataGrid1.UpdateLayout()
 
     End Sub
@@ -368,7 +368,7 @@ Partial Public Class ComponentDataBaseEditor
         End If
 
         ' Sends the whole dataset, including every pending add and edit.
-        ComponentDataService.UpdateComponent(set1)
+        ComponentDataService.UpdateComponent(componentDataSet)
 
         System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_Update_Database_Success)
 

@@ -13,7 +13,7 @@ Imports DataServices
 
 Public Class PipeScheduleDatabaseEditor
 
-    Dim set1 As DataSet
+    Dim scheduleDataSet As DataSet
 
 #Region "Initialize"
 
@@ -49,7 +49,7 @@ Public Class PipeScheduleDatabaseEditor
 
     'This is a public method to allow other UC's to interface with this control
     Sub RefreshData(ByVal bInit As Boolean)
-        set1 = PipeDataService.GetScheduleDataset()
+        scheduleDataSet = PipeDataService.GetScheduleDataset()
 
         ' The grid is detached while values are converted and columns renamed, and it is
         ' rebound afterwards through SetDataGridSource.
@@ -59,10 +59,10 @@ Public Class PipeScheduleDatabaseEditor
         ' Column names carry the caption plus the unit, for example "(mm)". Later code reaches
         ' these two columns by index 3 and 4 rather than by name.
         Dim UnitsCap As String = "(" & RetrieveCurrentSmallLengthUnit() & ")"
-        set1.Tables(0).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
-        set1.Tables(0).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
-        set1.Tables(1).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
-        set1.Tables(1).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
+        scheduleDataSet.Tables(0).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
+        scheduleDataSet.Tables(0).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
+        scheduleDataSet.Tables(1).Columns("Internal_Diameter").ColumnName = FnetResources.Resources.Caption_Internal_Diameter & vbNewLine & UnitsCap
+        scheduleDataSet.Tables(1).Columns("Wall_Thickness").ColumnName = FnetResources.Resources.Caption_Wall_Thickness & vbNewLine & UnitsCap
 
         ' On first load, selecting index 0 binds carbon steel through SelectionChanged.
         ' Otherwise the grid is rebound to whichever material is currently chosen.
@@ -190,7 +190,7 @@ Public Class PipeScheduleDatabaseEditor
         Dim NewRow As DataRow = DirectCast(UC.xamDataGrid1.DataSource, DataView).Table.NewRow()
 
 
-        ' The new row goes into the bound DataTable, so it is saved with set1 on OK. Changable
+        ' The new row goes into the bound DataTable, so it is saved with scheduleDataSet on OK. Changable
         ' = -1 marks it as a user row that can be edited and deleted.
         NewRow(1) = "12 inch"
         NewRow(2) = "User"
@@ -209,10 +209,10 @@ Public Class PipeScheduleDatabaseEditor
         DirectCast(UC.xamDataGrid1.DataSource, DataView).Table.Rows.Add(NewRow)
 
         ''To Highlight the newly added row, wherever sorting puts it
-        Dim dr As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CType(r.DataItem, DataRowView).Row Is NewRow)
-        UC.xamDataGrid1.ActiveRecord = dr
+        Dim newRecord As Record = UC.xamDataGrid1.Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) CType(r.DataItem, DataRowView).Row Is NewRow)
+        UC.xamDataGrid1.ActiveRecord = newRecord
         UC.xamDataGrid1.SelectedItems.Records.Clear()
-        UC.xamDataGrid1.SelectedItems.Records.Add(dr)
+        UC.xamDataGrid1.SelectedItems.Records.Add(newRecord)
 
 
         UC.xamDataGrid1.UpdateLayout()
@@ -243,7 +243,7 @@ Public Class PipeScheduleDatabaseEditor
         Try
             ConvertToDatabaseUnit()
             Try
-                PipeDataService.UpdateSchedule(set1)
+                PipeDataService.UpdateSchedule(scheduleDataSet)
             Finally
                 ConvertToDisplayUnit()
             End Try
@@ -270,9 +270,9 @@ Public Class PipeScheduleDatabaseEditor
         ' Index 0 is carbon steel (table 0); any other index shows stainless steel (table 1).
         If UC.MaterialComboBox.SelectedIndex = 0 Then
             'Set datasource to Carbon Steel table
-            UC.xamDataGrid1.DataSource = set1.Tables(0).DefaultView
+            UC.xamDataGrid1.DataSource = scheduleDataSet.Tables(0).DefaultView
         Else
-            UC.xamDataGrid1.DataSource = set1.Tables(1).DefaultView
+            UC.xamDataGrid1.DataSource = scheduleDataSet.Tables(1).DefaultView
         End If
 
     End Sub
@@ -323,7 +323,7 @@ Public Class PipeScheduleDatabaseEditor
         Dim dTemp As Double
         Dim i As Integer
         For i = 0 To 1
-            Dim RData As DataTable = set1.Tables(i)
+            Dim RData As DataTable = scheduleDataSet.Tables(i)
             For Each Row As DataRow In RData.Rows
                 If Row.RowState = DataRowState.Deleted Then Continue For
                 For index As Integer = 3 To 4
@@ -341,7 +341,7 @@ Public Class PipeScheduleDatabaseEditor
     Private Sub ConvertBritish2MetricUnit()
         Dim dTemp As Double
         For i = 0 To 1
-            Dim RData As DataTable = set1.Tables(i)
+            Dim RData As DataTable = scheduleDataSet.Tables(i)
             For Each Row As DataRow In RData.Rows
                 If Row.RowState = DataRowState.Deleted Then Continue For
                 For index As Integer = 3 To 4

@@ -1,6 +1,6 @@
 Public Class FittingsDatabaseEditor
 
-    Dim table1 As System.Data.DataTable
+    Dim fittingTable As System.Data.DataTable
 
     Public Sub New()
         InitializeComponent()
@@ -22,15 +22,15 @@ Public Class FittingsDatabaseEditor
     End Sub
 
     Public Sub RefreshData()
-        table1 = DataServices.FittingsDataService.GetFittingTable()
-        table1.Columns.Item("Description").Caption = FnetResources.Resources.Caption_Fitting_Description
-        table1.Columns.Item("Offset").Caption = FnetResources.Resources.Caption_Fitting_Offset
-        table1.Columns.Item("Multiply").Caption = FnetResources.Resources.Caption_Fitting_Multiply
-        table1.Columns.Item("Reference").Caption = FnetResources.Resources.Caption_Fitting_Reference
+        fittingTable = DataServices.FittingsDataService.GetFittingTable()
+        fittingTable.Columns.Item("Description").Caption = FnetResources.Resources.Caption_Fitting_Description
+        fittingTable.Columns.Item("Offset").Caption = FnetResources.Resources.Caption_Fitting_Offset
+        fittingTable.Columns.Item("Multiply").Caption = FnetResources.Resources.Caption_Fitting_Multiply
+        fittingTable.Columns.Item("Reference").Caption = FnetResources.Resources.Caption_Fitting_Reference
 
-        ' The grid binds to the table's DefaultView, so rows added to table1 by Add show up
+        ' The grid binds to the table's DefaultView, so rows added to fittingTable by Add show up
         ' without rebinding.
-        Me.UC.xamDataGrid1.DataSource = table1.DefaultView
+        Me.UC.xamDataGrid1.DataSource = fittingTable.DefaultView
     End Sub
 
     Private Sub InitializeGrid(ByVal sender As Object, ByVal e As Infragistics.Windows.DataPresenter.Events.FieldLayoutInitializedEventArgs)
@@ -130,13 +130,13 @@ Public Class FittingsDatabaseEditor
 
     Private Sub UltraButtonAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' New rows get Changable = -1, which makes them editable and deletable in this session.
-        Dim objrow As System.Data.DataRow = table1.NewRow
+        Dim objrow As System.Data.DataRow = fittingTable.NewRow
         objrow("Description") = FnetResources.Resources.New_Fitting_Name
         objrow("Offset") = 1
         objrow("Multiply") = 0
         objrow("Reference") = FnetResources.Resources.New_Fitting_Reference
         objrow("Changable") = -1
-        table1.Rows.Add(objrow)
+        fittingTable.Rows.Add(objrow)
 
         ' The grid record of the row just added, wherever sorting puts it. Selecting it lets the
         ' selection handler enable Delete.
@@ -167,9 +167,9 @@ Public Class FittingsDatabaseEditor
             End If
         End If
 
-        ' The whole DataSet that owns table1 is passed for saving, including adds, edits and
+        ' The whole DataSet that owns fittingTable is passed for saving, including adds, edits and
         ' deletes.
-        DataServices.FittingsDataService.UpdateFitting(table1.DataSet)
+        DataServices.FittingsDataService.UpdateFitting(fittingTable.DataSet)
         System.Windows.Forms.MessageBox.Show(FnetResources.ResourcesMessage.Message_Update_Database_Success)
     End Sub
 

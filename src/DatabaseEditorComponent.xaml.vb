@@ -254,7 +254,7 @@ Partial Public Class ComponentDataBaseEditor
     Private Sub xamDataGrid1_EditModeStarting(sender As Object, e As EditModeStartingEventArgs)
 
         Dim valuePresenter As ValuePresenter = CellValuePresenter.FromRecordAndField(e.Cell.Record, e.Cell.Field)
-        If CType(valuePresenter, ValuePresenter).Editor.GetType.Equals(GetType(XamComboEditor)) Then
+        If valuePresenter.Editor.GetType.Equals(GetType(XamComboEditor)) Then
 
             If e.Cell.Record.Cells("Changable").Value = 0 Then
                 e.Cancel = True
@@ -264,7 +264,7 @@ Partial Public Class ComponentDataBaseEditor
             If (((e.Cell.Record.FieldLayout.Key = 0 AndAlso e.Cell.Record.Cells("Changable").Value = -1)) Or _
         (e.Cell.Record.FieldLayout.Key = 1 AndAlso e.Cell.Record.ParentDataRecord.Cells("Changable").Value = -1)) Then
 
-                If e.Cell.Record.FieldLayout.Key = 1 AndAlso (CType(e.Cell.Field, FieldItem)).Name = "name" Then
+                If e.Cell.Record.FieldLayout.Key = 1 AndAlso e.Cell.Field.Name = "name" Then
                     e.Cancel = True
                 End If
             Else

@@ -94,7 +94,7 @@ Public Class PipeScheduleDatabaseEditor
             fieldLayout.FieldSettings.LabelHeight = 40
             UC.xamDataGrid1.FieldSettings.LabelTextAlignment = TextAlignment.Center
             '' Set the fixed field locations and behavior.
-            CType(fieldLayout.Fields("Nominal"), FieldItem).FixedLocation = FixedFieldLocation.FixedToNearEdge
+            fieldLayout.Fields("Nominal").FixedLocation = FixedFieldLocation.FixedToNearEdge
             UC.xamDataGrid1.FieldLayoutSettings.FixedFieldUIType = FixedFieldUIType.None
 
             Dim field As Field
@@ -105,8 +105,8 @@ Public Class PipeScheduleDatabaseEditor
             Next
             ' id and Changable stay in the data for saving and edit rules but are hidden from
             ' the user.
-            CType(fieldLayout.Fields("id"), FieldItem).Visibility = Visibility.Collapsed
-            CType(fieldLayout.Fields("Changable"), FieldItem).Visibility = Visibility.Collapsed
+            fieldLayout.Fields("id").Visibility = Visibility.Collapsed
+            fieldLayout.Fields("Changable").Visibility = Visibility.Collapsed
 
         End If
     End Sub

@@ -44,7 +44,7 @@ Public Class FittingsDatabaseEditor
             fieldLayout.FieldSettings.CellClickAction = Infragistics.Windows.DataPresenter.CellClickAction.EditCell
             fieldLayout.FieldSettings.LabelHeight = 40.0
             Me.UC.xamDataGrid1.FieldSettings.LabelTextAlignment = System.Windows.TextAlignment.Center
-            CType(fieldLayout.Fields.Item("Description"), Infragistics.Windows.DataPresenter.FieldItem).FixedLocation = Infragistics.Windows.DataPresenter.FixedFieldLocation.FixedToNearEdge
+            fieldLayout.Fields.Item("Description").FixedLocation = Infragistics.Windows.DataPresenter.FixedFieldLocation.FixedToNearEdge
             Me.UC.xamDataGrid1.FieldLayoutSettings.FixedFieldUIType = Infragistics.Windows.DataPresenter.FixedFieldUIType.None
 
             For Each field As Infragistics.Windows.DataPresenter.Field In fieldLayout.Fields
@@ -54,8 +54,8 @@ Public Class FittingsDatabaseEditor
 
             ' The id and Changable columns are hidden but remain in each record. The selection and
             ' edit handlers still read Changable there.
-            CType(fieldLayout.Fields.Item("id"), Infragistics.Windows.DataPresenter.FieldItem).Visibility = System.Windows.Visibility.Collapsed
-            CType(fieldLayout.Fields.Item("Changable"), Infragistics.Windows.DataPresenter.FieldItem).Visibility = System.Windows.Visibility.Collapsed
+            fieldLayout.Fields.Item("id").Visibility = System.Windows.Visibility.Collapsed
+            fieldLayout.Fields.Item("Changable").Visibility = System.Windows.Visibility.Collapsed
 
         End If
     End Sub
@@ -106,7 +106,7 @@ Public Class FittingsDatabaseEditor
         Dim valuePresenter As Infragistics.Windows.Editors.ValuePresenter
         ' The editor is looked up through the presenter so the cell's editor type can be checked
         ' before editing starts.
-        valuePresenter = Infragistics.Windows.DataPresenter.CellValuePresenter.FromRecordAndField(CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Record, CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field)
+        valuePresenter = Infragistics.Windows.DataPresenter.CellValuePresenter.FromRecordAndField(e.Cell.Record, e.Cell.Field)
 
         Dim editor As Infragistics.Windows.Editors.ValueEditor
         editor = valuePresenter.Editor
@@ -116,11 +116,11 @@ Public Class FittingsDatabaseEditor
         ' only on user-added rows (-1).
         If editor.GetType().Equals(GetType(Infragistics.Windows.Editors.XamComboEditor)) Then
             ' The editor being used in the grid is an editor of Type XamComboEditor
-            If CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Record.Cells.Item("Changable").Value = 0 Then
+            If e.Cell.Record.Cells.Item("Changable").Value = 0 Then
                 e.Cancel = True
             End If
         Else
-            If CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Record.Cells.Item("Changable").Value = -1 Then
+            If e.Cell.Record.Cells.Item("Changable").Value = -1 Then
                 e.Cancel = False
             Else
                 e.Cancel = True

@@ -53,7 +53,7 @@ Public Class CanvasExtension
             canvas.Children.Clear()
         Else
             ' Reuse the existing block so repeated changes move it instead of adding copies.
-            Dim block As UpstreamBlock = CType(canvas.Children.OfType(Of UpstreamBlock)().FirstOrDefault(), UpstreamBlock)
+            Dim block As UpstreamBlock = canvas.Children.OfType(Of UpstreamBlock)().FirstOrDefault()
 
             If block Is Nothing Then
                 block = New UpstreamBlock
@@ -74,7 +74,7 @@ Public Class CanvasExtension
         If point.X <= 0 OrElse point.Y <= 0 Then
             canvas.Children.Clear()
         Else
-            Dim block As DownstreamBlock = CType(canvas.Children.OfType(Of DownstreamBlock)().FirstOrDefault(), DownstreamBlock)
+            Dim block As DownstreamBlock = canvas.Children.OfType(Of DownstreamBlock)().FirstOrDefault()
 
             If block Is Nothing Then
                 block = New DownstreamBlock

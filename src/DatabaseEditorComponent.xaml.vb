@@ -203,11 +203,7 @@ Partial Public Class ComponentDataBaseEditor
 
                 Dim rd As DataRecord = cell.Record
                 If rd.FieldLayout.Key = 0 Then
-                    Dim allowDelete As Boolean = True
                     If rd.Cells("Changable").Value = -1 Then
-                        allowDelete = False
-                    End If
-                    If Not allowDelete Then
                         UC.Delete.IsEnabled = True
                         ' Also selects the record that owns the clicked cell.
                         selectedItems.Records.Add(rd)
@@ -216,14 +212,10 @@ Partial Public Class ComponentDataBaseEditor
                     End If
 
                 ElseIf rd.FieldLayout.Key = 1 Then
-                    Dim allowDelete As Boolean = True
                     Dim componentRecords = CType(UC.xamDataGrid1.FieldLayouts(0).DataPresenter.Records, DataRecordCollection)
                     For Each rec In componentRecords
                         If rd.Cells("component_id").Value = rec.Cells("id").Value Then
                             If rec.Cells("Changable").Value = -1 Then
-                                allowDelete = False
-                            End If
-                            If Not allowDelete Then
                                 UC.Delete.IsEnabled = True
                                 selectedItems.Records.Add(rd)
                             Else

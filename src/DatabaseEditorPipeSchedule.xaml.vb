@@ -122,12 +122,8 @@ Public Class PipeScheduleDatabaseEditor
         If selectedItems.Records.Count > 0 Then
             ' NO CELL ENABLED
             Dim record As DataRecord = selectedItems.Records(0)
-            Dim flag As Boolean = True
             ' Only rows with Changable = -1 (user rows) can be deleted.
             If record.Cells("Changable").Value = -1 Then
-                flag = False
-            End If
-            If Not flag Then
                 UC.Delete.IsEnabled = True
             Else
                 UC.Delete.IsEnabled = False
@@ -139,12 +135,7 @@ Public Class PipeScheduleDatabaseEditor
             If (cell IsNot Nothing) Then
 
                 Dim record As DataRecord = cell.Record
-                Dim flag As Boolean = True
                 If record.Cells("Changable").Value = -1 Then
-                    flag = False
-                End If
-
-                If Not flag Then
                     UC.Delete.IsEnabled = True
 
                     ' Selecting a cell also selects its row so Delete acts on the whole user

@@ -65,13 +65,8 @@ Public Class FittingsDatabaseEditor
 
         If selectedItems.Records.Count > 0 Then
             Dim record As Infragistics.Windows.DataPresenter.DataRecord = CType(selectedItems.Records.Item(0), Infragistics.Windows.DataPresenter.DataRecord)
-            Dim enable As Boolean = True
-            ' Changable = -1 marks a fitting the user added, which is the only kind that may be
-            ' deleted. Here enable = False means deletable.
+            ' Changable = -1 marks a fitting the user added, which is the only kind that may be deleted.
             If record.Cells.Item("Changable").Value = -1 Then
-                enable = False
-            End If
-            If enable = False Then
                 Me.UC.Delete.IsEnabled = True
             Else
                 Me.UC.Delete.IsEnabled = False
@@ -81,11 +76,7 @@ Public Class FittingsDatabaseEditor
             Dim cell As Infragistics.Windows.DataPresenter.Cell = TryCast(selectedItems.FirstOrDefault, Infragistics.Windows.DataPresenter.Cell)
             If cell IsNot Nothing Then
                 Dim record As Infragistics.Windows.DataPresenter.DataRecord = cell.Record
-                Dim enable As Boolean = True
                 If record.Cells.Item("Changable").Value = -1 Then
-                    enable = False
-                End If
-                If enable = False Then
                     Me.UC.Delete.IsEnabled = True
                     ' The record is selected as well so that the base Delete handler, which
                     ' requires exactly one selected record, can act on it.

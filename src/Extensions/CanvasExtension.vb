@@ -91,8 +91,7 @@ Public Class CanvasExtension
     ''' 602.
     ''' </summary>
     Private Shared Function GetX(ByVal value As Double) As Double
-        Dim result As Double = (Math.Log10(value) + 1) * CanvasExtension.WidthUnitLength
-        Return result
+        Return (Math.Log10(value) + 1) * CanvasExtension.WidthUnitLength
     End Function
 
     ''' <summary>
@@ -100,8 +99,7 @@ Public Class CanvasExtension
     ''' 10 gives 48.
     ''' </summary>
     Private Shared Function GetY(ByVal value As Double) As Double
-        Dim result As Double = CanvasExtension.PixelHeight - (Math.Log10(value) + 2) * CanvasExtension.HeightUnitLength
-        Return result
+        Return CanvasExtension.PixelHeight - (Math.Log10(value) + 2) * CanvasExtension.HeightUnitLength
     End Function
 
 #End Region

@@ -243,7 +243,7 @@ Public Class Pipes
 
 
         ' Field 0 stays pinned at the left, and the pin UI is hidden so it cannot be unpinned.
-        CType(fieldLayout.Fields.Item(0), DataPresenter.FieldItem).FixedLocation = FixedFieldLocation.FixedToNearEdge
+        fieldLayout.Fields.Item(0).FixedLocation = FixedFieldLocation.FixedToNearEdge
         Me.xamDataGrid1.FieldLayoutSettings.FixedFieldUIType = FixedFieldUIType.None
 
 
@@ -902,7 +902,7 @@ Public Class Pipes
                 ' A cleared cell has no editor value and stores as an empty string.
                 Dim result As String = Convert.ToString(e.Editor.Value)
 
-                Dim unitOp As UnitOperationBase = CType(Me.m_DictionaryUOs.Item(row), UnitOperationBase)
+                Dim unitOp As UnitOperationBase = Me.m_DictionaryUOs.Item(row)
                 Dim datakey As String = Me.m_Table.Columns.Item(column).ExtendedProperties.Item("DataKey")
                 unitOp.SetPropertyValue(datakey, result)
 
@@ -967,7 +967,7 @@ Public Class Pipes
         Dim row = cell.Record.DataItemIndex
         Dim column = cell.Field.Index
 
-        Dim unitOp As UnitOperationBase = CType(Me.m_DictionaryUOs.Item(row), UnitOperationBase)
+        Dim unitOp As UnitOperationBase = Me.m_DictionaryUOs.Item(row)
         Dim datakey As String = Me.m_Table.Columns.Item(column).ExtendedProperties.Item("DataKey")
 
         Dim result As String = String.Empty
@@ -991,7 +991,7 @@ Public Class Pipes
     ''' a DataKey are display-only: nothing is written and no event is raised.
     ''' </summary>
     Private Sub UpdateUnderlyingSource(ByVal iRow As Integer, ByVal iCol As Integer, ByVal value As String)
-        Dim oUnitOp As UnitOperationBase = CType(Me.m_DictionaryUOs.Item(iRow), UnitOperationBase)
+        Dim oUnitOp As UnitOperationBase = Me.m_DictionaryUOs.Item(iRow)
         Dim datakey As String = Me.m_Table.Columns.Item(iCol).ExtendedProperties.Item("DataKey")
 
         If Not String.IsNullOrEmpty(datakey) Then

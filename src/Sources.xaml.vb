@@ -1164,7 +1164,7 @@ Public Class Sources
         End If
 
         ' the select events of the combo-box.
-        If CType(e.Editor, Object).GetType().Equals(GetType(XamComboEditor)) Then
+        If e.Editor.GetType().Equals(GetType(XamComboEditor)) Then
             If e.Cell.Field.Index = 26 Then
                 Dim usePipeClass As Boolean = GetIsUsePipeClass(CType(e.Editor.Value, String))
                 If usePipeClass Then
@@ -1473,7 +1473,7 @@ Public Class Sources
     Private Sub xamDataGrid1_PreviewKeyDown(sender As Object, e As KeyEventArgs)
         Dim grid As XamDataGrid = CType(sender, XamDataGrid)
 
-        If grid.ActiveCell IsNot Nothing AndAlso Not CType(grid, XamDataGrid).ActiveCell.IsInEditMode Then
+        If grid.ActiveCell IsNot Nothing AndAlso Not grid.ActiveCell.IsInEditMode Then
             Select Case e.Key
                 Case Key.Enter
                     ' Deferred so the grid finishes handling the key before moving down a row.
@@ -1488,20 +1488,20 @@ Public Class Sources
                     If (grid.ActiveCell.Field.Index = grid.FieldLayouts(0).Fields.Count - 1) Then
                         e.Handled = True
                     Else
-                        CType(grid, XamDataGrid).ActiveCell.EndEditMode()
+                        grid.ActiveCell.EndEditMode()
                     End If
                 Case Key.Left
                     If grid.ActiveCell.Field.Index = 0 Then
                         e.Handled = True
                     Else
-                        CType(grid, XamDataGrid).ActiveCell.EndEditMode()
+                        grid.ActiveCell.EndEditMode()
                     End If
                 Case Key.Tab
                     If e.KeyboardDevice.Modifiers = ModifierKeys.Shift Then
                         If grid.ActiveCell.Field.Index = 0 Then
                             e.Handled = True
                         Else
-                            CType(grid, XamDataGrid).ActiveCell.EndEditMode()
+                            grid.ActiveCell.EndEditMode()
                         End If
                     Else
                         If grid.ActiveCell.Field.Index = grid.FieldLayouts(0).Fields.Count - 1 Then
@@ -1515,13 +1515,13 @@ Public Class Sources
                     If grid.ActiveRecord.Index = 0 Then
                         e.Handled = True
                     Else
-                        CType(grid, XamDataGrid).ActiveCell.EndEditMode()
+                        grid.ActiveCell.EndEditMode()
                     End If
                 Case Key.Down
                     If grid.ActiveRecord.Index = grid.DataItems.Count - 1 Then
                         e.Handled = True
                     Else
-                        CType(grid, XamDataGrid).ActiveCell.EndEditMode()
+                        grid.ActiveCell.EndEditMode()
                     End If
                 Case Else
                     ' A plain key starts editing, so the keystroke goes into the cell without a

@@ -1356,8 +1356,7 @@ Public Class Sources
     ''' Handles the ExportToExcel ultra button clicks event.
     ''' </summary>
     Private Sub UltraButtonExcel_Click(sender As Object, e As EventArgs)
-        Dim excelVER As Integer = 0
-        excelVER = FlarenetFramework.Common.VersionOfExcel
+        Dim excelVER As Integer = FlarenetFramework.Common.VersionOfExcel
         Dim exporter As New ExcelExporter.DataPresenterExcelExporter()
         Dim options As New ExcelExporter.ExportOptions()
 

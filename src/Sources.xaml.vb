@@ -220,9 +220,9 @@ Public Class Sources
                 End If
                 Dim unitType As String = CType(Me.m_Table.Columns(col.Ordinal).ExtendedProperties.Item("UnitType"), String)
                 If Not String.IsNullOrEmpty(unitType) Then
-                    ' Chr(13) & Chr(10) puts the unit on a second header line; the LabelHeight of
+                    ' vbCrLf puts the unit on a second header line; the LabelHeight of
                     ' 60 in CustomizeGrid leaves room for it.
-                    colName = colName & Chr(13) & Chr(10) & "(" & FlarenetFramework.XmlUtility.GetUnitString(unitType) & ")"
+                    colName = colName & vbCrLf & "(" & FlarenetFramework.XmlUtility.GetUnitString(unitType) & ")"
                 End If
                 col.ColumnName = colName
             Next
@@ -262,7 +262,7 @@ Public Class Sources
             End If
             Dim unitType As String = CType(Me.m_Table.Columns(col.Ordinal).ExtendedProperties.Item("UnitType"), String)
             If Not String.IsNullOrEmpty(unitType) Then
-                colName = colName & Chr(13) & Chr(10) & "(" & FlarenetFramework.XmlUtility.GetUnitString(unitType) & ")"
+                colName = colName & vbCrLf & "(" & FlarenetFramework.XmlUtility.GetUnitString(unitType) & ")"
             End If
             col.ColumnName = colName
         Next

@@ -416,9 +416,9 @@ Public Class Sources
             End If
 
             ' apply the format to the cell
-            Dim ns As Style = New Style()
-            Dim fs As Setter = New Setter()
-            fs.Property = ValueEditor.FormatProperty
+            Dim setterStyle As Style = New Style()
+            Dim setter As Setter = New Setter()
+            setter.Property = ValueEditor.FormatProperty
 
             Dim currentPropertyName As String = CType(Me.m_Table.Columns(field.Name).ExtendedProperties("DataKey"), String)
             ' Only the last segment of a dotted key is used for the format lookup, so
@@ -433,12 +433,12 @@ Public Class Sources
 
             ' Column 6 is only right-aligned as text and gets no numeric editor or format.
             If field.Index = 6 Then
-                ns.TargetType = GetType(XamTextEditor)
-                fs = New Setter(Control.HorizontalContentAlignmentProperty, HorizontalAlignment.Right)
-                ns.Setters.Add(fs)
-                fs = New Setter(XamTextEditor.TextAlignmentProperty, TextAlignment.Right)
-                ns.Setters.Add(fs)
-                field.Settings.EditorStyle = ns
+                setterStyle.TargetType = GetType(XamTextEditor)
+                setter = New Setter(Control.HorizontalContentAlignmentProperty, HorizontalAlignment.Right)
+                setterStyle.Setters.Add(setter)
+                setter = New Setter(XamTextEditor.TextAlignmentProperty, TextAlignment.Right)
+                setterStyle.Setters.Add(setter)
+                field.Settings.EditorStyle = setterStyle
             Else
                 If String.IsNullOrEmpty(format) Then
                     format = FlarenetFramework.XmlUtility.GetFormat("ReliefValve", currentPropertyName)
@@ -456,37 +456,37 @@ Public Class Sources
                     End If
                 End If
 
-                fs.Value = format
-                ns.Setters.Add(fs)
-                fs = New Setter()
-                fs.Property = XamMaskedEditor.MaskProperty
+                setter.Value = format
+                setterStyle.Setters.Add(setter)
+                setter = New Setter()
+                setter.Property = XamMaskedEditor.MaskProperty
 
                 Dim digits As Integer
                 If Not String.IsNullOrEmpty(format) AndAlso format.IndexOf("f") > -1 Then
                     ' A fixed or exponent format must be one letter followed by a digit count, or
                     ' CInt throws. For example, "f3" gives digits 3 and the mask "{double:-10.3}".
                     digits = CInt(format.Remove(0, 1))
-                    fs.Value = "{double:-10." + CStr(digits) + "}"
+                    setter.Value = "{double:-10." + CStr(digits) + "}"
                 ElseIf Not String.IsNullOrEmpty(format) AndAlso format.IndexOf("e") > -1 Then
                     digits = CInt(format.Remove(0, 1))
-                    fs.Value = "{double:-10." + CStr(digits) + "}"
+                    setter.Value = "{double:-10." + CStr(digits) + "}"
                 Else
                     ' Any other format string is used unchanged as the mask.
-                    fs.Value = format
+                    setter.Value = format
                 End If
 
-                ns.Setters.Add(fs)
+                setterStyle.Setters.Add(setter)
 
                 'fix bug : allow double value to be zero
-                fs = New Setter()
-                fs.Property = XamMaskedEditor.PromptCharProperty
-                fs.Value = CChar(vbNullString)
-                ns.Setters.Add(fs)
+                setter = New Setter()
+                setter.Property = XamMaskedEditor.PromptCharProperty
+                setter.Value = CChar(vbNullString)
+                setterStyle.Setters.Add(setter)
 
-                ns.TargetType = GetType(XamNumericEditor)
+                setterStyle.TargetType = GetType(XamNumericEditor)
                 field.Settings.EditAsType = dataType
                 field.Settings.EditorType = GetType(XamNumericEditor)
-                field.Settings.EditorStyle = ns
+                field.Settings.EditorStyle = setterStyle
             End If
         Next
     End Sub
@@ -766,8 +766,8 @@ Public Class Sources
 
         Dim allowableValues As ValueConstraint = New ValueConstraint()
         allowableValues.SetValue(ValueConstraint.EnumerationProperty, diameterSources)
-        Dim sss As Setter = New Setter(ValueEditor.ValueConstraintProperty, allowableValues)
-        diameterComboBoxStyle.Setters.Add(sss)
+        Dim setterValueConstraint As Setter = New Setter(ValueEditor.ValueConstraintProperty, allowableValues)
+        diameterComboBoxStyle.Setters.Add(setterValueConstraint)
 
         record.Cells(23).EditorStyle = diameterComboBoxStyle
 
@@ -819,8 +819,8 @@ Public Class Sources
 
         Dim allowableValues = New ValueConstraint()
         allowableValues.SetValue(ValueConstraint.EnumerationProperty, scheduleStrList)
-        Dim sss = New Setter(ValueEditor.ValueConstraintProperty, allowableValues)
-        scheduleComboBoxStyle.Setters.Add(sss)
+        Dim setterValueConstraint = New Setter(ValueEditor.ValueConstraintProperty, allowableValues)
+        scheduleComboBoxStyle.Setters.Add(setterValueConstraint)
 
         record.Cells(24).EditorStyle = scheduleComboBoxStyle
 
@@ -890,12 +890,12 @@ Public Class Sources
     ''' <remarks></remarks>
     Private Sub SetIsIDReadonly(ByVal diameter As String, ByVal record As DataRecord)
         ' edit the ID value.
-        Dim idAllowEdit As Object = IIf(diameter = "-", False, True)
+        Dim isReadonly As Object = IIf(diameter = "-", False, True)
         Dim idCell As Cell = record.Cells(25)
 
         Dim idStyle As Style = idCell.Field.Settings.EditorStyle
         Dim setIDStyle As Style = New Style(GetType(XamNumericEditor))
-        Dim idSetter As Setter = New Setter(ValueEditor.IsReadOnlyProperty, idAllowEdit)
+        Dim idSetter As Setter = New Setter(ValueEditor.IsReadOnlyProperty, isReadonly)
         setIDStyle.Setters.Add(idSetter)
         ' Based on the field style so the numeric format and mask still apply.
         setIDStyle.BasedOn = idStyle
@@ -1026,11 +1026,11 @@ Public Class Sources
         If hitObject Is Nothing Then
             Return
         End If
-        Dim record As DataRecordPresenter = CType(Infragistics.Windows.Utilities.GetAncestorFromType(hitObject, GetType(DataRecordPresenter), True), DataRecordPresenter)
-        Dim activeRecord As DataPresenterBase = CType(sender, XamDataGrid)
+        Dim recordPresenter As DataRecordPresenter = CType(Infragistics.Windows.Utilities.GetAncestorFromType(hitObject, GetType(DataRecordPresenter), True), DataRecordPresenter)
+        Dim grid As DataPresenterBase = CType(sender, XamDataGrid)
         ' Double-clicks outside a data record, such as on headers, are ignored, and the editor
         ' opens only when the grid has an active record.
-        If record IsNot Nothing AndAlso record.Record IsNot Nothing AndAlso record.Record.Index >= 0 AndAlso activeRecord.ActiveRecord IsNot Nothing Then
+        If recordPresenter IsNot Nothing AndAlso recordPresenter.Record IsNot Nothing AndAlso recordPresenter.Record.Index >= 0 AndAlso grid.ActiveRecord IsNot Nothing Then
             OpenUnitOperationEditor()
         End If
     End Sub

@@ -668,8 +668,8 @@ Public Class Sources
 
 
     ''' <summary>
-    ''' Handles the 'Ignore' InflateMargin changed.
-    ''' When a InflateMargin is changed, sets the selected column's values to the new InflateMargin.
+    ''' Handles the 'Ignore' value changed.
+    ''' When a value is changed, sets the selected column's values to the new value.
     ''' </summary>
     ''' <param name="record">The data record</param>
     ''' <remarks></remarks>
@@ -681,8 +681,8 @@ Public Class Sources
     End Sub
 
     ''' <summary>
-    ''' Handles the 'DiameterNominal' InflateMargin changed.
-    ''' When a InflateMargin is changed, sets the selected column's values to the new InflateMargin.
+    ''' Handles the 'DiameterNominal' value changed.
+    ''' When a value is changed, sets the selected column's values to the new value.
     ''' </summary>
     ''' <param name="record">The data record</param>
     ''' <remarks></remarks>
@@ -701,8 +701,8 @@ Public Class Sources
     End Sub
 
     ''' <summary>
-    ''' Handles the 'Schedule' InflateMargin changed.
-    ''' When a InflateMargin is changed, sets the selected column's values to the new InflateMargin.
+    ''' Handles the 'Schedule' value changed.
+    ''' When a value is changed, sets the selected column's values to the new value.
     ''' </summary>
     ''' <param name="record">The data record</param>
     ''' <remarks></remarks>

@@ -348,25 +348,25 @@ Public Class Pipes
     End Sub
 
     Private Sub InitialIgnore(ByVal fieldLayout As DataPresenter.FieldLayout)
-        Dim provider1 As New ComboBoxItemsProvider
-        Dim enumerationList1 As New List(Of String)
+        Dim itemsProvider As New ComboBoxItemsProvider
+        Dim enumerationList As New List(Of String)
         ' The stored values are "True"/"False" and the shown text is the en_YesNo names.
         Dim item As New ComboBoxDataItem("True", en_YesNo.Yes.ToString)
-        enumerationList1.Add("True")
-        provider1.Items.Add(item)
+        enumerationList.Add("True")
+        itemsProvider.Items.Add(item)
         item = New ComboBoxDataItem("False", en_YesNo.No.ToString)
-        enumerationList1.Add("False")
-        provider1.Items.Add(item)
+        enumerationList.Add("False")
+        itemsProvider.Items.Add(item)
         'Editor Style
-        Dim setterStyle1 As New Style(GetType(XamComboEditor))
-        Dim setterItemProvider1 As New Setter(Infragistics.Windows.Editors.XamComboEditor.ItemsProviderProperty, provider1)
-        setterStyle1.Setters.Add(setterItemProvider1)
+        Dim setterStyle As New Style(GetType(XamComboEditor))
+        Dim setterItemProvider As New Setter(Infragistics.Windows.Editors.XamComboEditor.ItemsProviderProperty, itemsProvider)
+        setterStyle.Setters.Add(setterItemProvider)
         'Value Constraint
-        Dim setterValueConstraintProvider1 = New Infragistics.Windows.Editors.ValueConstraint()
-        setterValueConstraintProvider1.SetValue(Infragistics.Windows.Editors.ValueConstraint.EnumerationProperty, enumerationList1)
-        Dim setterValueConstraint1 As New Setter(Infragistics.Windows.Editors.ValueEditor.ValueConstraintProperty, setterValueConstraintProvider1)
-        setterStyle1.Setters.Add(setterValueConstraint1)
-        fieldLayout.Fields(4).Settings.EditorStyle = setterStyle1
+        Dim setterValueConstraintProvider = New Infragistics.Windows.Editors.ValueConstraint()
+        setterValueConstraintProvider.SetValue(Infragistics.Windows.Editors.ValueConstraint.EnumerationProperty, enumerationList)
+        Dim setterValueConstraint As New Setter(Infragistics.Windows.Editors.ValueEditor.ValueConstraintProperty, setterValueConstraintProvider)
+        setterStyle.Setters.Add(setterValueConstraint)
+        fieldLayout.Fields(4).Settings.EditorStyle = setterStyle
     End Sub
 
 #End Region
@@ -374,7 +374,7 @@ Public Class Pipes
     Private Sub LoadDiametersInfo()
         _NominalDiameterDict = New Dictionary(Of Integer, IEnumerable(Of String))
 
-        Dim scdNominal = DataServices.PipeDataService.GetNominalInfoFromNominalDataset()
+        Dim nominalInfosDataset = DataServices.PipeDataService.GetNominalInfoFromNominalDataset()
 
         _AllPipeSizes = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Where(Function(p) p IsNot Nothing)
 
@@ -384,13 +384,13 @@ Public Class Pipes
 
         ' Keys 0 and 1 hold the full carbon- and stainless-steel nominal lists from the nominal
         ' dataset, with "-" (no standard size) first. Each row's first column must be a string.
-        Dim tmpDia As List(Of String) = scdNominal.Tables(0).Rows.Cast(Of DataRow).Select(Function(p) p(0)).Cast(Of String).OrderBy(Function(p) p, New NominalComparer).ToList
-        tmpDia.Insert(0, "-")
-        _NominalDiameterDict.Add(0, tmpDia)
+        Dim NominalDiameterList As List(Of String) = nominalInfosDataset.Tables(0).Rows.Cast(Of DataRow).Select(Function(p) p(0)).Cast(Of String).OrderBy(Function(p) p, New NominalComparer).ToList
+        NominalDiameterList.Insert(0, "-")
+        _NominalDiameterDict.Add(0, NominalDiameterList)
 
-        tmpDia = scdNominal.Tables(1).Rows.Cast(Of DataRow).Select(Function(p) p(0)).Cast(Of String).OrderBy(Function(p) p, New NominalComparer).ToList
-        tmpDia.Insert(0, "-")
-        _NominalDiameterDict.Add(1, tmpDia)
+        NominalDiameterList = nominalInfosDataset.Tables(1).Rows.Cast(Of DataRow).Select(Function(p) p(0)).Cast(Of String).OrderBy(Function(p) p, New NominalComparer).ToList
+        NominalDiameterList.Insert(0, "-")
+        _NominalDiameterDict.Add(1, NominalDiameterList)
 
 
         ' Keys 2 and 3 hold pipe-class nominals, with no "-" entry. These are deferred queries
@@ -501,11 +501,11 @@ Public Class Pipes
         ' table from GetNullablePipeDataTable.
         material = GetMaterial(record.Cells(8).Value)
 
-        Dim dia = record.Cells(11).Value
-        diameter = IIf(dia Is DBNull.Value, Nothing, dia.ToString)
+        Dim diameterObject = record.Cells(11).Value
+        diameter = IIf(diameterObject Is DBNull.Value, Nothing, diameterObject.ToString)
 
-        Dim sch = record.Cells(12).Value
-        schedule = IIf(sch Is DBNull.Value, Nothing, sch.ToString)
+        Dim scheduleObject = record.Cells(12).Value
+        schedule = IIf(scheduleObject Is DBNull.Value, Nothing, scheduleObject.ToString)
 
         usePipeClass = GetIsUsePipeClass(record.Cells(15).Value)
     End Sub
@@ -514,8 +514,8 @@ Public Class Pipes
         Dim diameterSources As IEnumerable(Of String) = _NominalDiameterDict.Item(GetDiameterSourcesID(usePipeClass, material))
         'Prepare the records
         Dim DiameterList As New List(Of String)
-        For Each [Enum] In diameterSources
-            DiameterList.Add([Enum].ToString)
+        For Each diameterItem In diameterSources
+            DiameterList.Add(diameterItem.ToString)
         Next
 
         Dim itemsProvider As New Infragistics.Windows.Editors.ComboBoxItemsProvider
@@ -565,8 +565,8 @@ Public Class Pipes
         Dim itemsProvider As New Infragistics.Windows.Editors.ComboBoxItemsProvider
         itemsProvider.ItemsSource = scheduleSources
         'constraints
-        For Each [Enum] In scheduleSources
-            ScheduleList.Add([Enum].ToString)
+        For Each scheduleItem In scheduleSources
+            ScheduleList.Add(scheduleItem.ToString)
         Next
 
         'Editor Style
@@ -792,13 +792,13 @@ Public Class Pipes
 
     'Cells with XamComboEditor neither in edit mode nor activated, trigger mouse down
     Private Sub OnDropDownClosed(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim tmpEditor = CType(e.OriginalSource, XamComboEditor)
-        If tmpEditor.SelectedItem Is Nothing Then
-            For Each o In tmpEditor.ItemsProvider.Items
+        Dim combo = CType(e.OriginalSource, XamComboEditor)
+        If combo.SelectedItem Is Nothing Then
+            For Each item In combo.ItemsProvider.Items
                 ' Spaces are removed on both sides, so typed text "CarbonSteel" still selects an
                 ' item whose text is "Carbon Steel".
-                If Replace(o.ToString, " ", "") = tmpEditor.Text.Replace(" ", "") Then
-                    tmpEditor.SelectedItem = o
+                If Replace(item.ToString, " ", "") = combo.Text.Replace(" ", "") Then
+                    combo.SelectedItem = item
                     Exit Sub
                 End If
             Next
@@ -824,11 +824,11 @@ Public Class Pipes
         If mouseDownSource IsNot Nothing Then
             ' Double-clicks outside a record (header, empty area) find no presenter and are
             ' ignored.
-            Dim drp = DirectCast(Utilities.GetAncestorFromType(mouseDownSource, GetType(DataRecordPresenter), True),
+            Dim recordPresenter = DirectCast(Utilities.GetAncestorFromType(mouseDownSource, GetType(DataRecordPresenter), True),
                                  DataRecordPresenter)
 
-            If drp IsNot Nothing Then
-                If drp.Record IsNot Nothing AndAlso drp.Record.Index >= 0 Then
+            If recordPresenter IsNot Nothing Then
+                If recordPresenter.Record IsNot Nothing AndAlso recordPresenter.Record.Index >= 0 Then
                     If DirectCast(sender, XamDataGrid).ActiveRecord IsNot Nothing Then
 
                         OpenUnitOperationEditor()
@@ -862,12 +862,12 @@ Public Class Pipes
                     ResetAllScheduleInfos(e.Cell.Record)
 
                 ElseIf column = 11 Then
-                    Dim scheduleToChange As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
-                    If scheduleToChange IsNot Nothing Then
+                    Dim pipeSizes As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
+                    If pipeSizes IsNot Nothing Then
                         Dim matl As Integer = CInt(GetMaterial(e.Cell.Record.Cells(8).Value))
                         ' Dependent cells update only for a combination the size list accepts. The
                         ' edited value itself is still stored below.
-                        If scheduleToChange.IsValidSize(result, matl, e.Cell.Record.Cells(12).Value) Then
+                        If pipeSizes.IsValidSize(result, matl, e.Cell.Record.Cells(12).Value) Then
                             'When user changes the nominal diameter, then the above two fields need to update
                             OnNominalDiameterSelectionChanged(e.Cell.Record)
 
@@ -876,10 +876,10 @@ Public Class Pipes
                     End If
 
                 ElseIf column = 12 Then
-                    Dim scheduleToChange As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
-                    If scheduleToChange IsNot Nothing Then
+                    Dim pipeSizes As PipeSizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes
+                    If pipeSizes IsNot Nothing Then
                         Dim matl As Integer = CInt(GetMaterial(e.Cell.Record.Cells(8).Value))
-                        If scheduleToChange.IsValidSize(e.Cell.Record.Cells(11).Value, matl, result) Then
+                        If pipeSizes.IsValidSize(e.Cell.Record.Cells(11).Value, matl, result) Then
                             'When user changes the schedule, then the above two fields need to update
                             OnScheduleSelectionChanged(e.Cell.Record)
 

@@ -142,11 +142,11 @@ Partial Public Class DataLoggerChild
         For Each rec In xamDataGrid1.SelectedItems.Records
             Dim selectedVariable As Variable = CType(rec, Infragistics.Windows.DataPresenter.DataRecord).DataItem
 
-            CType(Data.VariablesList, System.Collections.ObjectModel.ObservableCollection(Of Variable)).Remove(selectedVariable)
+            Data.VariablesList.Remove(selectedVariable)
 
             Dim VariableHistoryToDelete As VariableHistory = New VariableHistory()
             VariableHistoryToDelete.VariableReference = selectedVariable
-            CType(Data.VariableHistoryList, System.Collections.ObjectModel.ObservableCollection(Of VariableHistory)).Remove(VariableHistoryToDelete)
+            Data.VariableHistoryList.Remove(VariableHistoryToDelete)
         Next
         RaiseEvent RefreshScreen(Data)
     End Sub

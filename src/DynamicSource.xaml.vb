@@ -203,7 +203,7 @@ Public Class DynamicSource : Inherits UserControl
         ' A DataItemIndex of -1 means the record has no underlying table row, so there is nothing
         ' to write back.
         If e.Cell.Record.DataItemIndex <> -1 Then
-            Dim dataTableIndex As Integer = CType(e.Cell.Record, Infragistics.Windows.DataPresenter.DataRecord).DataItemIndex
+            Dim dataTableIndex As Integer = e.Cell.Record.DataItemIndex
             Dim field As Integer = e.Cell.Field.Index
             Dim value = e.Cell.Value
             If ((value) IsNot Nothing) And (Not IsDBNull(value)) Then

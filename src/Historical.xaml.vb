@@ -90,7 +90,7 @@ Partial Public Class Historical
         table1.Columns.Add("Time")
         ' The solver is needed later for its display interval, which sets the step between shown
         ' rows.
-        Dim d As DynamicSolver = FlarenetApplication.Instance.GetSolver().Dynamic
+        Dim solver As DynamicSolver = FlarenetApplication.Instance.GetSolver().Dynamic
         If (Not Data Is Nothing) Then
             If (Not Data.VariableHistoryList Is Nothing) Then
                 For Each varHistory As VariableHistory In Data.VariableHistoryList
@@ -103,16 +103,16 @@ Partial Public Class Historical
         'Fill in the data in the datatable tabel1
         If (Not Data.VariableHistoryList Is Nothing) Then
             If (Data.TimeArray.Count > 0) Then
-                Dim num As Integer = Data.TimeArray.Count
+                Dim sampleCount As Integer = Data.TimeArray.Count
                 Dim start_index As Integer
                 ' Only the newest LoggerSize entries are shown. For example, 150 entries with
                 ' LoggerSize 100 give rows 50 to 149.
-                If (num > Data.LoggerSize) Then
-                    start_index = num - Data.LoggerSize
+                If (sampleCount > Data.LoggerSize) Then
+                    start_index = sampleCount - Data.LoggerSize
                 Else
                     start_index = 0
                 End If
-                For i As Integer = start_index To num - 1
+                For i As Integer = start_index To sampleCount - 1
                     Dim row As DataRow = table1.NewRow()
                     For Each varHistory As VariableHistory In Data.VariableHistoryList
                         row(0) = Data.TimeArray(i)
@@ -155,13 +155,13 @@ Partial Public Class Historical
         Dim sampleinterval As Double = Double.Parse(CStr(System.Convert.ToInt32(parts(0)) * 3600 + System.Convert.ToInt32(parts(1)) * 60 + System.Convert.ToInt32(parts(2))))
 
         'calculating sampling interval
-        Dim sint As Double = d.Integrator.DisplayInterval.Value
+        Dim displayInterval As Double = solver.Integrator.DisplayInterval.Value
         ' The loop finds the least common multiple of the sample interval and the display
         ' interval. It counts up from the larger value to their product. For example, 6 and 4 try
         ' 6 to 24 and stop at 12. If no value matches, interval keeps its previous value.
-        Dim maxInterval As Integer = CInt(If(sampleinterval > sint, sampleinterval, sint))
-        For i As Integer = maxInterval To CInt(sampleinterval * sint)
-            If (i Mod sampleinterval = 0 AndAlso i Mod sint = 0) Then 'check to see if I mod interval is 0 then this is the interval for the logger
+        Dim maxInterval As Integer = CInt(If(sampleinterval > displayInterval, sampleinterval, displayInterval))
+        For i As Integer = maxInterval To CInt(sampleinterval * displayInterval)
+            If (i Mod sampleinterval = 0 AndAlso i Mod displayInterval = 0) Then 'check to see if I mod interval is 0 then this is the interval for the logger
                 Me.interval = i
                 Exit For
             End If
@@ -349,14 +349,14 @@ Partial Public Class Historical
         'Fill in the data in the datatable tabel1
         If (Not Data.VariableHistoryList Is Nothing) Then
             If (Data.TimeArray.Count > 0) Then
-                Dim num As Integer = Data.TimeArray.Count
+                Dim sampleCount As Integer = Data.TimeArray.Count
                 Dim start_index As Integer
-                If (num > Data.LoggerSize) Then
-                    start_index = num - Data.LoggerSize
+                If (sampleCount > Data.LoggerSize) Then
+                    start_index = sampleCount - Data.LoggerSize
                 Else
                     start_index = 0
                 End If
-                For i As Integer = start_index To num - 1
+                For i As Integer = start_index To sampleCount - 1
                     Dim row As DataRow = table1.NewRow()
                     For Each varHistory As VariableHistory In Data.VariableHistoryList
                         row(0) = Data.TimeArray(i)
@@ -392,13 +392,13 @@ Partial Public Class Historical
     'sample interval being modified
     Private Sub UpdateDataLoggerSampleInterval()
 
-        Dim d As DynamicSolver = FlarenetApplication.Instance.GetSolver().Dynamic
+        Dim solver As DynamicSolver = FlarenetApplication.Instance.GetSolver().Dynamic
         Dim parts As String() = Data.SampleInterval.Split(":"c)
         Dim sampleinterval As Double = Double.Parse(CStr(System.Convert.ToInt32(parts(0)) * 3600 + System.Convert.ToInt32(parts(1)) * 60 + System.Convert.ToInt32(parts(2))))
-        Dim sint As Double = d.Integrator.DisplayInterval.Value
-        Dim maxInterval As Integer = CInt(If(sampleinterval > sint, sampleinterval, sint))
-        For i As Integer = maxInterval To CInt(sampleinterval * sint)
-            If (i Mod sampleinterval = 0 AndAlso i Mod sint = 0) Then 'check to see if I mod interval is 0 then this is the interval for the logger
+        Dim displayInterval As Double = solver.Integrator.DisplayInterval.Value
+        Dim maxInterval As Integer = CInt(If(sampleinterval > displayInterval, sampleinterval, displayInterval))
+        For i As Integer = maxInterval To CInt(sampleinterval * displayInterval)
+            If (i Mod sampleinterval = 0 AndAlso i Mod displayInterval = 0) Then 'check to see if I mod interval is 0 then this is the interval for the logger
                 Me.interval = i
                 Exit For
             End If
@@ -416,7 +416,7 @@ Partial Public Class Historical
         Dim excelVer As Integer = Common.VersionOfExcel()
 
         Dim excelExporter As New DataPresenterExcelExporter
-        Dim m_ExportOptions As New ExportOptions()
+        Dim options As New ExportOptions()
 
         ' Excel 2007 and later get an .xlsx file. Excel 2003 gets an .xls file below. Any other
         ' version exports nothing.
@@ -426,7 +426,7 @@ Partial Public Class Historical
             Try
 
                 'Export the Grid
-                excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel2007, m_ExportOptions)
+                excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel2007, options)
                 'open Excel with the saved file
                 Process.Start(_path)
             Catch ex As Exception
@@ -442,7 +442,7 @@ Partial Public Class Historical
             Try
 
                 'Export the Grid
-                excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel97To2003, m_ExportOptions)
+                excelExporter.Export(Me.xamDataGrid1, _path, WorkbookFormat.Excel97To2003, options)
                 'open Excel with the saved file
                 Process.Start(_path)
             Catch ex As Exception

@@ -79,9 +79,9 @@ Partial Public Class DataLoggerChild
         ' The logger is found by name in the solver's list. If no logger has this name, Data,
         ' the DataContext, the header and the grid source all stay unset.
         Dim nsol = FlarenetApplication.Instance.GetSolver()
-        For Each obj As DataLoggerObject In nsol.Dynamic.ListDataLoggerObjects
-            If obj.Name = LoggerName Then
-                Data = obj
+        For Each logger As DataLoggerObject In nsol.Dynamic.ListDataLoggerObjects
+            If logger.Name = LoggerName Then
+                Data = logger
                 grid1.DataContext = Data
                 gbDataLogger.Header = Data.Name
                 xamDataGrid1.DataSource = Data.VariablesList
@@ -201,7 +201,7 @@ Partial Public Class DataLoggerChild
     ''' box sets it, and leaving either box clears it. A box's value is written to Data only if
     ''' the flag is set when that box loses focus.
     ''' </summary>
-    Dim IsSizeChanged As Boolean = False
+    Dim IsTextChanged As Boolean = False
     Private Sub btnChart_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         RaiseEvent ShowStripChartScreen()
     End Sub
@@ -211,14 +211,14 @@ Partial Public Class DataLoggerChild
     End Sub
 
     Private Sub tbLoggerSize_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
-        IsSizeChanged = True
+        IsTextChanged = True
     End Sub
 
     ''' <summary>
     ''' The box is bound OneWay, so typed values reach Data only through this handler.
     ''' </summary>
     Private Sub tbLoggerSize_LostFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        If IsSizeChanged = True Then
+        If IsTextChanged = True Then
             Dim temp_size As Integer = 0
             Integer.TryParse(tbLoggerSize.Text, temp_size)
             ' Text that is not a number or is 0 leaves temp_size at 0. The logger size is then
@@ -242,20 +242,20 @@ Partial Public Class DataLoggerChild
             End If
 
         End If
-        IsSizeChanged = False
+        IsTextChanged = False
     End Sub
 
 
     Private Sub tbInterval_TextChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of System.String))
-        IsSizeChanged = True
+        IsTextChanged = True
     End Sub
 
     Private Sub tbInterval_LostFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        If IsSizeChanged = True Then
+        If IsTextChanged = True Then
             ' The masked text is stored as typed, colons included.
             Data.SampleInterval = tbInterval.Text
             RaiseEvent RefreshScreen(Data)
         End If
-        IsSizeChanged = False
+        IsTextChanged = False
     End Sub
 End Class

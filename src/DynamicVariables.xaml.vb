@@ -96,13 +96,13 @@ Partial Public Class DynamicVariables
             Dim newVariable As New Variable (variablesNavigator.selectedVariable.ObjectName,variablesNavigator.selectedVariable.ObjectType,variablesNavigator.selectedVariable.ObjectProperty,variablesNavigator.selectedVariable.TagForPlotLegend)
 
             If solver.ListDataLoggerObjects.Count > 0 Then
-                For Each itm In solver.ListDataLoggerObjects
+                For Each logger In solver.ListDataLoggerObjects
                     ' Each logger gets its own VariableHistory, so trimming one logger leaves the
                     ' others' histories alone.
                     Dim newVariableHistory As New VariableHistory
                     newVariableHistory.VariableReference = newVariable
-                    itm.VariablesList.Add(newVariable)
-                    itm.VariableHistoryList.Add(newVariableHistory)
+                    logger.VariablesList.Add(newVariable)
+                    logger.VariableHistoryList.Add(newVariableHistory)
                 Next
             End If
 
@@ -157,14 +157,14 @@ Partial Public Class DynamicVariables
         ' VariablesList and VariableHistoryList.
         For Each rec As Record In xamDataGrid1.SelectedItems.Records
 
-            Dim itToRemoveVariable As Variable
-            itToRemoveVariable = CType(rec, DataRecord).DataItem
-            solver.ListVariables.Remove(itToRemoveVariable)
+            Dim variableToRemove As Variable
+            variableToRemove = CType(rec, DataRecord).DataItem
+            solver.ListVariables.Remove(variableToRemove)
 
             If solver.ListDataLoggerObjects.Count > 0 Then
-                For Each itm In solver.ListDataLoggerObjects
-                    itm.VariablesList.Remove(itToRemoveVariable)
-                    itm.VariableHistoryList.Remove(New VariableHistory With {.VariableReference = itToRemoveVariable})
+                For Each logger In solver.ListDataLoggerObjects
+                    logger.VariablesList.Remove(variableToRemove)
+                    logger.VariableHistoryList.Remove(New VariableHistory With {.VariableReference = variableToRemove})
                 Next
             End If
         Next

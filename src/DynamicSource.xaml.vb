@@ -133,28 +133,28 @@ Public Class DynamicSource : Inherits UserControl
 
         ' The first argument is the key stored in the model. The second is the text shown to the
         ' user.
-        Dim items As New Infragistics.Windows.Editors.ComboBoxDataItem("MassFlow", FnetResources.Resources.Enum_MassFlow)
-        cmbItemsProvider.Items.Add(items)
+        Dim item As New Infragistics.Windows.Editors.ComboBoxDataItem("MassFlow", FnetResources.Resources.Enum_MassFlow)
+        cmbItemsProvider.Items.Add(item)
 
-        items = New Infragistics.Windows.Editors.ComboBoxDataItem("Pressure", FnetResources.Resources.Enum_Pressure)
-        cmbItemsProvider.Items.Add(items)
+        item = New Infragistics.Windows.Editors.ComboBoxDataItem("Pressure", FnetResources.Resources.Enum_Pressure)
+        cmbItemsProvider.Items.Add(item)
 
         'Set UO type as Tank for Source
-        items = New Infragistics.Windows.Editors.ComboBoxDataItem("Tank", FnetResources.Resources.Enum_Tank)
-        cmbItemsProvider.Items.Add(items)
+        item = New Infragistics.Windows.Editors.ComboBoxDataItem("Tank", FnetResources.Resources.Enum_Tank)
+        cmbItemsProvider.Items.Add(item)
 
         'Create a Style for the Combolist.
-        Dim retrieveDataCombo As New Style(GetType(Infragistics.Windows.Editors.XamComboEditor))
+        Dim comboStyle As New Style(GetType(Infragistics.Windows.Editors.XamComboEditor))
 
         ' Add a setter for the ComboBoxItemsProvider.
         Dim setterCombo As New Setter(Infragistics.Windows.Editors.XamComboEditor.ItemsProviderProperty, cmbItemsProvider)
         Dim setterTag As New Setter(FrameworkElement.TagProperty, "Boundary")   'used to differentiate specific Combo Box
 
         ' Add the setters to the Style.
-        retrieveDataCombo.Setters.Add(setterCombo)
-        retrieveDataCombo.Setters.Add(setterTag)
+        comboStyle.Setters.Add(setterCombo)
+        comboStyle.Setters.Add(setterTag)
 
-        fieldLayout.Fields(2).Settings.EditorStyle = retrieveDataCombo
+        fieldLayout.Fields(2).Settings.EditorStyle = comboStyle
 
         Dim maskStyle As New System.Windows.Style()
         Dim maskSetter As New System.Windows.Setter()
@@ -204,17 +204,17 @@ Public Class DynamicSource : Inherits UserControl
         ' to write back.
         If e.Cell.Record.DataItemIndex <> -1 Then
             Dim dataTableIndex As Integer = e.Cell.Record.DataItemIndex
-            Dim field As Integer = e.Cell.Field.Index
+            Dim fieldIndex As Integer = e.Cell.Field.Index
             Dim value = e.Cell.Value
             If ((value) IsNot Nothing) And (Not IsDBNull(value)) Then
                 Dim uo As FlarenetFramework.UnitOperationBase = Me.m_DictionaryUOs(dataTableIndex)
                 ' Columns without a PropertyName are not written to the model.
-                Dim propertyName As String = m_Table.Columns(field).ExtendedProperties.Item("PropertyName")
+                Dim propertyName As String = m_Table.Columns(fieldIndex).ExtendedProperties.Item("PropertyName")
                 If Not String.IsNullOrEmpty(propertyName) Then
                     ' The combo cell may hold display text rather than the key. Any text beginning
                     ' with "Mass" is mapped back to the key "MassFlow". Pressure and Tank values
                     ' pass through unchanged.
-                    If field = 2 Then
+                    If fieldIndex = 2 Then
                         If value.ToString.StartsWith("Mass") Then
                             value = "MassFlow"
                         End If
@@ -225,7 +225,7 @@ Public Class DynamicSource : Inherits UserControl
             ' A cleared cell writes -32767 to the model, the same value ResetDataTable writes.
             If IsDBNull(value) Then
                 Dim uo As FlarenetFramework.UnitOperationBase = Me.m_DictionaryUOs(dataTableIndex)
-                Dim propertyName As String = m_Table.Columns(field).ExtendedProperties.Item("PropertyName")
+                Dim propertyName As String = m_Table.Columns(fieldIndex).ExtendedProperties.Item("PropertyName")
                 If Not String.IsNullOrEmpty(propertyName) Then
                     uo.SetPropertyValue(propertyName, -32767)
                 End If

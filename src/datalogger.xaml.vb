@@ -78,12 +78,12 @@ Public Class DataLogger
 
         Dim newname As String = "Data Logger " & index
 
-        Dim i As Integer = ds.ListDataLoggerObjects.Count
+        Dim loggerCount As Integer = ds.ListDataLoggerObjects.Count
 
         ' Count + 1 passes give room for every possible clash. Each clash bumps the number, so
         ' the result is the lowest unused number from 1 up. For example, with "Data Logger 2"
         ' and "Data Logger 1" present, the result is "Data Logger 3".
-        For index1 As Integer = 0 To i
+        For pass As Integer = 0 To loggerCount
             For Each child As DataLoggerObject In ds.ListDataLoggerObjects
                 If child.Name = newname Then
                     index = index + 1

@@ -60,14 +60,14 @@ Public Class VariablesNavigator
     End Sub
 
     Private Sub OK_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim obj As UnitOperationBase = TryCast(objectList.SelectedItem, UnitOperationBase)
+        Dim unitOp As UnitOperationBase = TryCast(objectList.SelectedItem, UnitOperationBase)
         Dim quantity As String = TryCast(propertyList.SelectedItem, String)
-        If obj Is Nothing OrElse quantity Is Nothing Then
+        If unitOp Is Nothing OrElse quantity Is Nothing Then
             MessageBox.Show("Select an object and one of its variables.", Me.Title)
             Return
         End If
-        Dim legend As String = obj.Name & " - " & quantity
-        Dim variable As New Variable(obj.Name, obj.GetType().Name, quantity, legend)
+        Dim legend As String = unitOp.Name & " - " & quantity
+        Dim variable As New Variable(unitOp.Name, unitOp.GetType().Name, quantity, legend)
         ' An object and quantity the logger already logs are refused (when editing, the edited
         ' variable itself aside).
         If m_Logger.VariablesList.Any(Function(v) v IsNot selectedVariable AndAlso v.Equals(variable)) Then
@@ -76,8 +76,8 @@ Public Class VariablesNavigator
         End If
 
         If FlagEdit AndAlso selectedVariable IsNot Nothing Then
-            selectedVariable.ObjectName = obj.Name
-            selectedVariable.ObjectType = obj.GetType().Name
+            selectedVariable.ObjectName = unitOp.Name
+            selectedVariable.ObjectType = unitOp.GetType().Name
             selectedVariable.ObjectProperty = quantity
             selectedVariable.PropertyFriendlyName = Nothing
             selectedVariable.TagForPlotLegend = legend

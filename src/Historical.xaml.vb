@@ -204,8 +204,7 @@ Partial Public Class Historical
         xamDataGrid1.FieldLayoutSettings.AllowClipboardOperations = Infragistics.Windows.DataPresenter.AllowClipboardOperations.Copy
         Me.xamDataGrid1.Language = Markup.XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
 
-        Dim inputlanguage = System.Windows.Input.InputLanguageManager.Current
-        inputlanguage.CurrentInputLanguage = CultureInfo.GetCultureInfo("en-US")
+        System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage = CultureInfo.GetCultureInfo("en-US")
         fieldLayout.FieldSettings.LabelHeight = 30
         'line up headings
         grid.FieldLayoutSettings.AutoFitMode = Infragistics.Windows.DataPresenter.AutoFitMode.OnlyWithVisibleDefaultFieldLayout

@@ -329,7 +329,7 @@ Namespace Infragistics.Windows.Editors
             Me.RaiseEvent(New RoutedPropertyChangedEventArgs(Of String)(oldText, newText, TextChangedEvent))
         End Sub
 
-        ''' <summary>The mask as a pattern; partial allows every slot to be still empty.</summary>
+        ''' <summary>The mask as a pattern; loose allows every slot to be still empty.</summary>
         Private Function Pattern(ByVal loose As Boolean) As String
             Dim m = Me.Mask
             If String.IsNullOrEmpty(m) Then Return Nothing

@@ -38,9 +38,9 @@ Namespace Microsoft.Practices.Composite.Presentation.Events
                 If Me.Target Is Nothing Then
                     Return DirectCast([Delegate].CreateDelegate(GetType(Action(Of TPayload)), Me.Method), Action(Of TPayload))
                 End If
-                Dim obj As Object = Me.Target.Target
-                If obj Is Nothing Then Return Nothing
-                Return DirectCast([Delegate].CreateDelegate(GetType(Action(Of TPayload)), obj, Me.Method), Action(Of TPayload))
+                Dim liveTarget As Object = Me.Target.Target
+                If liveTarget Is Nothing Then Return Nothing
+                Return DirectCast([Delegate].CreateDelegate(GetType(Action(Of TPayload)), liveTarget, Me.Method), Action(Of TPayload))
             End Function
         End Class
 

@@ -154,9 +154,8 @@ Namespace Infragistics.Windows.DataPresenter
                 Dim cellBorder As New Border() With {.Child = tb, .BorderBrush = LineBrush, .BorderThickness = New Thickness(0, 0, 1, 1), .Background = SystemColors.ControlBrush, .MinHeight = 22}
                 Dim h = Me.Resolve(f, Function(s) s.LabelHeight)
                 If h > 0 Then cellBorder.Height = h
-                Dim field = f
-                AddHandler cellBorder.MouseLeftButtonUp, Sub() Me.SortBy(field)
-                If Me.Resolve(f, Function(s) s.AllowResize).GetValueOrDefault(True) Then tb.Margin = New Thickness(3, 1, 6, 1) : cellBorder.Child = Me.WithSizer(tb, field, cellBorder)
+                AddHandler cellBorder.MouseLeftButtonUp, Sub() Me.SortBy(f)
+                If Me.Resolve(f, Function(s) s.AllowResize).GetValueOrDefault(True) Then tb.Margin = New Thickness(3, 1, 6, 1) : cellBorder.Child = Me.WithSizer(tb, f, cellBorder)
                 Me.Place(g, cellBorder, i + 1, f)
             Next
             Return g

@@ -34,13 +34,12 @@ Namespace AspenTech.Visualisation.Controls.Support
 
         Private Sub Fill(ByVal items As ItemCollection, ByVal entries As IEnumerable, ByVal owner As FrameworkElement, ByVal click As Object)
             For Each entry As IActionEntry In entries
-                Dim current As IActionEntry = entry
                 Dim item As New MenuItem With {.Header = entry.Caption}
                 AutomationProperties.SetAutomationId(item, entry.Key)
                 Fill(item.Items, entry.Entries, owner, click)
                 If item.Items.Count = 0 Then
                     If entry.CanRun Then
-                        AddHandler item.Click, Sub() current.Run(owner, click)
+                        AddHandler item.Click, Sub() entry.Run(owner, click)
                     Else
                         item.IsEnabled = False
                     End If
